@@ -1,0 +1,4 @@
+Partial Public Class ClsFacturaVta
+    Inherits modVentas.ClsFacturaVta
+
+End Class
