@@ -67,7 +67,7 @@ Partial Public Class FrmFacturaCliente
                 ' A stock item that is not in stock is still loaded, but its product is also
                 ' recorded in lst_ProductosQueNoSeCargaron.
                 If pl.producto_stk_id > 0 AndAlso Not pl.Producto_stk.isStock(0) Then
-                    Cls.lst_ProductosQueNoSeCargaron.Add(pl.Producto_stk.Producto)
+                    Cls.lst_ProductosStkQueNoSeCargaron.Add(pl.Producto_stk)
                 End If
                 fl.producto_id = pl.producto_id
                 fl.Producto = pl.Producto

@@ -56,7 +56,7 @@ Partial Public Class FrmFacturaCliente
         dgvLineas.AutoGenerateColumns = False
         Me.PrincipalPanel.Enabled = True
         Me.btnGuardar.Enabled = False
-        Me.LimpiarFactura()
+        Me.LimpiarFactura(True)
         Me.cbxTipo.DataSource = factura.getTipoDeFactura(ClsVariablesSesion.Instancia.Sucursal.Empresa.condicion_iva, Cls.Factura.Cliente.iva).ToList
         If Me.Cls.Factura.conciliado Then
             ' Picks the branch's conciliated point of sale tagged TIPO_FACTURA = FC. If none

@@ -1,0 +1,35 @@
+-- Base rows the program needs to open its screen on a fresh database (after the schema files).
+-- Session (App.config): usuario 1, sucursal 1. The one customer is cliente 2: `base.exe cliente 2`.
+SET NAMES utf8mb4;
+
+INSERT INTO empresa (id, nombre, condicion_iva) VALUES (1, 'EMPRESA', 'RESPONSABLE INSCRIPTO');
+INSERT INTO sucursal (id, nro, nombre, empresa_id) VALUES (1, 1, 'CASA CENTRAL', 1);
+INSERT INTO sector (id, nombre, sucursal_id) VALUES (1, 'VENTAS', 1);
+INSERT INTO deposito (id, nombre, descripcion, sector_id, nro_deposito) VALUES (1, 'SALON', '', 1, 1);
+
+-- The user (a seller): entidad 1, usuario 1, its role, branch and depot.
+INSERT INTO entidad (id, ApeyNom, iva) VALUES (1, 'VENDEDOR', 'CONSUMIDOR FINAL');
+INSERT INTO usuario (id, entidad_id) VALUES (1, 1);
+-- A seller must have PERMISOS=VENDEDOR and list the customer's categories in filtrar_categoria_cliente.
+INSERT INTO rol (id, nombre, adicionales) VALUES (1, 'VENDEDOR', 'PERMISOS=VENDEDOR;filtrar_categoria_cliente=1');
+INSERT INTO usuario_rol (id, usuario_id, rol_id) VALUES (1, 1, 1);
+INSERT INTO usuario_sucursal (id, usuario_id, sucursal_id) VALUES (1, 1, 1);
+INSERT INTO deposito_entidad (id, entidad_id, deposito_id) VALUES (1, 1, 1);
+
+INSERT INTO moneda (id, nombre, simbolo, cotizacion) VALUES (1, 'PESOS', '$', 1);
+
+-- Payment methods the code names, for customers' invoices and credit notes, enabled in the branch.
+INSERT INTO forma_pago (id, nombre, tipo, aplicable, orden, moneda_id, adicionales) VALUES
+  (1, 'EFECTIVO', 'EFECTIVO', 'cliente', 1, 1, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
+  (2, 'CTA CTE', 'CTA CTE', 'cliente', 2, 1, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
+  (3, 'TARJETA', 'TARJETA', 'cliente', 3, 1, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
+  (4, 'CHEQUE TERCERO', 'CHEQUE TERCERO', 'cliente', 4, 1, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR');
+INSERT INTO forma_pago_sucursal (forma_pago_id, sucursal_id) VALUES (1, 1), (2, 1), (3, 1), (4, 1);
+
+INSERT INTO pto_vta (id, nro, nombre, sucursal_id, conciliado, tipos_fact_comprobantes) VALUES (1, 1, 'PUNTO DE VENTA 1', 1, 1, 'TIPO_FACTURA=FC');
+
+-- The customer: entidad 2 = cliente 2, in category 1.
+INSERT INTO entidad (id, ApeyNom, iva) VALUES (2, 'CONSUMIDOR FINAL', 'CONSUMIDOR FINAL');
+INSERT INTO cliente (id, entidad_id) VALUES (2, 2);
+INSERT INTO cliente_categoria (id, nombre) VALUES (1, 'MINORISTA');
+INSERT INTO cliente_cliente_cat (id, cliente_id, cliente_cat_id) VALUES (1, 2, 1);

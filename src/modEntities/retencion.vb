@@ -1,0 +1,7 @@
+''' <summary>A tax withholding type (pago_retencion.Retencion).</summary>
+Public Class retencion
+    Inherits dbTABLAS
+
+    Public Property nombre As String = ""
+
+End Class
