@@ -65,7 +65,7 @@ Partial Public Class FrmFacturaCliente
                 Dim fl As New factura_linea
                 fl.vNPPrefacturaLinea = pl
                 ' A stock item that is not in stock is still loaded, but its product is also
-                ' recorded in lst_ProductosQueNoSeCargaron.
+                ' recorded in lst_ProductosStkQueNoSeCargaron.
                 If pl.producto_stk_id > 0 AndAlso Not pl.Producto_stk.isStock(0) Then
                     Cls.lst_ProductosStkQueNoSeCargaron.Add(pl.Producto_stk)
                 End If

@@ -9,8 +9,6 @@ Module Program
 
     <STAThread>
     Sub Main(args As String())
-        Application.EnableVisualStyles()
-
         Dim modo As String = If(args.Length > 0, args(0).ToLower, "")
         Dim id As Integer
         Dim conciliado As Boolean = args.Length = 3 AndAlso args(2).ToLower = "conciliado"
@@ -20,6 +18,7 @@ Module Program
              args.Length = 2 AndAlso {"nc", "pagos"}.Contains(modo))
         If Not valido Then Salir(Uso)
 
+        Application.EnableVisualStyles()
         ClsVariablesSesion.Instancia.Iniciar()
 
         Dim form As FrmFacturaCliente = Nothing

@@ -214,7 +214,7 @@ Public Class FrmPago
         txtImporte.Text = _importe.ToString("0.00")
 
         With _pago.PagoTarjeta
-            If .tarjeta_cobro_id > 0 Then cbxTarjeta.SelectedValue = .tarjeta_cobro_id
+            If .tarjeta_cobro_id > 0 Then cbxTarjeta.SelectedValue = .tarjeta_cobro_id Else cbxTarjeta.SelectedIndex = -1
             txtLote.Text = If(.lote > 0, .lote.ToString, "")
             txtCupon.Text = If(.cupon > 0, .cupon.ToString, "")
             nudCuotasTarjeta.Value = Math.Min(nudCuotasTarjeta.Maximum, Math.Max(1, If(.cuotas > 0, .cuotas, _cuotas)))
@@ -234,7 +234,7 @@ Public Class FrmPago
         SumarBilletes()
 
         With _pago.PagoRetencion
-            If .retencion_id > 0 Then cbxRetencion.SelectedValue = .retencion_id
+            If .retencion_id > 0 Then cbxRetencion.SelectedValue = .retencion_id Else cbxRetencion.SelectedIndex = -1
             txtNroRetencion.Text = .nro_retencion
             txtImporteNeto.Text = If(.importe_neto <> 0, .importe_neto.ToString("0.00"), "")
         End With
@@ -327,7 +327,7 @@ Public Class FrmPago
         lblSumaBilletes.Text = If(lista Is Nothing, "Hay filas con datos no válidos.", "Total en billetes: " & lista.Sum(Function(b) b.denominacion).ToString("N2"))
     End Sub
 
-    Private Sub dgvBilletes_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles dgvBilletes.CellEndEdit
+    Private Sub dgvBilletes_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dgvBilletes.CellValueChanged
         SumarBilletes()
     End Sub
 
