@@ -47,3 +47,5 @@ INSERT INTO parametro (nombre, valor, descripcion, sucursal_id) VALUES ('DEPOSIT
 INSERT INTO tarjeta (id, nombre, cuenta_id) VALUES (1, 'VISA', 3);
 INSERT INTO tarjeta_cobro (id, nombre, tarjeta_id) VALUES (1, 'VISA CREDITO', 1);
 INSERT INTO planes_financiacion (empresa_id, cuota, interes) VALUES (1, 1, 0);
+-- The states of a customer communication (a pre-invoice opens one INICIADA; dropping it leaves it FINALIZADA).
+INSERT INTO comunicacion_estado (id, nombre) VALUES (1, 'INICIADA'), (2, 'FINALIZADA');

@@ -35,11 +35,13 @@ Public Class ClsCobranzas
     ''' <summary>
     ''' Loads the customer's open instalments of this conciliation into lst_LibroDiario, as FillListByEstadoCuenta
     ''' finds them, up to hasta (Nothing = all). With sinBlacklist the instalments in lst_LibroDiarioBlack are left
-    ''' out. soloPendientes is taken as the callers pass it (True): only open instalments are ever loaded.
+    ''' out. Then come the customer's credits (a credit note's, negative v_Importe), after every debt, so a
+    ''' receipt can settle them against the debts. soloPendientes is taken as the callers pass it (True): only
+    ''' open instalments are ever loaded.
     ''' </summary>
     Public Sub CargarCuotas(soloPendientes As Boolean, hasta As Date?, conciliado As Boolean, sinBlacklist As Boolean)
-        lst_LibroDiario = FillListByEstadoCuenta(Cliente.id, Date.MinValue, If(hasta, Date.MinValue),
-                                                 If(sinBlacklist, lst_LibroDiarioBlack, Nothing)).FindAll(Function(x) x.conciliado = conciliado)
+        lst_LibroDiario = FillListByEstadoCuenta(Cliente.id, Date.MinValue, If(hasta, Date.MinValue), If(sinBlacklist, lst_LibroDiarioBlack, Nothing)).
+            Concat(libro_diario.FillListDeudas(getConn, Date.MinValue, If(hasta, Date.MinValue), Cliente.id, Nothing, True)).Where(Function(x) x.conciliado = conciliado).ToList
     End Sub
 
     ''' <summary>Adds a receipt line that pays the instalment's balance. Nothing adds nothing.</summary>
@@ -49,21 +51,10 @@ Public Class ClsCobranzas
                                                           .cuota = ld.cuota, .comprobante = ld.comprobante})
     End Sub
 
-    ''' <summary>Saves the receipt (ClsGestionCliente.PersistirCobranza). With enTransaccionAbierta it runs in the
-    ''' transaction already open; otherwise in one of its own, committed here.</summary>
+    ''' <summary>Saves the receipt (ClsGestionCliente.PersistirCobranza) in the transaction already open, as its
+    ''' one caller (True) has it.</summary>
     Public Overloads Sub PersistirCobranza(enTransaccionAbierta As Boolean)
-        If enTransaccionAbierta Then
-            PersistirCobranza()
-            Return
-        End If
-        IniciarTrn()
-        Try
-            PersistirCobranza()
-            gettrn.Commit()
-        Catch
-            gettrn.Rollback()
-            Throw
-        End Try
+        PersistirCobranza()
     End Sub
 
     ''' <summary>

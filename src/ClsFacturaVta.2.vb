@@ -237,9 +237,9 @@ Partial Public Class ClsFacturaVta
                 Next
             End If
 
-            Dim lineamod = .lst_PrefacturaLinea.FindAll(Function(x) x.cantidad <> (prefOrig.lst_PrefacturaLinea.Find(Function(y) y.id = x.id).cantidad) _
+            Dim lineamod = .lst_PrefacturaLinea.FindAll(Function(x) prefOrig.lst_PrefacturaLinea.Exists(Function(y) y.id = x.id) AndAlso (x.cantidad <> (prefOrig.lst_PrefacturaLinea.Find(Function(y) y.id = x.id).cantidad) _
                                                                 OrElse x.descripcion <> (prefOrig.lst_PrefacturaLinea.Find(Function(y) y.id = x.id).descripcion) _
-                                                                OrElse x.v_Subtotal <> (prefOrig.lst_PrefacturaLinea.Find(Function(y) y.id = x.id).v_Subtotal)
+                                                                OrElse x.v_Subtotal <> (prefOrig.lst_PrefacturaLinea.Find(Function(y) y.id = x.id).v_Subtotal))
                                                         ).ToList
             If lineamod.Count > 0 Then
                 log.log += "Líneas Modificadas:"

@@ -79,8 +79,6 @@ Partial Public Class ClsFacturaVta
                 ' lst_LibroDiario and can be matched by comprobante_item below.
                 cobranzas.CargarCuotas(True, Nothing, Factura.conciliado, False)
 
-                For Each cRfn In lst_FacturaRfn
-
                     ' Credit note totals are negative because each line price is negated, so this
                     ' gives a positive amount to spread. Example: notes of -1000 and -500 give
                     ' 1500; installments of 1000 and 800 take 1000 whole, then 800 capped to the
@@ -102,8 +100,6 @@ Partial Public Class ClsFacturaVta
                             totalRfn -= libroDiario.v_Importe
                         End If
                     Next
-
-                Next
 
                 For Each fRfNc In lst_FacturaNC_Rfn
 

@@ -303,9 +303,8 @@ Partial Public Class FrmFacturaCliente
             Cls.lst_PromocionesSeleccionada.Add(Cls.PromocionLinea)
             Cls.FacturaLinea = Nothing
             If prod Then
-                ' For a product promotion, the line is located by the stock id of the current grid
-                ' row.
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.producto_stk_id = dgvLineas.CurrentRow.DataBoundItem.producto_stk_id)
+                ' For a product promotion, the line is the first line of the current grid row.
+                Cls.FacturaLinea = CType(dgvLineas.CurrentRow.DataBoundItem.lstFacturaLinea, List(Of factura_linea)).First
             End If
             With Cls.FacturaLinea
                 .Factura = Cls.Factura
@@ -313,7 +312,7 @@ Partial Public Class FrmFacturaCliente
                 .Promocion_linea = Cls.PromocionLinea
                 ' A product line gets its discount on its own amount. For example, PORCENTAJE 10
                 ' on precio 250 by cantidad 2 gives 50.00. IMPORTE applies the value as is.
-                If .producto_stk_id > 0 Then
+                If prod Then
                     If Cls.PromocionLinea.tipo = "PORCENTAJE" Then
                         .bonificacion = Math.Round((.precio * .cantidad * Cls.PromocionLinea.descuento) / 100, 2)
                     ElseIf Cls.PromocionLinea.tipo = "IMPORTE" Then
@@ -444,9 +443,8 @@ Partial Public Class FrmFacturaCliente
         dgvLineas.Rows(Fila.Index).Selected = True
         SeleccionarLinea()
 
-        ' This removes every line whose stock item has the same product, not just the row being
-        ' processed.
-        Cls.Factura.lst_FacturaLinea.RemoveAll(Function(x) x.Producto_stk.producto_id = Cls.FacturaLinea.Producto_stk.producto_id)
+        ' This removes the row's own lines and every line whose stock item has the same product.
+        Cls.Factura.lst_FacturaLinea.RemoveAll(Function(x) Fila.DataBoundItem.lstFacturaLinea.Contains(x) OrElse x.producto_stk_id > 0 AndAlso x.Producto_stk.producto_id = Cls.FacturaLinea.Producto_stk.producto_id)
 
         If Cls.FacturaLinea.servicio_id > 0 And Cls.FacturaLinea.Servicio.tipo = "REFINANCIACION" Then
             Dim libro_diario As New libro_diario

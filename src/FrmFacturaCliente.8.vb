@@ -167,7 +167,7 @@ Partial Public Class FrmFacturaCliente
 
     Private Sub cbxTipo_SelectedIndexChanged(sender As Object, e As System.EventArgs)
         txtNroFact.Text = cerosAIzq(UltimoNroFactura(), 8, "0", True)
-        cbxTipo.Text = Cls.Factura.tipo
+        Cls.Factura.tipo = cbxTipo.Text
 
         If Cls.Factura.conciliado = False Then
             ' Unreconciled invoices show "20" plus the two-digit branch number, so branch 5 gives
@@ -298,6 +298,8 @@ Partial Public Class FrmFacturaCliente
         With Cls.Pago
             ' Card and current-account payments get the computed amount. Every other form takes
             ' the opposite sign of Diferencia.
+            ' The form chosen in the combo, unless the "t" key already put the card on the payment.
+            If .forma_pago_id = 0 Then .forma_pago_id = cbxFormaPago.SelectedValue
             If (DirectCast(cbxFormaPago.SelectedItem, forma_pago).tipo = "TARJETA") Then
                 .forma_pago_id = cbxFormaPago.SelectedValue
                 .importe = CalcularImportePago()

@@ -80,8 +80,8 @@ Partial Public Class FrmFacturaCliente
             btnEliminarPago.Enabled = True
             btnModificarPago.Enabled = True
             ' Change is enabled only when the rounded difference (payments minus invoice total) is
-            ' below zero.
-            If CalcularDiferencia() < 0 Then
+            ' above zero.
+            If CalcularDiferencia() > 0 Then
                 btnVuelto.Enabled = True
             End If
             ' Void is offered only for a payment that has a coupon, is not itself a reversal (its

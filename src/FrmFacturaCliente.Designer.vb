@@ -46,6 +46,7 @@ Partial Public Class FrmFacturaCliente
         Me.Label2 = New System.Windows.Forms.Label()
         Me.cbxDeposito = New System.Windows.Forms.ComboBox()
         Me.gbxProdPed = New System.Windows.Forms.GroupBox()
+        Me.pnlGrilla = New System.Windows.Forms.Panel()
         Me.dgvLineas = New System.Windows.Forms.DataGridView()
         Me.colCantidad = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.codBarra = New System.Windows.Forms.DataGridViewTextBoxColumn()
@@ -161,15 +162,13 @@ Partial Public Class FrmFacturaCliente
         '
         Me.TableLayoutPanel1.ColumnCount = 1
         Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
-        Me.TableLayoutPanel1.RowCount = 4
+        Me.TableLayoutPanel1.RowCount = 3
         Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Absolute, 120.0!))
-        Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Absolute, 55.0!))
         Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
         Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Absolute, 180.0!))
         Me.TableLayoutPanel1.Controls.Add(Me.gbxDatosFactura, 0, 0)
-        Me.TableLayoutPanel1.Controls.Add(Me.gbxLineas, 0, 1)
-        Me.TableLayoutPanel1.Controls.Add(Me.gbxProdPed, 0, 2)
-        Me.TableLayoutPanel1.Controls.Add(Me.gbxPagos, 0, 3)
+        Me.TableLayoutPanel1.Controls.Add(Me.gbxProdPed, 0, 1)
+        Me.TableLayoutPanel1.Controls.Add(Me.gbxPagos, 0, 2)
         Me.TableLayoutPanel1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
         '
@@ -292,7 +291,7 @@ Partial Public Class FrmFacturaCliente
         Me.txtObservacion.Name = "txtObservacion"
         Me.txtObservacion.Size = New System.Drawing.Size(800, 34)
         '
-        'gbxLineas: line entry (the grid stays out of it, so credit notes can still remove lines)
+        'gbxLineas: line entry, inside gbxProdPed above pnlGrilla (a credit note disables only the entry; payments-only disables both)
         '
         Me.gbxLineas.Controls.Add(Me.Label13)
         Me.gbxLineas.Controls.Add(Me.txtCodigoProducto)
@@ -302,7 +301,8 @@ Partial Public Class FrmFacturaCliente
         Me.gbxLineas.Controls.Add(Me.btnRefinanciacion)
         Me.gbxLineas.Controls.Add(Me.Label2)
         Me.gbxLineas.Controls.Add(Me.cbxDeposito)
-        Me.gbxLineas.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.gbxLineas.Dock = System.Windows.Forms.DockStyle.Top
+        Me.gbxLineas.Height = 55
         Me.gbxLineas.Name = "gbxLineas"
         Me.gbxLineas.Text = "Líneas"
         Me.Label13.AutoSize = True
@@ -339,11 +339,15 @@ Partial Public Class FrmFacturaCliente
         Me.cbxDeposito.Name = "cbxDeposito"
         Me.cbxDeposito.Size = New System.Drawing.Size(220, 21)
         '
-        'gbxProdPed: lines grid, with the photo and the finder over it
+        'gbxProdPed: line entry and pnlGrilla, the lines grid with the photo and the finder over it
         '
-        Me.gbxProdPed.Controls.Add(Me.ucBuscador)
-        Me.gbxProdPed.Controls.Add(Me.foto)
-        Me.gbxProdPed.Controls.Add(Me.dgvLineas)
+        Me.gbxProdPed.Controls.Add(Me.pnlGrilla)
+        Me.gbxProdPed.Controls.Add(Me.gbxLineas)
+        Me.pnlGrilla.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.pnlGrilla.Size = New System.Drawing.Size(1094, 300)
+        Me.pnlGrilla.Controls.Add(Me.ucBuscador)
+        Me.pnlGrilla.Controls.Add(Me.foto)
+        Me.pnlGrilla.Controls.Add(Me.dgvLineas)
         Me.gbxProdPed.Dock = System.Windows.Forms.DockStyle.Fill
         Me.gbxProdPed.Name = "gbxProdPed"
         Me.gbxProdPed.Text = "Productos"
@@ -383,6 +387,7 @@ Partial Public Class FrmFacturaCliente
         Me.SubTotal.DataPropertyName = "v_Subtotal"
         Me.SubTotal.HeaderText = "SubTotal"
         Me.SubTotal.Name = "SubTotal"
+        Me.SubTotal.DefaultCellStyle.Format = "N2"
         Me.coldeposito.DataPropertyName = "deposito"
         Me.coldeposito.HeaderText = "Depósito"
         Me.coldeposito.Name = "coldeposito"
@@ -409,11 +414,11 @@ Partial Public Class FrmFacturaCliente
         Me.colLstLineas.Name = "colLstLineas"
         Me.colLstLineas.Visible = False
         Me.foto.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.foto.Location = New System.Drawing.Point(930, 20)
+        Me.foto.Location = New System.Drawing.Point(930, 5)
         Me.foto.Name = "foto"
         Me.foto.Size = New System.Drawing.Size(150, 150)
         Me.foto.Visible = False
-        Me.ucBuscador.Location = New System.Drawing.Point(10, 20)
+        Me.ucBuscador.Location = New System.Drawing.Point(10, 5)
         Me.ucBuscador.Name = "ucBuscador"
         Me.ucBuscador.Visible = False
         '
@@ -645,6 +650,12 @@ Partial Public Class FrmFacturaCliente
         AddHandler Me.btnModificarPrecio.Click, AddressOf Me.btnModificarPrecio_Click
         AddHandler Me.btnModificarCliente.Validating, AddressOf Me.btnModificarCliente_Validating
         AddHandler Me.dgvPago.DataBindingComplete, AddressOf Me.dgvPago_DataBindingComplete
+        ' Mono adds data-bound rows without raising RowsAdded: its handlers run when the binding completes.
+        AddHandler Me.dgvLineas.DataBindingComplete, Sub(s, e) If Me.dgvLineas.RowCount > 0 Then Me.dgvLineas_RowsAdded(s, Nothing)
+        ' dgvPago (bound through bgsPagos) refills its rows on each reset of the list, after it was bound.
+        AddHandler Me.dgvPago.DataSourceChanged, Sub()
+                                                     AddHandler Me.bgsPagos.ListChanged, Sub(s, e) If Me.dgvPago.RowCount > 0 Then Me.dgvPago_RowsAdded(Me.dgvPago, Nothing)
+                                                 End Sub
         AddHandler Me.dgvLineas.CellDoubleClick, AddressOf Me.dgvLineas_CellDoubleClick
         AddHandler Me.btnDetalleCombo.Click, AddressOf Me.btnDetalleCombo_Click
         Me.ToolStrip2.ResumeLayout(False)
@@ -674,5 +685,7 @@ Partial Public Class FrmFacturaCliente
         Me.ResumeLayout(False)
         Me.PerformLayout()
     End Sub
+
+    Private pnlGrilla As System.Windows.Forms.Panel
 
 End Class

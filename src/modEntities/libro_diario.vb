@@ -101,9 +101,10 @@ Public Class libro_diario
     Private Const CuentasCtaCte As String = "(SELECT cuenta_id FROM forma_pago WHERE tipo LIKE '%CTA CTE%')"
 
     ''' <summary>One entry per instalment (entidad, cuenta, comprobante, cuota) matching the condition: its
-    ''' first debit entry carrying the group's total debe and haber, so v_Importe is the balance.</summary>
+    ''' first debit entry (first entry when it has none) carrying the group's total debe and haber, so
+    ''' v_Importe is the balance.</summary>
     Private Shared Function SaldosPorCuota(condicion As String, tener As String, valores As List(Of Object)) As List(Of libro_diario)
-        Dim sql = "SELECT MIN(CASE WHEN debe <> 0 THEN id END) AS ld_id, SUM(debe) AS sdebe, SUM(haber) AS shaber FROM libro_diario" &
+        Dim sql = "SELECT COALESCE(MIN(CASE WHEN debe <> 0 THEN id END), MIN(id)) AS ld_id, SUM(debe) AS sdebe, SUM(haber) AS shaber FROM libro_diario" &
                   " WHERE " & condicion & " GROUP BY entidad_id, cuenta_id, comprobante, cuota HAVING ld_id IS NOT NULL" & tener
         Dim totales As New Dictionary(Of Integer, Decimal())
         Using cmd = Comando(sql, Nothing, Nothing, valores.ToArray)
@@ -121,18 +122,20 @@ Public Class libro_diario
         Return lista.OrderBy(Function(x) x.vencimiento).ThenBy(Function(x) x.comprobante).ThenBy(Function(x) x.cuota).ToList
     End Function
 
-    ''' <summary>The customer's open instalments (balance above 0) on current-account accounts whose entry date
-    ''' is within desde..hasta (a MinValue bound is open), leaving out the entries with a blacklisted id.</summary>
-    Public Shared Function FillListDeudas(cn As MySqlConnection, desde As Date, hasta As Date, entidad_id As Integer, blacklistIds As List(Of Integer)) As List(Of libro_diario)
+    ''' <summary>The customer's open instalments (balance above 0; with aFavor its credits instead, balance below
+    ''' 0, e.g. a credit note's) on current-account accounts whose entry date is within desde..hasta (a MinValue
+    ''' bound is open), leaving out the entries with a blacklisted id.</summary>
+    Public Shared Function FillListDeudas(cn As MySqlConnection, desde As Date, hasta As Date, entidad_id As Integer, blacklistIds As List(Of Integer),
+                                          Optional aFavor As Boolean = False) As List(Of libro_diario)
         Dim valores As New List(Of Object) From {entidad_id}
         Dim condicion = "entidad_id = ?p0 AND cuenta_id IN " & CuentasCtaCte
-        Dim lista = SaldosPorCuota(condicion, " AND SUM(debe) - SUM(haber) > 0", valores)
+        Dim lista = SaldosPorCuota(condicion, " AND SUM(debe) - SUM(haber) " & If(aFavor, "< 0", "> 0"), valores)
         Return lista.FindAll(Function(x) (desde = Date.MinValue OrElse x.fecha.Date >= desde.Date) AndAlso
                                  (hasta = Date.MinValue OrElse x.fecha.Date <= hasta.Date) AndAlso
                                  (blacklistIds Is Nothing OrElse Not blacklistIds.Contains(x.id)))
     End Function
 
-    ''' <summary>The balance of one instalment: a one-entry list (v_Importe = balance), empty when the instalment has no debit.</summary>
+    ''' <summary>The balance of one instalment: a one-entry list (v_Importe = balance), empty when the instalment has no entry.</summary>
     Public Shared Function FillSaldoCuotaByComprobanteCuota(entidad_id As Integer, comprobante As String, cuenta_id As Integer, cuota As Integer) As List(Of libro_diario)
         Return SaldosPorCuota("entidad_id = ?p0 AND comprobante = ?p1 AND cuenta_id = ?p2 AND cuota = ?p3", "", New List(Of Object) From {entidad_id, comprobante, cuenta_id, cuota})
     End Function

@@ -71,7 +71,7 @@ Public Class FrmIngresar
         DialogResult = DialogResult.OK
     End Sub
 
-    ''' <summary>The text as a value of the dialog's kind, or Nothing when it is not one.</summary>
+    ''' <summary>The text as a value of the dialog's kind, or Nothing when it is not one (or is empty).</summary>
     Private Function Leer(t As String) As Object
         Select Case tipo
             Case "I"c
@@ -85,7 +85,7 @@ Public Class FrmIngresar
                 If Decimal.TryParse(t, NumberStyles.Float, CultureInfo.CurrentCulture, d) OrElse
                    Decimal.TryParse(t, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d
             Case Else
-                Return t
+                If t <> "" Then Return t
         End Select
         Return Nothing
     End Function

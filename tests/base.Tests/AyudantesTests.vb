@@ -53,6 +53,27 @@ Public Class AyudantesTests
     End Sub
 
     <Fact>
+    Public Sub FrmIngresarRechazaLoVacioYLoQueNoEsDelTipo()
+        Dialogos.ResponderMensajes(DialogResult.OK)
+        Dim leer = Function(tipo As Char, textos As String()) As Object
+                       Dim fi As New FrmIngresar("", "", "", tipo, 0, True, True)
+                       Dialogos.Al(Of FrmIngresar)(Function(f) f Is fi,
+                           Sub(f)
+                               For Each t In textos
+                                   C(f, "txtValor").Text = t
+                                   f.AcceptButton.PerformClick()
+                               Next
+                               If f.DialogResult = DialogResult.None Then f.DialogResult = DialogResult.Cancel
+                           End Sub)
+                       Return If(fi.ShowDialog = DialogResult.OK, fi.Tag, Nothing)
+                   End Function
+        Assert.Equal(3, leer("I"c, {"abc", "3"}))
+        Assert.Equal(2.5D, leer("D"c, {"", (2.5D).ToString}))
+        Assert.Null(leer("S"c, {"", " "}))
+        Assert.Equal(4, Dialogos.Mensajes.Count)
+    End Sub
+
+    <Fact>
     Public Sub PermisoConcedidoRechazadoYCreado()
         Dim usr = ClsVariablesSesion.Instancia.Usuario
         Dim nombre = "TEST " & Guid.NewGuid.ToString("N")

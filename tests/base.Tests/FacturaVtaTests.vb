@@ -1,0 +1,296 @@
+Imports System.Reflection
+Imports modEntities
+Imports modFunciones
+Imports Xunit
+
+''' <summary>The saves of ClsFacturaVta, called in the order the invoice screen calls them.</summary>
+Public Class FacturaVtaTests
+    Implements IDisposable
+
+    Public Sub New()
+        Sesion.Abrir()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ClsVariablesSesion.Instancia.getTrn?.Rollback()
+        Dialogos.Terminar()
+    End Sub
+
+    ''' <summary>A new sale as the screen fills it (type B, conciliado, next number), with a cash payment.</summary>
+    Private Shared Function Venta(cli As cliente, efectivo As Decimal, ParamArray lineas() As factura_linea) As ClsFacturaVta
+        Dim cls As New ClsFacturaVta
+        With cls.Factura
+            .EstadoFila = "N"c : .tipo_factura = "VENTA" : .tipo = "B" : .conciliado = True : .pto_vta_id = 1 : .fecha = Now
+            .Cliente = cli : .Sucursal = ClsVariablesSesion.Instancia.Sucursal : .Usuario = ClsVariablesSesion.Instancia.Usuario
+            .nro_factura = "0001-" & CerosAIzq(.ReturnLastNro(1, "B", True, 1), 8)
+            .lst_FacturaLinea.AddRange(lineas)
+            If efectivo <> 0 Then .lst_Pago.Add(New pago With {.forma_pago_id = 1, .importe = efectivo})
+        End With
+        Return cls
+    End Function
+
+    Private Shared Function Linea(ps As producto_stk) As factura_linea
+        Return New factura_linea With {.producto_stk_id = ps.id, .producto_id = ps.producto_id, .cantidad = 1, .precio = ps.precio,
+                                       .iva = ps.iva, .descripcion = ps.descripcion, .v_deposito_id = ps.v_deposito_id}
+    End Function
+
+    Private Shared Function Prefactura(cli As cliente) As prefactura
+        Return New prefactura With {.Cliente = cli, .nro_prefactura = "1", .fecha = Today, .usuario_id = 1, .sucursal_id = 1, .tipo_factura = "VENTA"}
+    End Function
+
+    ''' <summary>tsbGuardar_Click for a sale.</summary>
+    Private Shared Sub Guardar(cls As ClsFacturaVta, Optional entrega As Boolean = False)
+        cls.IniciarTrn()
+        If cls.Factura.Prefactura.id > 0 Then cls.PersistirPrefactura(True)
+        cls.PersistirFacturaVenta(entrega, False)
+        cls.ActualizarTareaDePrefactura()
+        cls.gettrn.Commit()
+    End Sub
+
+    ''' <summary>The credit note of a stored invoice as the screen builds it (constructor and Load), saved as tsbGuardar_Click does.</summary>
+    Private Shared Function NotaDeCredito(factura_id As Integer, deposito As Integer) As ClsFacturaVta
+        Dim fac As New factura
+        fac.FillByfactura(factura_id, Nothing)
+        Dialogos.ResponderMensajes(DialogResult.Yes)
+        Dim cls As ClsFacturaVta
+        Using frm As New FrmFacturaCliente(fac, Nothing)
+            cls = GetType(FrmFacturaCliente).GetField("Cls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm)
+        End Using
+        cls.ActualizarPagosCredito()
+        cls.IniciarTrn()
+        cls.AnularOrdenesEntregaLineas()
+        cls.PersistirNotaCredito(deposito)
+        cls.gettrn.Commit()
+        Return cls
+    End Function
+
+    ''' <summary>The balance (debe - haber) of each account a process posted, "U" marking another currency.</summary>
+    Private Shared Function Saldos(proceso_id As Integer) As String
+        Return CStr(Sesion.Valor("SELECT GROUP_CONCAT(CONCAT(IF(moneda_id = 1, '', 'U'), cuenta_id, '=', s) ORDER BY moneda_id, cuenta_id) FROM " &
+                                 "(SELECT moneda_id, cuenta_id, SUM(debe - haber) s FROM libro_diario WHERE proceso_id = ?p0 GROUP BY moneda_id, cuenta_id) t", proceso_id))
+    End Function
+
+    ''' <summary>The unit's last movement: state and depot.</summary>
+    Private Shared Function Estado(ps As producto_stk) As String
+        Return CStr(Sesion.Valor("SELECT CONCAT(e.nombre, ' ', m.deposito_id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.producto_stk_id = ?p0 ORDER BY m.fechahora DESC, m.id DESC LIMIT 1", ps.id))
+    End Function
+
+    Private Shared Function Cuenta(sql As String, ParamArray valores() As Object) As Integer
+        Return CInt(Sesion.Valor("SELECT COUNT(*) FROM " & sql, valores))
+    End Function
+
+    <Fact>
+    Public Sub FacturaVendeLaUnidadCobraYAsientaPorMoneda()
+        Dim usd = dbTABLAS.Listar(Of forma_pago)("nombre = 'TEST DOLARES'").FirstOrDefault
+        If usd Is Nothing Then
+            Dim m As New moneda With {.nombre = "TEST DOLAR", .cotizacion = 1000}
+            m.Insert(Nothing, Nothing)
+            usd = New forma_pago With {.nombre = "TEST DOLARES", .tipo = "EFECTIVO", .moneda_id = m.id, .cuenta_id = 1}
+            usd.Insert(Nothing, Nothing)
+        End If
+        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(1210)
+        Dim suc As New cliente_sucursal With {.punto = "NORTE"}
+        cli.lst_Cliente_sucursal.Add(suc)
+        Dim cls = Venta(cli, 210, Linea(ps))
+        cls.Factura.lst_Pago.Add(New pago With {.forma_pago_id = usd.id, .importe = 1})
+        Guardar(cls)
+        Dim f = cls.Factura
+        Assert.Equal(1, Cuenta("factura_linea WHERE factura_id = ?p0", f.id))
+        Assert.True(CBool(Sesion.Valor("SELECT vendido FROM producto_stk WHERE id = ?p0", ps.id)))
+        Assert.Equal("VENTA 1", Estado(ps))
+        Assert.Equal(2, Cuenta("pago WHERE factura_id = ?p0 AND proceso_id = ?p1", f.id, f.proceso_id))
+        Assert.Equal("1=210.00,5=-173.55,6=-36.45,U1=1.00,U5=-0.83,U6=-0.17", Saldos(f.proceso_id))
+        Assert.Equal(cli.id, CInt(Sesion.Valor("SELECT cliente_id FROM cliente_sucursal WHERE id = ?p0", suc.id)))
+        Assert.Equal(CStr(suc.id), f.getAdicional("cliente_sucursal_id"))
+    End Sub
+
+    <Fact>
+    Public Sub NotaDeCreditoDevuelveLaUnidadYRevierteEnLoteOPorLinea()
+        ' The batch path; then the per-line one, which a unit not marked sold but out of stock forces.
+        For Each porLinea In {False, True}
+            Dim ps = Datos.NuevoProductoStk(1210)
+            Dim fv = Venta(Datos.NuevoCliente(), 1210, Linea(ps))
+            Guardar(fv)
+            If porLinea Then Sesion.Valor("UPDATE producto_stk SET vendido = 0 WHERE id = ?p0", ps.id)
+            Dim n = NotaDeCredito(fv.Factura.id, 2).Factura
+            Assert.Equal(-1210D, CDec(Sesion.Valor("SELECT SUM(precio * cantidad) FROM factura_linea WHERE factura_id = ?p0", n.id)))
+            Assert.Equal(1, Cuenta("cred_deb c JOIN factura_linea l ON l.id = c.cred_deb_linea_id WHERE l.factura_id = ?p0 AND c.factura_linea_id = ?p1", n.id, fv.Factura.lst_FacturaLinea(0).id))
+            Assert.Equal("NC-INGRESO 2", Estado(ps))
+            Assert.False(CBool(Sesion.Valor("SELECT vendido FROM producto_stk WHERE id = ?p0", ps.id)))
+            Assert.Equal(-1210D, CDec(Sesion.Valor("SELECT SUM(importe) FROM pago WHERE factura_id = ?p0", n.id)))
+            Assert.Equal("1=-1210.00,5=1000.00,6=210.00", Saldos(n.proceso_id))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EntregaPosteriorReservaYLaNotaDeCreditoLaAnula()
+        Dim ps = Datos.NuevoProductoStk(500)
+        Dim fv = Venta(Datos.NuevoCliente(), 500, Linea(ps))
+        Guardar(fv, True)
+        Dim oe = dbTABLAS.Listar(Of orden_entrega)("nro_factura = ?p0 AND entidad_id = ?p1", fv.Factura.nro_factura, fv.Factura.entidad_id).Single
+        Dim oel = oe.lstOrdenEntregaLinea.Single
+        Assert.Equal({2, fv.Factura.lst_FacturaLinea(0).id}, {oel.deposito_id, oel.factura_linea_id})
+        Assert.Equal("RESERVADO 2", Estado(ps))
+        NotaDeCredito(fv.Factura.id, 1)
+        oe.Llenar(oe.id)
+        Assert.True(oe.cerrada AndAlso oe.vEstaAnulada)
+    End Sub
+
+    <Fact>
+    Public Sub PrefacturaReservaLaUnidadYAlRegrabarLoguea()
+        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(300)
+        Dim cls = Venta(cli, 300, Linea(ps))
+        cls.Prefactura = Prefactura(cli)
+        For Each obs In {"A", "B"}
+            cls.Prefactura.observaciones = obs
+            cls.IniciarTrn()
+            cls.PersistirPrefactura(False)
+            cls.gettrn.Commit()
+        Next
+        Dim id = cls.Prefactura.id
+        Assert.Equal({1, 1}, {Cuenta("prefactura_linea WHERE prefactura_id = ?p0", id), Cuenta("prefactura_pago WHERE prefactura_id = ?p0", id)})
+        Assert.Equal("PREFACTURA EGRESO 1,PREFACTURA INGRESO 2", CStr(Sesion.Valor("SELECT GROUP_CONCAT(e.nombre, ' ', m.deposito_id ORDER BY m.id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.prefactura_id = ?p0", id)))
+        Assert.Equal("PREFACTURA INGRESO 2", Estado(ps))
+        Assert.Contains("Observaciones: A->B", CStr(Sesion.Valor("SELECT log FROM log WHERE accion = 'MODIFICACION PREVENTA' AND adicionales = CONCAT('id=', ?p0)", id)))
+    End Sub
+
+    <Fact>
+    Public Sub PrefacturaConTareaSeFacturaYLaCierra()
+        If Cuenta("comunicacion_estado WHERE nombre = 'INICIADA'") = 0 Then
+            Call (New comunicacion_estado With {.nombre = "INICIADA"}).Insert(Nothing, Nothing)
+            ClsEnumerados.Instancia.lst_ComunicacionEstado = Nothing
+        End If
+        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(300)
+        Dim pre = Venta(cli, 300, Linea(ps))
+        pre.Prefactura = Prefactura(cli)
+        pre.IniciarTrn()
+        pre.PersistirPrefactura(False)
+        pre.crearComunicionPreFactura()
+        pre.gettrn.Commit()
+        Dim tarea = dbTABLAS.Listar(Of tarea)("comunicacion_linea_id = ?p0", pre.Prefactura.comunicacion_linea_id).Single
+        Assert.Equal(cli.id, tarea.entidad_id)
+
+        Dim p As New prefactura
+        p.FillByprefactura(pre.Prefactura.id, Nothing)
+        Dim cls = Venta(cli, 0)
+        cls.Prefactura = p
+        cls.CargarPrefacturaEnFactura()
+        cls.Factura.Prefactura = p
+        Assert.Equal({ps.id, 300D}, {cls.Factura.lst_FacturaLinea.Single.producto_stk_id, cls.Factura.lst_Pago.Single.importe})
+        Guardar(cls)
+        p.Llenar(p.id)
+        Assert.True(p.baja AndAlso p.factura_id = cls.Factura.id)
+        Assert.Equal(1, Cuenta("movimiento WHERE factura_id = ?p0 AND producto_stk_id = ?p1 AND deposito_id = 2", cls.Factura.id, ps.id))
+        tarea.Llenar(tarea.id)
+        Assert.Equal("FINALIZADA", tarea.estado)
+    End Sub
+
+    <Fact>
+    Public Sub OrdenDeReparacionSeFacturaEnCuentaCorriente()
+        Dim cli = Datos.NuevoCliente()
+        Dim com As New comunicacion With {.entidad_id = cli.id}
+        com.Insert(Nothing, Nothing)
+        Dim cl As New comunicacion_linea With {.comunicacion_id = com.id}
+        cl.Insert(Nothing, Nothing)
+        Dim rec As New recibo
+        rec.Insert(Nothing, Nothing)
+        Call (New pago With {.recibo_id = rec.id, .forma_pago_id = 1, .importe = 800}).Insert(Nothing, Nothing)
+        Dim ord As New orden With {.nro_orden = "R-1", .entidad_id = cli.id, .recibo_id = rec.id}
+        ord.Insert(Nothing, Nothing)
+        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "PANTALLA", .precio = 800}).Insert(Nothing, Nothing)
+        Dim cls = Venta(cli, 0)
+        cls.Orden = ord
+        cls.CargarFactura(True)
+        Guardar(cls)
+        ord.Llenar(ord.id)
+        Assert.True(ord.facturada)
+        Assert.Equal(ord.id, CInt(Sesion.Valor("SELECT orden_id FROM factura_linea WHERE factura_id = ?p0 AND precio = 800", cls.Factura.id)))
+        Assert.Equal("2=800.00,5=-800.00", Saldos(cls.Factura.proceso_id))
+    End Sub
+
+    <Fact>
+    Public Sub SoloPagosCambiaLosPagosReasientaYDetectaElCupon()
+        Dim fv = Venta(Datos.NuevoCliente(), 1210, Linea(Datos.NuevoProductoStk(1210)))
+        Guardar(fv)
+        Dim f As New factura
+        f.FillByfactura(fv.Factura.id, Nothing)
+        Dim cls As New ClsFacturaVta With {.Factura = f}
+        Dim cupon = Environment.TickCount And &HFFFFFF
+        Dim tarjeta As New pago With {.forma_pago_id = 3, .importe = 1210}
+        With tarjeta.PagoTarjeta
+            .tarjeta_cobro_id = 1 : .cupon = cupon : .Lote_ = New lote With {.nro_lote = 7}
+        End With
+        f.lst_Pago.Clear()
+        f.lst_Pago.Add(tarjeta)
+        cls.IniciarTrn()
+        cls.PersistirLotesTarjetas()
+        cls.PersistirFacturaSoloPagos()
+        cls.gettrn.Commit()
+        Assert.Equal(CStr(tarjeta.id), CStr(Sesion.Valor("SELECT GROUP_CONCAT(id) FROM pago WHERE factura_id = ?p0", f.id)))
+        Assert.Equal("3=1210.00,5=-1000.00,6=-210.00", Saldos(f.proceso_id))
+        Assert.Equal(tarjeta.id, cls.CuponRepetido(tarjeta.PagoTarjeta.lote_id, cupon).id)
+        Assert.Equal(0, cls.CuponRepetido(tarjeta.PagoTarjeta.lote_id, cupon + 1).id)
+    End Sub
+
+    <Fact>
+    Public Sub SinStockOSinDepositoDeReservasNadaQuedaGrabado()
+        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(100)
+        Dim tarde = Venta(cli, 100, Linea(ps))
+        Guardar(Venta(Datos.NuevoCliente(), 100, Linea(ps)))
+        Assert.Contains("No se encuentra stock", Assert.Throws(Of Exception)(Sub() Guardar(tarde)).Message)
+        tarde.gettrn.Rollback()
+
+        ps = Datos.NuevoProductoStk(100)
+        Dim mensajes As New List(Of String)
+        For Each entrega In {False, True}
+            Dim cls = Venta(cli, 100, Linea(ps))
+            cls.Prefactura = Prefactura(cli)
+            cls.IniciarTrn()
+            Sesion.Valor("UPDATE parametro SET valor = '0' WHERE nombre = 'DEPOSITO RESERVADOS' AND sucursal_id = 1")
+            mensajes.Add(Assert.Throws(Of Exception)(Sub() If entrega Then cls.PersistirFacturaVenta(True) Else cls.PersistirPrefactura(False)).Message)
+            cls.gettrn.Rollback()
+        Next
+        Assert.StartsWith("No está configurado el parámetro 'DEPOSITO RESERVADOS'", mensajes(0))
+        Assert.StartsWith("No es correcto el parámetro DEPOSITO RESERVADOS", mensajes(1))
+        Assert.Equal("2", parametro.GetValor("DEPOSITO RESERVADOS", "0", "", 1))
+        Assert.Equal({0, 0, 1}, {Cuenta("factura WHERE entidad_id = ?p0", cli.id), Cuenta("prefactura WHERE entidad_id = ?p0", cli.id), Cuenta("movimiento WHERE producto_stk_id = ?p0", ps.id)})
+    End Sub
+
+    <Fact>
+    Public Sub NumeroRepetidoSeRenumeraYLaTareaLoNombra()
+        Dim cli = Datos.NuevoCliente()
+        Dim primera = Venta(cli, 100, Linea(Datos.NuevoProductoStk(100)))
+        Dim segunda = Venta(cli, 100, Linea(Datos.NuevoProductoStk(100)))
+        Guardar(primera)
+        Guardar(segunda)
+        Dim nro = CStr(Sesion.Valor("SELECT nro_factura FROM factura WHERE id = ?p0", segunda.Factura.id))
+        Assert.NotEqual(primera.Factura.nro_factura, nro)
+        Assert.Equal(segunda.Factura.nro_factura, nro)
+        segunda.IniciarTrn()
+        segunda.crearTareaFactura()
+        segunda.gettrn.Commit()
+        Assert.Contains(nro, CStr(Sesion.Valor("SELECT descripcion FROM tarea WHERE entidad_id = ?p0", cli.id)))
+    End Sub
+
+    <Fact>
+    Public Sub PagosRehechosYMensajesDeStock()
+        Dim ps = Datos.NuevoProductoStk(1000)
+        Dim cls = Venta(Datos.NuevoCliente(), 600, Linea(ps))
+        Dim cc As New pago With {.forma_pago_id = 2, .importe = 400}
+        cc.PagoCtaCte.interes = 10
+        cls.Factura.lst_Pago.Add(cc)
+        cls.ActualizarPagos()
+        Assert.Same(cc, cls.Factura.lst_Pago(0))
+        With cls.Factura.lst_Pago(1)
+            Assert.Equal({1D, 600D, 1D}, {.forma_pago_id, .importe, .PagoCtaCte.cuotas})
+        End With
+
+        Dim ps2 As New producto_stk With {.producto_id = ps.producto_id}
+        ps2.Insert(Nothing, Nothing)
+        cls.lst_ProductosQueNoSeCargaron.AddRange({ps.Producto, ps.Producto})
+        Assert.Contains("(2) " & ps.vCodDesc & vbNewLine, cls.MensajeStockDeposito)
+        cls.lst_ProductosStkQueNoSeCargaron.AddRange({ps, ps2})
+        Assert.Contains("(2) " & ps.vCodDesc & " IDs: " & ps.id & ", " & ps2.id, cls.MensajeProductosNoEnStock)
+    End Sub
+
+End Class

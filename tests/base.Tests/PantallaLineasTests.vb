@@ -1,0 +1,259 @@
+Imports System.Reflection
+Imports modEntities
+Imports Xunit
+
+''' <summary>The invoice screen: its ways of opening and the jobs on its lines, as a user drives them.</summary>
+Public Class PantallaLineasTests
+    Implements IDisposable
+
+    Private frm As FrmFacturaCliente
+
+    Public Sub New()
+        Sesion.Abrir()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dialogos.Terminar()
+        For Each f In Application.OpenForms.Cast(Of Form).ToList
+            f.Close() : f.Dispose()
+        Next
+    End Sub
+
+    Private Function Fac() As factura
+        Return CType(GetType(FrmFacturaCliente).GetField("Cls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm), ClsFacturaVta).Factura
+    End Function
+
+    Private Sub Abrir(Optional f As FrmFacturaCliente = Nothing, Optional conciliado As Boolean = False)
+        If frm IsNot Nothing Then frm.Close()
+        Dim cli As New cliente
+        cli.Llenar(2)
+        frm = Pantalla.Abrir(If(f, New FrmFacturaCliente(cli, conciliado)))
+    End Sub
+
+    Private Sub Codigo(id As Integer)
+        frm.txtCodigoProducto.Text = CStr(id)
+        Pantalla.Enter(frm, frm.txtCodigoProducto, "txtCodigoProducto_KeyPress")
+    End Sub
+
+    ''' <summary>A product without stock picked in the search dialog, with its quantity.</summary>
+    Private Function SinStock(precio As Decimal, cant As Integer) As producto_stk
+        Dim s = Datos.NuevoProductoStk(precio)
+        s.vendido = True
+        s.Update(Nothing, Nothing)
+        Al(Of modStock.DlgProductoStkDeposito)(New List(Of producto_stk) From {s})
+        Al(Of modFunciones.FrmIngresar)(cant)
+        frm.txtCodigoProducto.Text = "X"
+        Menu("btnBuscarProducto_Click")
+        Return s
+    End Function
+
+    Private Shared Function OtraUnidad(ps As producto_stk) As producto_stk
+        Dim u As New producto_stk With {.producto_id = ps.producto_id, .precio = ps.precio}
+        u.Insert(Nothing, Nothing)
+        Call New movimiento With {.producto_stk_id = u.id, .deposito_id = 1, .usuario_id = 1, .fechahora = Now.AddMinutes(-5),
+                                  .movimiento_estado_id = movimiento_estado.getIdEstado("INGRESO", "INGRESO")}.Insert(Nothing, Nothing)
+        Return u
+    End Function
+
+    Private Shared Function Promo(producto_id As Integer, tipo As String, descuento As Decimal) As promocion_linea
+        Dim p As New promocion With {.nombre = "T", .producto_id = producto_id}
+        p.Insert(Nothing, Nothing)
+        Dim l As New promocion_linea With {.promocion_id = p.id, .tipo = tipo, .descuento = descuento, .descripcion = "PROMO " & p.id}
+        l.Insert(Nothing, Nothing)
+        Return l
+    End Function
+
+    ''' <summary>The next dialog of type T is accepted with this value.</summary>
+    Private Shared Sub Al(Of T As Form)(valor As Object)
+        Dialogos.Al(Of T)(Function(f) True, Sub(f)
+                                                f.Tag = valor
+                                                f.DialogResult = DialogResult.OK
+                                            End Sub)
+    End Sub
+
+    Private Sub Fila(i As Integer)
+        frm.dgvLineas.CurrentCell = frm.dgvLineas.Rows(i).Cells(frm.descripcion.Index)
+        Application.DoEvents()
+    End Sub
+
+    Private Sub Menu(handler As String)
+        Pantalla.Invocar(frm, handler, Nothing, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>Each grid row as "descripcion x cantidad = subtotal".</summary>
+    Private Function Filas() As String()
+        Return frm.dgvLineas.Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{r.Cells(frm.descripcion.Index).Value} x{CDec(r.Cells(frm.colCantidad.Index).Value):0.##} = {CDec(r.Cells(frm.SubTotal.Index).Value):0.##}").ToArray
+    End Function
+
+    Private Sub Total(t As Decimal)
+        Assert.Equal(String.Format("Total: {0:c}", t), frm.lblTotalFactura.Text)
+    End Sub
+
+    <Fact>
+    Public Sub AbreParaClientePrefacturaOrdenNotaYPagos()
+        Abrir()
+        Assert.Equal("Factura", frm.lblTitulo.Text)
+        Assert.Empty(Filas)
+        Assert.Equal(1, frm.dgvPago.Rows.Count)
+
+        Dim ps = Datos.NuevoProductoStk(100D)
+        Dim pre As New prefactura With {.entidad_id = 2, .usuario_id = 1, .sucursal_id = 1, .fecha = Now}
+        pre.Insert(Nothing, Nothing)
+        Call New prefactura_linea With {.prefactura_id = pre.id, .producto_stk_id = ps.id, .producto_id = ps.producto_id, .cantidad = 1, .precio = 100D, .deposito_id = 1, .descripcion = "PRE"}.Insert(Nothing, Nothing)
+        pre.Llenar(pre.id)
+        ps.vendido = True
+        ps.Update(Nothing, Nothing)
+        Dialogos.ResponderMensajes(DialogResult.OK)
+        Abrir(New FrmFacturaCliente(pre, False))
+        Assert.Contains("IDs: " & ps.id, Dialogos.Mensajes.Single)
+        Assert.Equal({"PRE x1 = 100"}, Filas)
+        Total(100D)
+
+        Dim ord As New orden With {.nro_orden = "T1", .entidad_id = 2}
+        ord.Insert(Nothing, Nothing)
+        Call New orden_linea With {.orden_id = ord.id, .descripcion = "RELOJ", .precio = 50D}.Insert(Nothing, Nothing)
+        Abrir(New FrmFacturaCliente(ord, False))
+        Assert.Equal({"COMPOSTURA NRO: T1 PARA RELOJ x1 = 50"}, Filas)
+
+        Dim fac As New factura With {.tipo_factura = "VENTA", .tipo = "C", .entidad_id = 2, .usuario_id = 1, .sucursal_id = 1, .fecha = Now}
+        fac.Insert(Nothing, Nothing)
+        Call New factura_linea With {.factura_id = fac.id, .servicio_id = 1, .cantidad = 2, .precio = 30D, .moneda_id = 1, .descripcion = "SERV"}.Insert(Nothing, Nothing)
+        Dim nc As New factura
+        nc.Llenar(fac.id)
+        Abrir(New FrmFacturaCliente(nc, CType(Nothing, Boolean?)))
+        Assert.Equal("Nota de Credito", frm.lblTitulo.Text)
+        Assert.Equal({"SERV x2 = -60"}, Filas)
+        Assert.False(frm.txtCodigoProducto.CanFocus)
+
+        fac.Llenar(fac.id)
+        Abrir(New FrmFacturaCliente(fac))
+        Assert.Equal({"SERV x2 = 60"}, Filas)
+        Assert.False(frm.txtCodigoProducto.CanFocus Or frm.dgvLineas.CanFocus)
+    End Sub
+
+    <Fact>
+    Public Sub AgregaQuitaYDescribeLineas()
+        Abrir()
+        Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a), b = Datos.NuevoProductoStk(40D)
+        Codigo(a.id) : Codigo(a2.id) : Codigo(a.id)
+        Assert.Equal({a.descripcion & " x2 = 200"}, Filas)
+        ' The search dialog finds the product by its description.
+        Dialogos.Al(Of modStock.DlgProductoStkDeposito)(Function(f) True, Sub(f) Pantalla.Invocar(f, "btnAceptar_Click", Nothing, EventArgs.Empty))
+        frm.txtCodigoProducto.Text = b.descripcion
+        Menu("btnBuscarProducto_Click")
+        Dim s = SinStock(20D, 3)
+        Dim serv As New servicio With {.descripcion = "SERV " & s.id, .importe = 25D}
+        serv.Insert(Nothing, Nothing)
+        Al(Of modVentas.FrmServicios)(serv)
+        Menu("btnBuscarServicio_Click")
+        Assert.Equal({a.descripcion & " x2 = 200", b.descripcion & " x1 = 40", s.descripcion & " x3 = 60", serv.descripcion & " x1 = 25"}, Filas)
+        Total(325D)
+
+        Fila(0) : Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a2}) : Menu("btnEliminarLinea_Click")
+        Fila(2) : Al(Of modFunciones.FrmIngresar)(1) : Menu("btnEliminarLinea_Click")
+        Fila(2) : Al(Of modFunciones.FrmIngresar)("NUEVA") : Menu("btnAgregarDesc_Click")
+        Fila(1) : Menu("EliminarTodaLaLineaToolStripMenuItem_Click")
+        Fila(2) : Menu("EliminarTodaLaLineaToolStripMenuItem_Click")
+        Assert.Equal({a.descripcion & " x1 = 100", "NUEVA x1 = 20"}, Filas)
+        Total(120D)
+    End Sub
+
+    <Fact>
+    Public Sub PromocionesGeneralYPorProducto()
+        Abrir()
+        Dim a = Datos.NuevoProductoStk(200D)
+        Codigo(a.id)
+        Dim s = SinStock(50D, 2)
+        Promo(a.producto_id, "IMPORTE", 15)
+        Promo(s.producto_id, "PORCENTAJE", 10)
+        For i = 0 To 1
+            Fila(i)
+            Dialogos.Al(Of modVentas.DlgPromocion)(Function(f) True, Sub(f) Pantalla.Invocar(f, "Aceptar"))
+            Menu("btnPromoProducto_Click")
+        Next
+        Dim g = Promo(0, "PORCENTAJE", 10)
+        Al(Of modVentas.DlgPromocion)(g)
+        Menu("btnPromociones_Click")
+        Assert.Equal({a.descripcion & " x1 = 185", s.descripcion & " x2 = 90", g.descripcion & " x1 = -27.5"}, Filas)
+        Total(247.5D)
+        Assert.Equal(String.Format("Promoción: {0:c}", 52.5D), frm.lblPromocion.Text)
+
+        Fila(0) : Menu("btnPromoProducto_Click")
+        Fila(2) : Menu("btnEliminarLinea_Click")
+        Assert.Equal({a.descripcion & " x1 = 200", s.descripcion & " x2 = 90"}, Filas)
+    End Sub
+
+    <Fact>
+    Public Sub ModificarPrecioConPermisoYDivision()
+        Abrir()
+        Dim s = SinStock(100D, 3)
+        Fila(0)
+        modPermisos.EstaAutorizadoPara(Nothing, "MODIFICAR_PRECIO_FACTURA", False, "", "")
+        Dim rp As New rol_permiso With {.rol_id = 1, .permiso_id = CInt(Sesion.Valor("SELECT id FROM permiso WHERE nombre = 'MODIFICAR_PRECIO_FACTURA'"))}
+        Dialogos.ResponderMensajes(DialogResult.OK)
+        Menu("btnModificarPrecio_Click")
+        Assert.Contains("No está autorizado", Dialogos.Mensajes.Single)
+
+        rp.Insert(Nothing, Nothing)
+        Try
+            Al(Of modFunciones.FrmIngresar)(80D)
+            Dialogos.Al(Of Form)(Function(f) f.Text.StartsWith("Cantidad"), Sub(f)
+                                                                                 f.Controls.OfType(Of NumericUpDown).Single.Value = 1
+                                                                                 f.DialogResult = DialogResult.OK
+                                                                             End Sub)
+            Menu("btnModificarPrecio_Click")
+        Finally
+            rp.Delete(Nothing, Nothing)
+        End Try
+        Assert.Equal({s.descripcion & " x1 = 80", s.descripcion & " x2 = 200"}, Filas)
+        Total(280D)
+    End Sub
+
+    <Fact>
+    Public Sub RedondeoAgrupacionStockComboYFoto()
+        Abrir()
+        Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a), a3 = OtraUnidad(a)
+        Call New combo With {.producto_id = a.producto_id}.Insert(Nothing, Nothing)
+        Using ms As New IO.MemoryStream
+            Call New Bitmap(4, 4).Save(ms, Imaging.ImageFormat.Png)
+            Call New producto_foto With {.producto_id = a.producto_id, .foto = ms.ToArray}.Insert(Nothing, Nothing)
+        End Using
+        Codigo(a.id) : Codigo(a2.id)
+        Fila(0)
+        Assert.True(frm.foto.Visible AndAlso frm.foto.Image IsNot Nothing)
+
+        Pantalla.Invocar(frm, "btnVerAgrupacion_Click", frm.btnVerAgrupacion, EventArgs.Empty)
+        Assert.Equal(2, frm.DlgVerAgrupacion.Controls.OfType(Of DataGridView).Single.Rows.Count)
+        Pantalla.Invocar(frm, "btnVerAgrupacion_Click", frm.btnVerAgrupacion, EventArgs.Empty)
+        Assert.Null(frm.DlgVerAgrupacion)
+
+        ' Current stock: the user swaps the second unit for a third.
+        Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a, a3})
+        Menu("btnBuscarStockActual_Click")
+        Assert.Equal(a.id & ", " & a3.id, frm.dgvLineas.Rows(0).Cells(frm.colProdStkIds.Index).Value)
+
+        Menu("btnDetalleCombo_Click")
+        Assert.Single(Application.OpenForms.OfType(Of modStock.AboutCombo))
+
+        Al(Of modFunciones.FrmIngresar)(0.5D)
+        Menu("AgregarRedondeoToolStripMenuItem_Click")
+        Total(199.5D)
+        Pantalla.Invocar(frm, "cmsLinea_Opening", Nothing, New ComponentModel.CancelEventArgs)
+        Assert.False(frm.btnAgregarRedondeo.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub DiferenciaYLimiteDeLineasDelPreimpreso()
+        Abrir(conciliado:=True)
+        Dim limite = CInt(parametro.GetValor("Cantidad_Lineas_Preimpreso_Conciliado", "10", ""))
+        For i = 1 To limite + 1
+            Fac.lst_FacturaLinea.Add(New factura_linea With {.Factura = Fac(), .EstadoFila = "N"c, .servicio_id = 1, .descripcion = "L" & i, .cantidad = 1, .precio = 10D})
+            Pantalla.Invocar(frm, "ActualizarLineas", False)
+            Assert.Equal(i <= limite, frm.btnGuardar.Enabled)
+            Assert.Equal(i > limite, frm.lblError.Visible)
+        Next
+        Total(10D * (limite + 1))
+        Assert.Equal("Diferencia: " & (-10D * (limite + 1)).ToString("C2", New Globalization.CultureInfo("es-AR")), frm.lblDiferencia.Text)
+    End Sub
+
+End Class
