@@ -432,7 +432,7 @@ Partial Public Class FrmFacturaCliente
         Me.btnEliminarTodaLinea.Text = "Eliminar toda la línea"
         Me.ToolStripSeparator3.Name = "ToolStripSeparator3"
         Me.btnAgregarDesc.Name = "btnAgregarDesc"
-        Me.btnAgregarDesc.Text = "Agregar descuento"
+        Me.btnAgregarDesc.Text = "Modificar descripción"
         Me.btnModificarPrecio.Name = "btnModificarPrecio"
         Me.btnModificarPrecio.Text = "Modificar precio"
         Me.btnPromoProducto.Name = "btnPromoProducto"
