@@ -49,3 +49,6 @@ INSERT INTO tarjeta_cobro (id, nombre, tarjeta_id) VALUES (1, 'VISA CREDITO', 1)
 INSERT INTO planes_financiacion (empresa_id, cuota, interes) VALUES (1, 1, 0);
 -- The states of a customer communication (a pre-invoice opens one INICIADA; dropping it leaves it FINALIZADA).
 INSERT INTO comunicacion_estado (id, nombre) VALUES (1, 'INICIADA'), (2, 'FINALIZADA');
+-- The services the screen adds by itself: the adjustment for a difference (parametro
+-- SERVICIO_SALDO_VARIABLE_DIFERENCIA, default 1), the rounding (SERVICIO_REDONDEO, default 9) and refinancing.
+INSERT INTO servicio (id, descripcion, tipo) VALUES (1, 'AJUSTE POR DIFERENCIA', ''), (9, 'AJUSTE POR REDONDEO', ''), (10, 'REFINANCIACION', 'REFINANCIACION');

@@ -120,8 +120,6 @@ Public Class PantallaPagosTests
 
     <Fact>
     Public Sub AltaRapidaEnCuotasTeclaTYAnulacionDeCupon()
-        ' The adjustment service that parametro SERVICIO_SALDO_VARIABLE_DIFERENCIA names by default.
-        Sesion.Valor("INSERT IGNORE INTO servicio (id, descripcion) VALUES (1, 'AJUSTE')")
         Responder(DialogResult.OK)
         Dim frm = Abrir(1000)
         frm.btnEliminarPago.PerformClick()
@@ -243,9 +241,6 @@ Public Class PantallaPagosTests
         Call (New factura_linea With {.factura_id = vta.id, .servicio_id = parametro.GetValor("SERVICIO SENA"), .cantidad = 1, .precio = 300}).Insert(Nothing, Nothing)
         Call (New libro_diario With {.proceso_id = vta.proceso_id, .entidad_id = cli.id, .comprobante = "SEÑA " & vta.id, .haber = 300,
                                      .capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO"))}).Insert(Nothing, Nothing)
-        If dbTABLAS.Listar(Of servicio)("tipo = 'REFINANCIACION'").Count = 0 Then
-            Call (New servicio With {.descripcion = "REFINANCIACION", .tipo = "REFINANCIACION"}).Insert(Nothing, Nothing)
-        End If
 
         Dim frm = Abrir(500, cli)
         Al(Of DlgAnticiposCliente)(Sub(f)
