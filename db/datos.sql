@@ -23,8 +23,10 @@ INSERT INTO forma_pago (id, nombre, tipo, aplicable, orden, moneda_id, cuenta_id
   (1, 'EFECTIVO', 'EFECTIVO', 'cliente', 1, 1, 1, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
   (2, 'CTA CTE', 'CTA CTE', 'cliente', 2, 1, 2, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
   (3, 'TARJETA', 'TARJETA', 'cliente', 3, 1, 3, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
-  (4, 'CHEQUE TERCERO', 'CHEQUE TERCERO', 'cliente', 4, 1, 4, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR');
-INSERT INTO forma_pago_sucursal (forma_pago_id, sucursal_id) VALUES (1, 1), (2, 1), (3, 1), (4, 1);
+  (4, 'CHEQUE TERCERO', 'CHEQUE TERCERO', 'cliente', 4, 1, 4, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
+  (5, 'MERCADOPAGO QR', 'MERCADOPAGO QR', 'cliente', 5, 1, 1, 'COMPROBANTE=FACTURA;PERMISOS=VENDEDOR'),
+  (6, 'PAGOTIC', 'PAGOTIC', 'cliente', 6, 1, 1, 'COMPROBANTE=FACTURA;PERMISOS=VENDEDOR');
+INSERT INTO forma_pago_sucursal (forma_pago_id, sucursal_id) VALUES (1, 1), (2, 1), (3, 1), (4, 1), (5, 1), (6, 1);
 
 INSERT INTO pto_vta (id, nro, nombre, sucursal_id, conciliado, tipos_fact_comprobantes) VALUES (1, 1, 'PUNTO DE VENTA 1', 1, 1, 'TIPO_FACTURA=FC');
 

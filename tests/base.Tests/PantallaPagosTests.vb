@@ -182,6 +182,22 @@ Public Class PantallaPagosTests
     End Sub
 
     <Fact>
+    Public Sub VentaConQRNoSeGuardaMientrasNoSePague()
+        Dim cli = Datos.NuevoCliente()
+        Dim frm = Abrir(1000, cli)
+        frm.btnEliminarPago.PerformClick()
+        frm.cbxFormaPago.SelectedValue = 5
+        Pagar(Nothing)
+        Menu(frm)
+        frm.btnAgregarPago.PerformClick()
+        Assert.Equal("MERCADOPAGO QR", Pagos(frm).Single.Forma_pago.tipo)
+        frm.btnGuardar.PerformClick()
+        ' The payment service answers not approved: the sale ends without being written.
+        Assert.False(frm.IsDisposed)
+        Assert.Equal(0L, CLng(Sesion.Valor("SELECT COUNT(*) FROM factura WHERE entidad_id = ?p0", cli.id)))
+    End Sub
+
+    <Fact>
     Public Sub GuardarSoloLosPagosSinDiferencia()
         Dim vta = Guardada(Datos.NuevoCliente())
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(vta))
