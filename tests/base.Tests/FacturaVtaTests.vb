@@ -293,4 +293,24 @@ Public Class FacturaVtaTests
         Assert.Contains("(2) " & ps.vCodDesc & " IDs: " & ps.id & ", " & ps2.id, cls.MensajeProductosNoEnStock)
     End Sub
 
+    <Fact>
+    Public Sub InteresesDeCuotasYRecargoDeTarjetaEnLasLineas()
+        Dim cls = Venta(Datos.NuevoCliente(), 0, Linea(Datos.NuevoProductoStk(600)), Linea(Datos.NuevoProductoStk(400)))
+        If Not ClsEnumerados.Instancia.lst_PlanesFinanciacion.Exists(Function(p) p.empresa_id = 1 AndAlso p.cuota = 5) Then
+            Call New planes_financiacion With {.empresa_id = 1, .cuota = 5, .interes = 10}.Insert(Nothing, Nothing)
+            ClsEnumerados.Instancia.lst_PlanesFinanciacion = Nothing
+        End If
+        Dim cc As New pago With {.forma_pago_id = 2, .importe = 1000}
+        cc.PagoCtaCte.cuotas = 5
+        cls.Factura.lst_Pago.Add(cc)
+        cls.AplicarInteresesCtaCte()
+        ' The plan's 10% on 1000 is spread over the lines by their subtotals.
+        Assert.Equal({60D, 40D}, cls.Factura.lst_FacturaLinea.Select(Function(l) l.interes))
+        Dim tj As New pago With {.forma_pago_id = 3, .importe = 500}
+        tj.PagoTarjeta.porcentaje_tarjeta = 4
+        cls.Factura.lst_Pago.Add(tj)
+        cls.AplicarInteresesTarjeta()
+        Assert.Equal({72D, 48D}, cls.Factura.lst_FacturaLinea.Select(Function(l) l.interes))
+    End Sub
+
 End Class
