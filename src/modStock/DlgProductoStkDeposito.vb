@@ -1,4 +1,5 @@
 Imports modEntities
+Imports modFunciones
 ''' <summary>
 ''' Searches the stock units in stock in a depot by id, code or description, leaving out the units that are
 ''' already on the invoice, and lets the user pick several. OK → Tag = List(Of producto_stk).
@@ -61,22 +62,14 @@ Public Class DlgProductoStkDeposito
         lblDeposito.Text = If(nombreDeposito = "", "Todos los depósitos", "Depósito: " & nombreDeposito)
         With dgvProductos
             .SetBounds(10, 40, 680, 332)
-            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-            .AllowUserToAddRows = False
-            .AllowUserToDeleteRows = False
-            .RowHeadersVisible = False
-            .SelectionMode = DataGridViewSelectionMode.FullRowSelect
-            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             .Columns.Add(colSel)
             .Columns.Add("id", "ID")
             .Columns.Add("codigo", "Código")
             .Columns.Add("descripcion", "Descripción")
             .Columns.Add("precio", "Precio")
             .Columns("descripcion").FillWeight = 250
-            For Each c As DataGridViewColumn In .Columns
-                c.ReadOnly = c IsNot colSel
-            Next
         End With
+        ArmarGrillaSeleccion(dgvProductos, colSel)
         btnAceptar.SetBounds(534, 384, 75, 26)
         btnAceptar.Text = "Aceptar"
         btnCancelar.SetBounds(615, 384, 75, 26)
@@ -139,13 +132,6 @@ Public Class DlgProductoStkDeposito
         Next
     End Sub
 
-    Private Function Seleccionados() As List(Of producto_stk)
-        dgvProductos.EndEdit()
-        Return (From fila As DataGridViewRow In dgvProductos.Rows
-                Where CBool(If(fila.Cells(colSel.Index).Value, False))
-                Select DirectCast(fila.Tag, producto_stk)).ToList
-    End Function
-
     Private Sub btnBuscar_Click(sender As Object, e As EventArgs) Handles btnBuscar.Click
         Buscar(True)
     End Sub
@@ -157,10 +143,6 @@ Public Class DlgProductoStkDeposito
         End If
     End Sub
 
-    Private Sub dgvProductos_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles dgvProductos.CurrentCellDirtyStateChanged
-        If dgvProductos.IsCurrentCellDirty Then dgvProductos.CommitEdit(DataGridViewDataErrorContexts.Commit)
-    End Sub
-
     ''' <summary>A double click on a row takes just that unit.</summary>
     Private Sub dgvProductos_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvProductos.CellDoubleClick
         If e.RowIndex < 0 OrElse e.ColumnIndex = colSel.Index Then Return
@@ -169,7 +151,8 @@ Public Class DlgProductoStkDeposito
     End Sub
 
     Private Sub btnAceptar_Click(sender As Object, e As EventArgs) Handles btnAceptar.Click
-        Dim sel = Seleccionados()
+        dgvProductos.EndEdit()
+        Dim sel = FilasMarcadas(Of producto_stk)(dgvProductos, colSel)
         If sel.Count = 0 Then
             MessageBox.Show("Seleccione al menos un producto.", "Atención", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return

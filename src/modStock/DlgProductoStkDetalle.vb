@@ -1,4 +1,5 @@
 Imports modEntities
+Imports modFunciones
 ''' <summary>
 ''' A list of stock units. Three uses:
 ''' - New(True, 0, False): a non-modal viewer, filled with CargarListaProductoStk.
@@ -52,12 +53,6 @@ Public Class DlgProductoStkDetalle
         lblTitulo.Text = titulo
         With dgvProductos
             .SetBounds(10, 32, 620, 280)
-            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-            .AllowUserToAddRows = False
-            .AllowUserToDeleteRows = False
-            .RowHeadersVisible = False
-            .SelectionMode = DataGridViewSelectionMode.FullRowSelect
-            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             If _seleccionar Then .Columns.Add(colSel)
             .Columns.Add("id", "ID")
             .Columns.Add("codigo", "Código")
@@ -65,10 +60,8 @@ Public Class DlgProductoStkDetalle
             .Columns.Add("deposito", "Depósito")
             .Columns.Add("disponible", "Disponible")
             .Columns("descripcion").FillWeight = 250
-            For Each c As DataGridViewColumn In .Columns
-                c.ReadOnly = c IsNot colSel
-            Next
         End With
+        ArmarGrillaSeleccion(dgvProductos, colSel)
         btnAceptar.SetBounds(474, 324, 75, 26)
         btnAceptar.Text = If(_seleccionar, "Aceptar", "Cerrar")
         btnCancelar.SetBounds(555, 324, 75, 26)
@@ -107,23 +100,13 @@ Public Class DlgProductoStkDetalle
         Next
     End Sub
 
-    Private Function Seleccionados() As List(Of producto_stk)
-        dgvProductos.EndEdit()
-        Return (From fila As DataGridViewRow In dgvProductos.Rows
-                Where CBool(If(fila.Cells(colSel.Index).Value, False))
-                Select DirectCast(fila.Tag, producto_stk)).ToList
-    End Function
-
-    Private Sub dgvProductos_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles dgvProductos.CurrentCellDirtyStateChanged
-        If dgvProductos.IsCurrentCellDirty Then dgvProductos.CommitEdit(DataGridViewDataErrorContexts.Commit)
-    End Sub
-
     Private Sub btnAceptar_Click(sender As Object, e As EventArgs) Handles btnAceptar.Click
         If Not _seleccionar Then
             Close()
             Return
         End If
-        Dim sel = Seleccionados()
+        dgvProductos.EndEdit()
+        Dim sel = FilasMarcadas(Of producto_stk)(dgvProductos, colSel)
         If sel.Count = 0 Then
             MessageBox.Show("Seleccione al menos una unidad.", "Atención", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return

@@ -1,4 +1,5 @@
 Imports modEntities
+Imports modFunciones
 ''' <summary>
 ''' The customer's advances ("seña"): the lines of the customer's sales with the service of the "SERVICIO SENA"
 ''' parameter whose ledger entry (in the invoice's process, on an "APORTE MERCANTIL POR CUENTA DE TERCERO"
@@ -96,12 +97,6 @@ Public Class DlgAnticiposCliente
         lblCliente.SetBounds(10, 8, 620, 20)
         With dgvAnticipos
             .SetBounds(10, 32, 620, 280)
-            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-            .AllowUserToAddRows = False
-            .AllowUserToDeleteRows = False
-            .RowHeadersVisible = False
-            .SelectionMode = DataGridViewSelectionMode.FullRowSelect
-            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             .Columns.Add(colSel)
             .Columns.Add("factura", "Factura")
             .Columns.Add("fecha", "Fecha")
@@ -109,10 +104,8 @@ Public Class DlgAnticiposCliente
             .Columns.Add("iva", "IVA %")
             .Columns.Add("disponible", "Disponible")
             .Columns("descripcion").FillWeight = 200
-            For Each c As DataGridViewColumn In .Columns
-                c.ReadOnly = c IsNot colSel
-            Next
         End With
+        ArmarGrillaSeleccion(dgvAnticipos, colSel)
         btnAceptar.SetBounds(474, 324, 75, 26)
         btnAceptar.Text = "Aceptar"
         btnCancelar.SetBounds(555, 324, 75, 26)
@@ -123,15 +116,9 @@ Public Class DlgAnticiposCliente
         CancelButton = btnCancelar
     End Sub
 
-    Private Sub dgvAnticipos_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles dgvAnticipos.CurrentCellDirtyStateChanged
-        If dgvAnticipos.IsCurrentCellDirty Then dgvAnticipos.CommitEdit(DataGridViewDataErrorContexts.Commit)
-    End Sub
-
     Private Sub btnAceptar_Click(sender As Object, e As EventArgs) Handles btnAceptar.Click
         dgvAnticipos.EndEdit()
-        Dim sel = (From fila As DataGridViewRow In dgvAnticipos.Rows
-                   Where CBool(If(fila.Cells(colSel.Index).Value, False))
-                   Select DirectCast(fila.Tag, factura_linea)).ToList
+        Dim sel = FilasMarcadas(Of factura_linea)(dgvAnticipos, colSel)
         If sel.Count = 0 Then
             MessageBox.Show("Seleccione al menos un anticipo.", "Atención", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return

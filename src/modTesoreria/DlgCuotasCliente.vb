@@ -1,4 +1,5 @@
 Imports modEntities
+Imports modFunciones
 ''' <summary>
 ''' The customer's open current-account instalments (libro_diario.FillListDeudas), less those already on the
 ''' invoice (the blacklist); the user picks several. OK → Tag = List(Of libro_diario).
@@ -43,21 +44,13 @@ Public Class DlgCuotasCliente
         lblCliente.SetBounds(10, 8, 540, 20)
         With dgvCuotas
             .SetBounds(10, 32, 540, 280)
-            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-            .AllowUserToAddRows = False
-            .AllowUserToDeleteRows = False
-            .RowHeadersVisible = False
-            .SelectionMode = DataGridViewSelectionMode.FullRowSelect
-            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             .Columns.Add(colSel)
             .Columns.Add("comprobante", "Comprobante")
             .Columns.Add("cuota", "Cuota")
             .Columns.Add("vencimiento", "Vencimiento")
             .Columns.Add("saldo", "Saldo")
-            For Each c As DataGridViewColumn In .Columns
-                c.ReadOnly = c IsNot colSel
-            Next
         End With
+        ArmarGrillaSeleccion(dgvCuotas, colSel)
         lblTotal.SetBounds(10, 328, 300, 20)
         lblTotal.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         btnAceptar.SetBounds(394, 324, 75, 26)
@@ -70,25 +63,15 @@ Public Class DlgCuotasCliente
         CancelButton = btnCancelar
     End Sub
 
-    Private Function Seleccionadas() As List(Of libro_diario)
-        Return (From fila As DataGridViewRow In dgvCuotas.Rows
-                Where CBool(If(fila.Cells(colSel.Index).Value, False))
-                Select DirectCast(fila.Tag, libro_diario)).ToList
-    End Function
-
-    Private Sub dgvCuotas_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles dgvCuotas.CurrentCellDirtyStateChanged
-        If dgvCuotas.IsCurrentCellDirty Then dgvCuotas.CommitEdit(DataGridViewDataErrorContexts.Commit)
-    End Sub
-
     Private Sub dgvCuotas_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dgvCuotas.CellValueChanged
         If e.RowIndex < 0 OrElse e.ColumnIndex <> colSel.Index Then Return
-        Dim sel = Seleccionadas()
+        Dim sel = FilasMarcadas(Of libro_diario)(dgvCuotas, colSel)
         lblTotal.Text = If(sel.Count = 0, "", sel.Count & " cuota(s): " & sel.Sum(Function(x) x.v_Importe).ToString("N2"))
     End Sub
 
     Private Sub btnAceptar_Click(sender As Object, e As EventArgs) Handles btnAceptar.Click
         dgvCuotas.EndEdit()
-        Dim sel = Seleccionadas()
+        Dim sel = FilasMarcadas(Of libro_diario)(dgvCuotas, colSel)
         If sel.Count = 0 Then
             MessageBox.Show("Seleccione al menos una cuota.", "Atención", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
