@@ -35,9 +35,9 @@ Public Class cred_deb
     ''' <summary>The links of these original invoice lines whose note is of the given kind.</summary>
     Public Shared Function GetCredebsByFacturaLineaIds(ids As List(Of Integer), tipo As TipoCuentaCred_Deb, cn As MySqlConnection) As List(Of cred_deb)
         If ids Is Nothing OrElse ids.Count = 0 Then Return New List(Of cred_deb)
-        Dim tipoFactura = "NOTA DE CREDITO"   ' TipoCuentaCred_Deb.NotasCreditoDeVenta
-        Return Listar(Of cred_deb)("factura_linea_id IN (" & String.Join(",", ids.Distinct) & ")" &
-                                   " AND cred_deb_linea_id IN (SELECT fl.id FROM factura_linea fl JOIN factura f ON f.id = fl.factura_id WHERE f.tipo_factura = ?p0)", tipoFactura)
+        Dim valores As New List(Of Object) From {"NOTA DE CREDITO"}   ' TipoCuentaCred_Deb.NotasCreditoDeVenta
+        Return Listar(Of cred_deb)("factura_linea_id IN (" & Marcadores(ids.Distinct, valores) & ")" &
+                                   " AND cred_deb_linea_id IN (SELECT fl.id FROM factura_linea fl JOIN factura f ON f.id = fl.factura_id WHERE f.tipo_factura = ?p0)", valores.ToArray)
     End Function
 
 End Class

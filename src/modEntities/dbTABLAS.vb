@@ -155,10 +155,18 @@ Public Class dbTABLAS
         Return lista
     End Function
 
+    ''' <summary>"?pN,?pN+1,..." for the list's items, which it adds to valores (N = their count before).</summary>
+    Public Shared Function Marcadores(lista As IEnumerable(Of Integer), valores As List(Of Object)) As String
+        Dim n = valores.Count
+        valores.AddRange(lista.Cast(Of Object))
+        Return String.Join(",", lista.Select(Function(x, i) "?p" & (n + i)))
+    End Function
+
     ''' <summary>Rows of T's table whose column (id by default) is in the list.</summary>
     Public Shared Function ListarPorIds(Of T As {dbTABLAS, New})(ids As IEnumerable(Of Integer), Optional columna As String = "id") As List(Of T)
         If ids Is Nothing OrElse Not ids.Any Then Return New List(Of T)
-        Return Listar(Of T)(columna & " IN (" & String.Join(",", ids.Distinct) & ")")
+        Dim valores As New List(Of Object)
+        Return Listar(Of T)(columna & " IN (" & Marcadores(ids.Distinct, valores) & ")", valores.ToArray)
     End Function
 
     ''' <summary>Loads the row with this id into the object (FillBy&lt;tabla&gt;).</summary>
@@ -250,7 +258,7 @@ Public Class dbTABLAS
                 cmd.ExecuteNonQuery()
                 Dim primero = cmd.LastInsertedId
                 If filtroIds <> "" Then
-                    Using c2 = Comando("SELECT id FROM " & tabla & " WHERE " & filtroIds & " AND id >= ?p0 ORDER BY id LIMIT " & lote.Count, cn, tr, primero)
+                    Using c2 = Comando("SELECT id FROM " & tabla & " WHERE " & filtroIds & " AND id >= ?p0 ORDER BY id LIMIT ?p1", cn, tr, primero, lote.Count)
                         Using dr = c2.ExecuteReader
                             While dr.Read
                                 ids.Add(Convert.ToInt64(dr(0)))

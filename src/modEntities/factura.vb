@@ -287,10 +287,11 @@ Public Class factura
     ''' tipoFactura ("" any), with this conciliado, of this entity (0 any).</summary>
     Public Shared Function FillListByPtoVenta(ptoVtaIds As List(Of Integer), desde As Date, hasta As Date, conciliado As Boolean, tipoFactura As String, entidad_id As Integer) As List(Of factura)
         If ptoVtaIds Is Nothing OrElse ptoVtaIds.Count = 0 Then Return New List(Of factura)
-        Dim cond = "pto_vta_id IN (" & String.Join(",", ptoVtaIds.Distinct) & ") AND fecha >= ?p0 AND fecha < ?p1 AND conciliado = ?p2"
+        Dim valores As New List(Of Object) From {desde.Date, hasta.Date.AddDays(1), conciliado, If(tipoFactura, "").Trim, entidad_id}
+        Dim cond = "pto_vta_id IN (" & Marcadores(ptoVtaIds.Distinct, valores) & ") AND fecha >= ?p0 AND fecha < ?p1 AND conciliado = ?p2"
         If If(tipoFactura, "").Trim <> "" Then cond &= " AND tipo_factura = ?p3"
         If entidad_id > 0 Then cond &= " AND entidad_id = ?p4"
-        Return Listar(Of factura)(cond & " ORDER BY nro_factura", desde.Date, hasta.Date.AddDays(1), conciliado, If(tipoFactura, "").Trim, entidad_id)
+        Return Listar(Of factura)(cond & " ORDER BY nro_factura", valores.ToArray)
     End Function
 
     ''' <summary>Loads the lines (each pointing back to its invoice) and the payments of all the

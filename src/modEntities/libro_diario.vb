@@ -157,8 +157,8 @@ Public Class libro_diario
         If Not String.IsNullOrEmpty(comprobante) Then agregar("comprobante = ?v", comprobante)
         If desde.HasValue Then agregar("fecha >= ?v", desde.Value.Date)
         If hasta.HasValue Then agregar("fecha < ?v", hasta.Value.Date.AddDays(1))
-        If cuenta_ids IsNot Nothing AndAlso cuenta_ids.Count > 0 Then w.Add("cuenta_id IN (" & String.Join(",", cuenta_ids) & ")")
-        If blacklistIds IsNot Nothing AndAlso blacklistIds.Count > 0 Then w.Add("id NOT IN (" & String.Join(",", blacklistIds) & ")")
+        If cuenta_ids IsNot Nothing AndAlso cuenta_ids.Count > 0 Then w.Add("cuenta_id IN (" & Marcadores(cuenta_ids, valores) & ")")
+        If blacklistIds IsNot Nothing AndAlso blacklistIds.Count > 0 Then w.Add("id NOT IN (" & Marcadores(blacklistIds, valores) & ")")
         If cuota > 0 Then agregar("cuota = ?v", cuota)
         If soloDebe Then w.Add("debe <> 0")
         If Not incluirSaldadas Then
@@ -177,7 +177,7 @@ Public Class libro_diario
         valores.AddRange(comprobantes)
         Dim condicion = "entidad_id = ?p0 AND (?p1 = 0 OR cuenta_id = ?p1) AND comprobante IN (" &
                         String.Join(",", comprobantes.Select(Function(c, i) "?p" & (i + 2))) & ")"
-        If excluirIds IsNot Nothing AndAlso excluirIds.Count > 0 Then condicion &= " AND id NOT IN (" & String.Join(",", excluirIds) & ")"
+        If excluirIds IsNot Nothing AndAlso excluirIds.Count > 0 Then condicion &= " AND id NOT IN (" & Marcadores(excluirIds, valores) & ")"
         Return Listar(Of libro_diario)(condicion & " ORDER BY id", valores.ToArray)
     End Function
 #End Region

@@ -60,7 +60,8 @@ Public Class movimiento
     ''' <summary>The movements of these stock units, oldest first.</summary>
     Public Shared Function FillListByProductoStkIds(ids As List(Of Integer), cn As MySqlConnection) As List(Of movimiento)
         If ids Is Nothing OrElse ids.Count = 0 Then Return New List(Of movimiento)
-        Return Listar(Of movimiento)("producto_stk_id IN (" & String.Join(",", ids.Distinct) & ") ORDER BY fechahora, id")
+        Dim valores As New List(Of Object)
+        Return Listar(Of movimiento)("producto_stk_id IN (" & Marcadores(ids.Distinct, valores) & ") ORDER BY fechahora, id", valores.ToArray)
     End Function
 
     Public Function FillDataByArrayproducto_stk(ids As List(Of Integer), cn As MySqlConnection) As List(Of movimiento)

@@ -17,9 +17,10 @@ Public Class producto_calculo
                                                  Optional tr As MySqlTransaction = Nothing, Optional fecha As Date = Nothing,
                                                  Optional x As Object = Nothing) As List(Of producto_calculo)
         If ids Is Nothing OrElse ids.Count = 0 Then Return New List(Of producto_calculo)
-        Return Listar(Of producto_calculo)("producto_id IN (" & String.Join(",", ids.Distinct) & ")" &
+        Dim valores As New List(Of Object) From {empresa_id, fecha}
+        Return Listar(Of producto_calculo)("producto_id IN (" & Marcadores(ids.Distinct, valores) & ")" &
                                           If(empresa_id > 0, " AND empresa_id IN (0, ?p0)", "") &
-                                          If(fecha <> Date.MinValue, " AND fecha <= ?p1", "") & " ORDER BY id", empresa_id, fecha)
+                                          If(fecha <> Date.MinValue, " AND fecha <= ?p1", "") & " ORDER BY id", valores.ToArray)
     End Function
 
     ''' <summary>Every row of these products, oldest first (callers pass True, False; the row in force is

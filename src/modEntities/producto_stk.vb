@@ -155,12 +155,13 @@ Public Class producto_stk
     Public Shared Function IdsEnStock(ids As List(Of Integer), Optional deposito_id As Integer = 0) As IEnumerable(Of Integer)
         Dim res As New List(Of Integer)
         If ids Is Nothing OrElse ids.Count = 0 Then Return res
+        Dim valores As New List(Of Object) From {deposito_id}
         Dim sql = "SELECT ps.id FROM producto_stk ps" &
                   " JOIN movimiento m ON m.id = (SELECT m2.id FROM movimiento m2 WHERE m2.producto_stk_id = ps.id ORDER BY m2.fechahora DESC, m2.id DESC LIMIT 1)" &
                   " JOIN movimiento_estado me ON me.id = m.movimiento_estado_id" &
-                  " WHERE ps.id IN (" & String.Join(",", ids.Distinct) & ") AND NOT ps.vendido AND UPPER(me.tipo) = 'INGRESO'" &
+                  " WHERE ps.id IN (" & Marcadores(ids.Distinct, valores) & ") AND NOT ps.vendido AND UPPER(me.tipo) = 'INGRESO'" &
                   If(deposito_id > 0, " AND m.deposito_id = ?p0", "")
-        Using cmd = Comando(sql, Nothing, Nothing, deposito_id)
+        Using cmd = Comando(sql, Nothing, Nothing, valores.ToArray)
             Using dr = cmd.ExecuteReader
                 While dr.Read
                     res.Add(Convert.ToInt32(dr(0)))

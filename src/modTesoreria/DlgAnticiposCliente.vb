@@ -61,7 +61,8 @@ Public Class DlgAnticiposCliente
             If fac.proceso_id = 0 Then Continue For
 
             ' The advance's ledger entry, as the credit note finds it (ClsFacturaVta.5).
-            Dim asiento = dbTABLAS.Listar(Of libro_diario)("proceso_id = ?p0 AND capital_cix_id IN (" & String.Join(",", cuentas) & ") ORDER BY id", fac.proceso_id).FirstOrDefault
+            Dim valores As New List(Of Object) From {fac.proceso_id}
+            Dim asiento = dbTABLAS.Listar(Of libro_diario)("proceso_id = ?p0 AND capital_cix_id IN (" & dbTABLAS.Marcadores(cuentas, valores) & ") ORDER BY id", valores.ToArray).FirstOrDefault
             If asiento Is Nothing OrElse asientosExcluidos.Contains(asiento.id) OrElse Not usados.Add(asiento.id) Then Continue For
 
             ' What is left of it: every entry of the same customer, account and voucher.

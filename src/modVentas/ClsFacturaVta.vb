@@ -504,11 +504,11 @@ Public Class ClsFacturaVta
         Dim vigentes = Factura.lst_Pago.Where(Function(p) p.id > 0).Select(Function(p) p.id).ToList
         Dim quitados = dbTABLAS.Listar(Of pago)("factura_id = ?p0", Factura.id).Select(Function(p) p.id).Where(Function(id) Not vigentes.Contains(id)).ToList
         If quitados.Count > 0 Then
-            Dim ids = String.Join(",", quitados)
+            Dim valores As New List(Of Object), ids = dbTABLAS.Marcadores(quitados, valores)
             For Each tabla In {"pago_tarjeta", "pago_ctacte", "pago_cuenta", "pago_retencion", "cheque_movimiento", "cheque"}
-                dbTABLAS.Comando("DELETE FROM " & tabla & " WHERE pago_id IN (" & ids & ")", cn, tr).ExecuteNonQuery()
+                dbTABLAS.Comando("DELETE FROM " & tabla & " WHERE pago_id IN (" & ids & ")", cn, tr, valores.ToArray).ExecuteNonQuery()
             Next
-            dbTABLAS.Comando("DELETE FROM pago WHERE id IN (" & ids & ")", cn, tr).ExecuteNonQuery()
+            dbTABLAS.Comando("DELETE FROM pago WHERE id IN (" & ids & ")", cn, tr, valores.ToArray).ExecuteNonQuery()
         End If
 
         For Each p In Factura.lst_Pago
