@@ -13,6 +13,8 @@ Public Class dbTABLAS
     Public Property id As Integer
     Public Property EstadoFila As Char = "N"c
     Public Property adicionales As String = ""
+    ''' <summary>The transaction this program inserted the row in (see Lista).</summary>
+    Private _trnAlta As MySqlTransaction
 
     Protected Overridable ReadOnly Property Tabla As String
         Get
@@ -181,6 +183,7 @@ Public Class dbTABLAS
             Next
             cmd.ExecuteNonQuery()
             id = CInt(cmd.LastInsertedId)
+            _trnAlta = cmd.Transaction
         End Using
         EstadoFila = "U"c
     End Sub
@@ -219,9 +222,10 @@ Public Class dbTABLAS
         Return campo
     End Function
 
-    ''' <summary>The rows of T whose column holds this object's id, loaded on first read.</summary>
+    ''' <summary>The rows of T whose column holds this object's id, loaded on first read. A row inserted
+    ''' in the transaction still open had none: a list read there starts with what the code puts in it.</summary>
     Protected Function Lista(Of T As {dbTABLAS, New})(ByRef campo As List(Of T), columna As String) As List(Of T)
-        If campo Is Nothing Then campo = If(id > 0, Listar(Of T)(columna & " = ?p0", id), New List(Of T))
+        If campo Is Nothing Then campo = If(id = 0 OrElse _trnAlta IsNot Nothing AndAlso _trnAlta Is ClsVariablesSesion.Instancia.getTrn, New List(Of T), Listar(Of T)(columna & " = ?p0", id))
         Return campo
     End Function
 #End Region
