@@ -246,13 +246,14 @@ Public Class factura_linea
     End Property
 
     ''' <summary>The stored line was already returned in full through sale credit notes (read fresh
-    ''' from the database, as a guard while saving a credit note).</summary>
+    ''' from the database, as a guard while saving a credit note); a refinancing line returns nothing.</summary>
     Public ReadOnly Property vFueDevuelta As Boolean
         Get
             If id = 0 Then Return False
             Using cmd = Comando("SELECT fl.cantidad <= IFNULL((SELECT SUM(ABS(nl.cantidad)) FROM cred_deb cd" &
                                 " JOIN factura_linea nl ON nl.id = cd.cred_deb_linea_id JOIN factura nc ON nc.id = nl.factura_id" &
-                                " WHERE cd.factura_linea_id = fl.id AND nc.tipo_factura = 'NOTA DE CREDITO'), 0)" &
+                                " WHERE cd.factura_linea_id = fl.id AND nc.tipo_factura = 'NOTA DE CREDITO'" &
+                                " AND NOT EXISTS (SELECT 1 FROM servicio s WHERE s.id = nl.servicio_id AND s.tipo = 'REFINANCIACION')), 0)" &
                                 " FROM factura_linea fl WHERE fl.id = ?p0", Nothing, Nothing, id)
                 Dim r = cmd.ExecuteScalar
                 Return r IsNot Nothing AndAlso Not IsDBNull(r) AndAlso Convert.ToInt32(r) = 1
