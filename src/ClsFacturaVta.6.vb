@@ -142,6 +142,13 @@ Partial Public Class ClsFacturaVta
         End If
         ' Set after any renumbering, so the stored value matches the number actually inserted.
         fac.setAdicional("nro_factura_remito", fac.nro_factura)
+        ' The communication line (an order's, else a new one) goes in with the invoice; one already
+        ' stored (the pre-invoice's) stays as it is.
+        If fac.Comunicacion_linea.id = 0 Then
+            ClsCom.Comunicacion_linea = fac.Comunicacion_linea
+            ClsCom.PersistirComunicacion(0)
+            fac.comunicacion_linea_id = fac.Comunicacion_linea.id
+        End If
         ' The invoice must be inserted before its lines and movements, which all take fac.id.
         fac.Insert(getConn, gettrn)
 

@@ -42,7 +42,8 @@ Public Class ClsComunicacion
                 .comunicacion_id = comunicacion_id
             Else
                 Dim com = .Comunicacion
-                If com.id = 0 Then com.Insert(getConn, gettrn) Else com.Update(getConn, gettrn)
+                ' A new one stays "N": after a rolled-back save the invoice screen clears its ids.
+                If com.id = 0 Then com.Insert(getConn, gettrn) : com.EstadoFila = "N"c Else com.Update(getConn, gettrn)
                 .comunicacion_id = com.id
             End If
             If .fechahora = Date.MinValue Then .fechahora = sesion.FechaHora
