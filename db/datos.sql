@@ -25,7 +25,9 @@ INSERT INTO forma_pago (id, nombre, tipo, aplicable, orden, moneda_id, cuenta_id
   (3, 'TARJETA', 'TARJETA', 'cliente', 3, 1, 3, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
   (4, 'CHEQUE TERCERO', 'CHEQUE TERCERO', 'cliente', 4, 1, 4, 'COMPROBANTE=FACTURA,NOTA DE CREDITO;PERMISOS=VENDEDOR'),
   (5, 'MERCADOPAGO QR', 'MERCADOPAGO QR', 'cliente', 5, 1, 1, 'COMPROBANTE=FACTURA;PERMISOS=VENDEDOR'),
-  (6, 'PAGOTIC', 'PAGOTIC', 'cliente', 6, 1, 1, 'COMPROBANTE=FACTURA;PERMISOS=VENDEDOR');
+  (6, 'PAGOTIC', 'PAGOTIC', 'cliente', 6, 1, 1, 'COMPROBANTE=FACTURA;PERMISOS=VENDEDOR'),
+  -- Not offered: the payment that applies an advance of the other conciliation (NotaCreditoDeAnticipo).
+  (7, 'ANTICIPO', 'ANTICIPO', '', 7, 1, 8, '');
 INSERT INTO forma_pago_sucursal (forma_pago_id, sucursal_id) VALUES (1, 1), (2, 1), (3, 1), (4, 1), (5, 1), (6, 1);
 
 INSERT INTO pto_vta (id, nro, nombre, sucursal_id, conciliado, tipos_fact_comprobantes) VALUES (1, 1, 'PUNTO DE VENTA 1', 1, 1, 'TIPO_FACTURA=FC');
@@ -37,8 +39,8 @@ INSERT INTO cliente_categoria (id, nombre) VALUES (1, 'MINORISTA');
 INSERT INTO cliente_cliente_cat (id, cliente_id, cliente_cat_id) VALUES (1, 2, 1);
 
 -- The accounts a sale is posted on: 1 cash, 2 customers' current accounts (classification 4), 3 cards,
--- 4 cheques, 5 sales, 6 VAT, 7 financing interest; the parametros that name them.
-INSERT INTO cuenta (id, cuenta_clasificacion_id) VALUES (1, 1), (2, 4), (3, 1), (4, 1), (5, 5), (6, 2), (7, 5);
+-- 4 cheques, 5 sales, 6 VAT, 7 financing interest, 8 advances passed between conciliations; the parametros that name them.
+INSERT INTO cuenta (id, cuenta_clasificacion_id) VALUES (1, 1), (2, 4), (3, 1), (4, 1), (5, 5), (6, 2), (7, 5), (8, 2);
 INSERT INTO parametro (nombre, valor, descripcion) VALUES
   ('CUENTA CONTABLE VENTAS', '5', 'Id de la cuenta contable (tabla cuenta) para el asiento de las ventas'),
   ('CUENTA CONTABLE IVA DEBITO FISCAL', '6', 'Id de la cuenta contable (tabla cuenta) para el asiento de las ventas'),

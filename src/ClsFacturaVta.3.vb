@@ -141,6 +141,13 @@ Partial Public Class ClsFacturaVta
                 Next
 
             End If
+            ' The credit notes that take back advances of the other conciliation, saved as the
+            ' refinancing ones above.
+            For Each nc In NotasCreditoDeAnticiposAGrabar()
+                Dim facVtaNC As New ClsFacturaVta
+                facVtaNC.Factura = nc
+                facVtaNC.PersistirNotaCredito(0)
+            Next
             ' Runs after the merge, so the invoice is recorded with the merged lines.
             FacturaConMovimiento(haceOrdenEntrega)
 

@@ -416,6 +416,21 @@ Public Class ClsFacturaVta
     End Function
 
     ''' <summary>
+    ''' The credit notes of lstNCAnticipos whose payment is still on the invoice, ready for PersistirNotaCredito:
+    ''' each takes back what its payment applies now (the screen may lower it), as a negative line with VAT
+    ''' included, and is paid with the opposite payment of the same form.
+    ''' </summary>
+    Public Function NotasCreditoDeAnticiposAGrabar() As List(Of factura)
+        Dim res As New List(Of factura)
+        For Each p In Factura.lst_Pago.Where(Function(x) lstNCAnticipos.Contains(x.Factura))
+            p.Factura.lst_FacturaLinea.First.precio = -p.importe
+            p.Factura.lst_Pago = New List(Of pago) From {New pago With {.Forma_pago = p.Forma_pago, .importe = -p.importe}}
+            res.Add(p.Factura)
+        Next
+        Return res
+    End Function
+
+    ''' <summary>
     ''' Saves Factura.lst_Pago as new payments of Factura.id and Factura.proceso_id, with their card,
     ''' cheque (and its cheque_movimiento), current-account, withholding and account-transfer
     ''' records, in the open transaction.
@@ -574,7 +589,8 @@ Public Class ClsFacturaVta
     End Function
 
     ''' <summary>
-    ''' Shows the sale voucher of Factura (modReportes.rptComprobanteVenta) in the report viewer. The three
+    ''' Shows the sale voucher of Factura (modReportes.rptComprobanteVenta) in the report viewer, modal, so
+    ''' the user sees it before the invoice screen closes. The three
     ''' options (False in the only call) are print options of the former report renderer, which the
     ''' viewer does not have; they are not used.
     ''' </summary>
@@ -584,7 +600,7 @@ Public Class ClsFacturaVta
         Dim frm As New modReportes.FrmConsultaReports
         frm.ReportViewer1.Report = rp
         frm.ReportViewer1.RefreshReport()
-        frm.Show()
+        frm.ShowDialog()
     End Sub
 #End Region
 

@@ -14,10 +14,11 @@ Public Class ClsVentaContable
     '''   it has one); a current-account payment split per instalment (cuota, cuotas, due date), the
     '''   first taking PrimerCuota and the others v_importe_cuota, as ClsGestionCliente.PagoContable
     '''   does; in currency 1 also each applied advance (line with a ledger entry) on that entry's
-    '''   account, for its net amount;
+    '''   account and capital account (capital_cix_id), for its net amount;
     ''' - haber: the financing interest of the current-account payments, the VAT of the lines (only for a
     '''   conciliated invoice; the share of these payments), and the sale for the rest, on the accounts
-    '''   named by the parametros CUENTA CONTABLE INTERESES FINANCIACION / IVA DEBITO FISCAL / VENTAS.
+    '''   named by the parametros CUENTA CONTABLE INTERESES FINANCIACION / IVA DEBITO FISCAL / VENTAS;
+    '''   in currency 1 the advances sold apart, with the capital account APORTE MERCANTIL POR CUENTA DE TERCERO.
     ''' Amounts are signed: a credit note (negative prices and payments) and a negative payment (change)
     ''' go to the other side, so a credit note reverses a sale. Debe total = haber total. Every entry
     ''' carries the invoice's number (comprobante), id (comprobante_item), entidad and conciliado, under
@@ -83,6 +84,7 @@ Public Class ClsVentaContable
                 Dim ld = asentar(l.v_LibroDiario.cuenta_id, neto, True, vencimiento)
                 ld.comprobante = l.v_LibroDiario.comprobante
                 ld.cuota = l.v_LibroDiario.cuota
+                ld.capital_cix_id = l.v_LibroDiario.capital_cix_id
                 anticiposPesos += neto
                 totalDebe += neto
             Next
@@ -99,7 +101,12 @@ Public Class ClsVentaContable
             iva = m.CotizarDePeso(Math.Round(lineas.Sum(Function(l) l.vImporteIva) * parte, 2))
             asentar(CuentaParametro(ParamCuentaIva), iva, False, vencimiento)
         End If
-        asentar(CuentaParametro(ParamCuentaVentas), totalDebe - intereses - iva, False, vencimiento)
+        ' An advance sold (a line of the SERVICIO SENA service) is credited apart, on the capital account
+        ' that DlgAnticiposCliente offers it by.
+        Dim sena = parametro.GetValor("SERVICIO SENA")
+        Dim senas = lineas.Where(Function(l) monedaId = 1 AndAlso l.servicio_id > 0 AndAlso CStr(l.servicio_id) = sena AndAlso l.precio > 0 AndAlso l.v_LibroDiario.id = 0).Sum(Function(l) l.v_Subtotal - l.vImporteIva)
+        asentar(CuentaParametro(ParamCuentaVentas), senas, False, vencimiento).capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO"))
+        asentar(CuentaParametro(ParamCuentaVentas), totalDebe - intereses - iva - senas, False, vencimiento)
 
         libro_diario.AsientoContable(asientos, sesion.getConn, sesion.getTrn)
 

@@ -12,6 +12,7 @@ Public Class PantallaPagosTests
     Public Sub New()
         Sesion.Abrir()
         Dialogos.ResponderMensajes(DialogResult.Yes)
+        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f) f.Close(), True)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
