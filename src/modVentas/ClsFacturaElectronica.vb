@@ -14,7 +14,8 @@ Public Class ClsFacturaElectronica
     End Sub
 
     ''' <summary>
-    ''' Saves one PDF per invoice (number, date, customer, lines, totals and CAE) into the folder named
+    ''' Saves one PDF per invoice (number, date, customer, lines, totals, the observations when the point
+    ''' of sale prints them (imprimir_observaciones) and CAE) into the folder named
     ''' by the parametro "CARPETA PDF FACTURAS ELECTRONICAS" (created on first use), named
     ''' FACTURA_B_0003-00000125.pdf (NOTA DE CREDITO_... for a credit note); an existing file is overwritten.
     ''' </summary>
@@ -127,6 +128,10 @@ Public Class ClsFacturaElectronica
         End If
         texto("Total: " & total.ToString("N2"), titulo, ancho, True)
         y += Renglon * 2
+        If f.getAdicional("imprimir_observaciones") = "1" AndAlso f.observacion <> "" Then
+            texto("Observaciones: " & f.observacion, normal, 0, False)
+            y += Renglon
+        End If
 
         ' Authorization
         texto("CAE: " & f.getAdicional("fe_cae"), negrita, 0, False)
