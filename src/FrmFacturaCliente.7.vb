@@ -148,7 +148,7 @@ Partial Public Class FrmFacturaCliente
             Dim l_Prod_ya_ingresado As New List(Of producto_stk)
             ' ToList takes a snapshot first. The loop removes items from Cls.lst_Producto_stk, and
             ' removing them while the query still enumerates that same list would throw.
-            For Each ps In (From s In Cls.lst_Producto_stk Where Cls.Factura.lst_FacturaLinea.Exists(Function(x) x.producto_stk_id = s.id)).ToList
+            For Each ps In (From s In Cls.lst_Producto_stk Where s.id > 0 AndAlso Cls.Factura.lst_FacturaLinea.Exists(Function(x) x.producto_stk_id = s.id)).ToList
                 l_Prod_ya_ingresado.Add(ps)
                 Cls.lst_Producto_stk.Remove(ps)
             Next
@@ -341,20 +341,22 @@ Partial Public Class FrmFacturaCliente
     ''' <summary>
     ''' The ids are checked in a fixed order: producto_id, producto_stk_id, orden_id, servicio_id,
     ''' promocion_linea_id. The first positive id decides the search, and Find returns the first
-    ''' matching line. If none is positive, Cls.FacturaLinea keeps its previous value.
+    ''' matching line among the current grid row's own lines (lstFacturaLinea). If none is positive,
+    ''' Cls.FacturaLinea keeps its previous value.
     ''' </summary>
     Private Sub SeleccionarLinea()
         With dgvLineas.CurrentRow.DataBoundItem
+            Dim Lineas As List(Of factura_linea) = .lstFacturaLinea
             If .producto_id > 0 Then
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.producto_id = .producto_id)
+                Cls.FacturaLinea = Lineas.Find(Function(x) x.producto_id = .producto_id)
             ElseIf .producto_stk_id > 0 Then
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.producto_stk_id = .producto_stk_id)
+                Cls.FacturaLinea = Lineas.Find(Function(x) x.producto_stk_id = .producto_stk_id)
             ElseIf .orden_id > 0 Then
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.orden_id = .orden_id)
+                Cls.FacturaLinea = Lineas.Find(Function(x) x.orden_id = .orden_id)
             ElseIf .servicio_id > 0 Then
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.servicio_id = .servicio_id)
+                Cls.FacturaLinea = Lineas.Find(Function(x) x.servicio_id = .servicio_id)
             ElseIf .promocion_linea_id > 0 Then
-                Cls.FacturaLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.promocion_linea_id = .promocion_linea_id)
+                Cls.FacturaLinea = Lineas.Find(Function(x) x.promocion_linea_id = .promocion_linea_id)
                 ' Selecting a promotion line also drops its promotion from
                 ' lst_PromocionesSeleccionada, even when the caller only wanted to edit it.
                 Cls.lst_PromocionesSeleccionada.Remove(Cls.FacturaLinea.Promocion_linea)

@@ -19,6 +19,8 @@ Module Program
         If Not valido Then Salir(Uso)
 
         Application.EnableVisualStyles()
+        ' An error in an event shows its message and the screen stays open, as .NET does (Mono would end the program).
+        AddHandler Application.ThreadException, Sub(s, e) MessageBox.Show(e.Exception.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         ClsVariablesSesion.Instancia.Iniciar()
 
         Dim form As FrmFacturaCliente = Nothing

@@ -170,6 +170,29 @@ Public Class pago
         End Get
     End Property
 
+    ''' <summary>The lot of a card payment (the payments grid's Lote); Nothing for other payments.</summary>
+    Public ReadOnly Property lote As Integer?
+        Get
+            If Forma_pago.tipo.ToUpper.Contains("TARJETA") Then Return PagoTarjeta.lote
+            Return Nothing
+        End Get
+    End Property
+
+    ''' <summary>The coupon of a card payment (the payments grid's Cupón); Nothing for other payments.</summary>
+    Public ReadOnly Property cupon As Integer?
+        Get
+            If Forma_pago.tipo.ToUpper.Contains("TARJETA") Then Return PagoTarjeta.cupon
+            Return Nothing
+        End Get
+    End Property
+
+    ''' <summary>The conciliado of the payment's invoice (the payments grid's Conciliado).</summary>
+    Public ReadOnly Property conciliado As Boolean
+        Get
+            Return Factura.conciliado
+        End Get
+    End Property
+
     Public ReadOnly Property vFormaPago As String
         Get
             Return Forma_pago.nombre

@@ -31,6 +31,17 @@ Public Module Dialogos
         Relojes.Add(reloj)
     End Sub
 
+    ''' <summary>The dialog's button with this text is clicked.</summary>
+    Public Sub Boton(f As Form, texto As String)
+        f.Controls.OfType(Of Button).First(Function(b) b.Text = texto).PerformClick()
+    End Sub
+
+    ''' <summary>A dialog's own control, by its field name.</summary>
+    Public Function Campo(f As Form, nombre As String) As Object
+        Dim b = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Return If(f.GetType.GetField(nombre, b), f.GetType.GetField("_" & nombre, b)).GetValue(f)
+    End Function
+
     Private ReadOnly Relojes As New List(Of Timer)
 
     ''' <summary>Stops every answer set up by the test.</summary>

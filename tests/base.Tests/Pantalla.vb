@@ -1,6 +1,8 @@
+Imports System.ComponentModel
 Imports System.Reflection
 
-''' <summary>Drives the invoice screen as a user would: shows it and runs its handlers.</summary>
+''' <summary>Drives the invoice screen as a user would: shows it and raises its controls' own events, which
+''' reach the form's handlers only through the wiring of FrmFacturaCliente.Designer.vb.</summary>
 Public Module Pantalla
 
     ''' <summary>Shows the form and lets its Load and Shown run.</summary>
@@ -10,18 +12,23 @@ Public Module Pantalla
         Return frm
     End Function
 
-    ''' <summary>Runs a handler or method of the form by name (they are Private, as the designer wires them).</summary>
-    Public Function Invocar(frm As Object, metodo As String, ParamArray args() As Object) As Object
-        Dim m = frm.GetType.GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).
-            First(Function(x) x.Name = metodo AndAlso x.GetParameters.Length = args.Length)
-        Dim r = m.Invoke(frm, args)
+    ''' <summary>Raises the control's own event (its On&lt;evento&gt;), as the user's key, focus or mouse does.</summary>
+    Public Sub Evento(control As Object, evento As String, e As EventArgs)
+        control.GetType.GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).
+            First(Function(m) m.Name = "On" & evento AndAlso m.GetParameters.Length = 1).Invoke(control, {e})
         Application.DoEvents()
-        Return r
-    End Function
+    End Sub
 
-    ''' <summary>Enter typed in a control: its KeyPress handler with Enter.</summary>
-    Public Sub Enter(frm As FrmFacturaCliente, control As Control, handler As String)
-        Invocar(frm, handler, control, New KeyPressEventArgs(ChrW(13)))
+    ''' <summary>A key typed in the control (its KeyPress).</summary>
+    Public Sub Tecla(control As Control, tecla As Char)
+        Evento(control, "KeyPress", New KeyPressEventArgs(tecla))
+    End Sub
+
+    ''' <summary>The context menu opens (its Opening decides what is enabled) and the item is clicked.</summary>
+    Public Sub Menu(menu As ContextMenuStrip, item As ToolStripItem)
+        Evento(menu, "Opening", New CancelEventArgs)
+        item.PerformClick()
+        Application.DoEvents()
     End Sub
 
 End Module

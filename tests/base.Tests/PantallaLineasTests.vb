@@ -30,21 +30,35 @@ Public Class PantallaLineasTests
         frm = Pantalla.Abrir(If(f, New FrmFacturaCliente(cli, conciliado)))
     End Sub
 
-    Private Sub Codigo(id As Integer)
-        frm.txtCodigoProducto.Text = CStr(id)
-        Pantalla.Enter(frm, frm.txtCodigoProducto, "txtCodigoProducto_KeyPress")
+    ''' <summary>The code typed and Enter.</summary>
+    Private Sub Codigo(texto As String)
+        frm.txtCodigoProducto.Text = texto
+        Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
     End Sub
 
-    ''' <summary>A product without stock picked in the search dialog, with its quantity.</summary>
-    Private Function SinStock(precio As Decimal, cant As Integer) As producto_stk
+    ''' <summary>"Producto" for the text: the rows the search dialog lists, which it accepts when there are any.</summary>
+    Private Function Buscar(texto As String) As Integer
+        Dim filas = -1
+        Dialogos.Al(Of modStock.DlgProductoStkDeposito)(Function(f) True, Sub(f)
+                                                                            filas = f.Controls.OfType(Of DataGridView).Single.Rows.Count
+                                                                            Dialogos.Boton(f, If(filas > 0, "Aceptar", "Cancelar"))
+                                                                        End Sub)
+        frm.txtCodigoProducto.Text = texto
+        frm.btnBuscarProducto.PerformClick()
+        Return filas
+    End Function
+
+    ''' <summary>A product without stock (no stock product, its only unit sold), found by its description and
+    ''' added with the quantity typed.</summary>
+    Private Function SinStock(precio As Decimal, cant As Integer) As producto
         Dim s = Datos.NuevoProductoStk(precio)
         s.vendido = True
         s.Update(Nothing, Nothing)
-        Al(Of modStock.DlgProductoStkDeposito)(New List(Of producto_stk) From {s})
+        s.Producto.es_producto_stk = False
+        s.Producto.Update(Nothing, Nothing)
         Al(Of modFunciones.FrmIngresar)(cant)
-        frm.txtCodigoProducto.Text = "X"
-        Menu("btnBuscarProducto_Click")
-        Return s
+        Assert.Equal(1, Buscar(s.descripcion))
+        Return s.Producto
     End Function
 
     Private Shared Function OtraUnidad(ps As producto_stk) As producto_stk
@@ -76,8 +90,9 @@ Public Class PantallaLineasTests
         Application.DoEvents()
     End Sub
 
-    Private Sub Menu(handler As String)
-        Pantalla.Invocar(frm, handler, Nothing, EventArgs.Empty)
+    ''' <summary>The lines' context menu opened on the current row, and the item clicked.</summary>
+    Private Sub Menu(item As ToolStripItem)
+        Pantalla.Menu(frm.cmsLinea, item)
     End Sub
 
     ''' <summary>Each grid row as "descripcion x cantidad = subtotal".</summary>
@@ -132,30 +147,52 @@ Public Class PantallaLineasTests
     End Sub
 
     <Fact>
-    Public Sub AgregaQuitaYDescribeLineas()
+    Public Sub AgregaQuitaYDescribeLineasCadaUnaEnSuFila()
         Abrir()
-        Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a), b = Datos.NuevoProductoStk(40D)
-        Codigo(a.id) : Codigo(a2.id) : Codigo(a.id)
-        Assert.Equal({a.descripcion & " x2 = 200"}, Filas)
-        ' The search dialog finds the product by its description.
-        Dialogos.Al(Of modStock.DlgProductoStkDeposito)(Function(f) True, Sub(f) Pantalla.Invocar(f, "btnAceptar_Click", Nothing, EventArgs.Empty))
-        frm.txtCodigoProducto.Text = b.descripcion
-        Menu("btnBuscarProducto_Click")
-        Dim s = SinStock(20D, 3)
-        Dim serv As New servicio With {.descripcion = "SERV " & s.id, .importe = 25D}
+        Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a), a3 = OtraUnidad(a), b = Datos.NuevoProductoStk(40D)
+        Codigo(a.id) : Codigo(a2.id) : Codigo(a3.id) : Codigo(a.id)
+        Assert.Equal({a.descripcion & " x3 = 300"}, Filas)
+        Fila(0) : Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a3}) : Menu(frm.btnEliminarLinea)
+        ' The search finds a product by its description; a typed number is only a stock id, never a code.
+        Assert.Equal(1, Buscar(b.descripcion))
+        Assert.Equal(0, Buscar(Datos.NuevoProductoStk(1D).cod_bar))
+        Dim serv As New servicio With {.descripcion = "SERV " & b.id, .importe = 25D}
         serv.Insert(Nothing, Nothing)
         Al(Of modVentas.FrmServicios)(serv)
-        Menu("btnBuscarServicio_Click")
-        Assert.Equal({a.descripcion & " x2 = 200", b.descripcion & " x1 = 40", s.descripcion & " x3 = 60", serv.descripcion & " x1 = 25"}, Filas)
+        frm.btnBuscarServicio.PerformClick()
+        Dim s = SinStock(20D, 3)
+        Assert.Equal({a.descripcion & " x2 = 200", b.descripcion & " x1 = 40", serv.descripcion & " x1 = 25", s.descripcion & " x3 = 60"}, Filas)
         Total(325D)
 
-        Fila(0) : Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a2}) : Menu("btnEliminarLinea_Click")
-        Fila(2) : Al(Of modFunciones.FrmIngresar)(1) : Menu("btnEliminarLinea_Click")
-        Fila(2) : Al(Of modFunciones.FrmIngresar)("NUEVA") : Menu("btnAgregarDesc_Click")
-        Fila(1) : Menu("EliminarTodaLaLineaToolStripMenuItem_Click")
-        Fila(2) : Menu("EliminarTodaLaLineaToolStripMenuItem_Click")
-        Assert.Equal({a.descripcion & " x1 = 100", "NUEVA x1 = 20"}, Filas)
+        ' Each edit acts on the line of the row it is made on, also for two rows of one product.
+        Fila(0) : Al(Of modFunciones.FrmIngresar)("UNA") : Menu(frm.btnAgregarDesc)
+        Fila(1) : Al(Of modFunciones.FrmIngresar)("OTRA") : Menu(frm.btnAgregarDesc)
+        Assert.Equal({"UNA x1 = 100", "OTRA x1 = 100"}, Filas.Take(2))
+        Fila(4) : Al(Of modFunciones.FrmIngresar)(1) : Menu(frm.btnEliminarLinea)
+        Fila(1) : Menu(frm.btnEliminarLinea)
+        Fila(1) : Menu(frm.btnEliminarTodaLinea)
+        Fila(1) : Menu(frm.btnEliminarTodaLinea)
+        Assert.Equal({"UNA x1 = 100", s.descripcion & " x1 = 20"}, Filas)
         Total(120D)
+    End Sub
+
+    <Fact>
+    Public Sub ProductoSinStockVaALaOrdenDeEntrega()
+        Dim cli = Datos.NuevoCliente()
+        frm = Pantalla.Abrir(New FrmFacturaCliente(cli, False))
+        Dim s = SinStock(50D, 3)
+        Assert.Equal({s.descripcion & " x3 = 150"}, Filas)
+        Fila(0) : Al(Of modFunciones.FrmIngresar)(2) : Menu(frm.btnEliminarLinea)
+        Assert.Equal({s.descripcion & " x2 = 100"}, Filas)
+        Dialogos.ResponderMensajes(DialogResult.Yes)
+        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
+                                                                   Dialogos.Campo(f, "txtImporte").Text = "100"
+                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
+                                                               End Sub)
+        frm.btnModificarPago.PerformClick()
+        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f) f.Close())
+        frm.btnGuardar.PerformClick()
+        Assert.Equal(2D, CDec(Sesion.Valor("SELECT l.cantidad FROM orden_entrega o JOIN orden_entrega_linea l ON l.orden_entrega_id = o.id WHERE o.entidad_id = ?p0 AND l.producto_id = ?p1", cli.id, s.id)))
     End Sub
 
     <Fact>
@@ -165,21 +202,21 @@ Public Class PantallaLineasTests
         Codigo(a.id)
         Dim s = SinStock(50D, 2)
         Promo(a.producto_id, "IMPORTE", 15)
-        Promo(s.producto_id, "PORCENTAJE", 10)
+        Promo(s.id, "PORCENTAJE", 10)
         For i = 0 To 1
             Fila(i)
-            Dialogos.Al(Of modVentas.DlgPromocion)(Function(f) True, Sub(f) Pantalla.Invocar(f, "Aceptar"))
-            Menu("btnPromoProducto_Click")
+            Dialogos.Al(Of modVentas.DlgPromocion)(Function(f) True, Sub(f) Dialogos.Boton(f, "Aceptar"))
+            Menu(frm.btnPromoProducto)
         Next
         Dim g = Promo(0, "PORCENTAJE", 10)
         Al(Of modVentas.DlgPromocion)(g)
-        Menu("btnPromociones_Click")
+        frm.btnPromociones.PerformClick()
         Assert.Equal({a.descripcion & " x1 = 185", s.descripcion & " x2 = 90", g.descripcion & " x1 = -27.5"}, Filas)
         Total(247.5D)
         Assert.Equal(String.Format("Promoción: {0:c}", 52.5D), frm.lblPromocion.Text)
 
-        Fila(0) : Menu("btnPromoProducto_Click")
-        Fila(2) : Menu("btnEliminarLinea_Click")
+        Fila(0) : Menu(frm.btnPromoProducto)
+        Fila(2) : Menu(frm.btnEliminarLinea)
         Assert.Equal({a.descripcion & " x1 = 200", s.descripcion & " x2 = 90"}, Filas)
     End Sub
 
@@ -191,7 +228,7 @@ Public Class PantallaLineasTests
         modPermisos.EstaAutorizadoPara(Nothing, "MODIFICAR_PRECIO_FACTURA", False, "", "")
         Dim rp As New rol_permiso With {.rol_id = 1, .permiso_id = CInt(Sesion.Valor("SELECT id FROM permiso WHERE nombre = 'MODIFICAR_PRECIO_FACTURA'"))}
         Dialogos.ResponderMensajes(DialogResult.OK)
-        Menu("btnModificarPrecio_Click")
+        Menu(frm.btnModificarPrecio)
         Assert.Contains("No está autorizado", Dialogos.Mensajes.Single)
 
         rp.Insert(Nothing, Nothing)
@@ -201,7 +238,7 @@ Public Class PantallaLineasTests
                                                                                  f.Controls.OfType(Of NumericUpDown).Single.Value = 1
                                                                                  f.DialogResult = DialogResult.OK
                                                                              End Sub)
-            Menu("btnModificarPrecio_Click")
+            Menu(frm.btnModificarPrecio)
         Finally
             rp.Delete(Nothing, Nothing)
         End Try
@@ -222,23 +259,23 @@ Public Class PantallaLineasTests
         Fila(0)
         Assert.True(frm.foto.Visible AndAlso frm.foto.Image IsNot Nothing)
 
-        Pantalla.Invocar(frm, "btnVerAgrupacion_Click", frm.btnVerAgrupacion, EventArgs.Empty)
+        Menu(frm.btnVerAgrupacion)
         Assert.Equal(2, frm.DlgVerAgrupacion.Controls.OfType(Of DataGridView).Single.Rows.Count)
-        Pantalla.Invocar(frm, "btnVerAgrupacion_Click", frm.btnVerAgrupacion, EventArgs.Empty)
+        Menu(frm.btnVerAgrupacion)
         Assert.Null(frm.DlgVerAgrupacion)
 
         ' Current stock: the user swaps the second unit for a third.
         Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a, a3})
-        Menu("btnBuscarStockActual_Click")
+        Menu(frm.btnBuscarStockActual)
         Assert.Equal(a.id & ", " & a3.id, frm.dgvLineas.Rows(0).Cells(frm.colProdStkIds.Index).Value)
 
-        Menu("btnDetalleCombo_Click")
+        Menu(frm.btnDetalleCombo)
         Assert.Single(Application.OpenForms.OfType(Of modStock.AboutCombo))
 
         Al(Of modFunciones.FrmIngresar)(0.5D)
-        Menu("AgregarRedondeoToolStripMenuItem_Click")
+        Menu(frm.btnAgregarRedondeo)
         Total(199.5D)
-        Pantalla.Invocar(frm, "cmsLinea_Opening", Nothing, New ComponentModel.CancelEventArgs)
+        Pantalla.Evento(frm.cmsLinea, "Opening", New ComponentModel.CancelEventArgs)
         Assert.False(frm.btnAgregarRedondeo.Enabled)
     End Sub
 
@@ -247,8 +284,7 @@ Public Class PantallaLineasTests
         Abrir(conciliado:=True)
         Dim limite = CInt(parametro.GetValor("Cantidad_Lineas_Preimpreso_Conciliado", "10", ""))
         For i = 1 To limite + 1
-            Fac.lst_FacturaLinea.Add(New factura_linea With {.Factura = Fac(), .EstadoFila = "N"c, .servicio_id = 1, .descripcion = "L" & i, .cantidad = 1, .precio = 10D})
-            Pantalla.Invocar(frm, "ActualizarLineas", False)
+            Codigo(Datos.NuevoProductoStk(10D).id)
             Assert.Equal(i <= limite, frm.btnGuardar.Enabled)
             Assert.Equal(i > limite, frm.lblError.Visible)
         Next

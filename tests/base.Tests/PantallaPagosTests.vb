@@ -39,7 +39,7 @@ Public Class PantallaPagosTests
         Dim ps = Datos.NuevoProductoStk(precio)
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(If(cli, Datos.NuevoCliente()), False))
         frm.txtCodigoProducto.Text = ps.id
-        Pantalla.Enter(frm, frm.txtCodigoProducto, "txtCodigoProducto_KeyPress")
+        Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
         Return frm
     End Function
 
@@ -64,7 +64,7 @@ Public Class PantallaPagosTests
 
     ''' <summary>The payments' context menu opens.</summary>
     Private Shared Sub Menu(frm As FrmFacturaCliente)
-        Pantalla.Invocar(frm, "cmsPagos_Opening", frm.cmsPagos, New CancelEventArgs)
+        Pantalla.Evento(frm.cmsPagos, "Opening", New CancelEventArgs)
     End Sub
 
     ''' <summary>An invoice of cli for 1000 on its current account, saved from the screen and read back.</summary>
@@ -140,10 +140,12 @@ Public Class PantallaPagosTests
                            C(f, "txtLote").Text = "5"
                            C(f, "txtCupon").Text = "77"
                        End Sub)
-        Pantalla.Invocar(frm, "cbxFormaPago_KeyPress", frm.cbxFormaPago, New KeyPressEventArgs("t"c))
+        Pantalla.Tecla(frm.cbxFormaPago, "t"c)
         Dim tarjeta = Pagos(frm).Single
         Assert.Equal("TARJETA", tarjeta.Forma_pago.tipo)
-        Assert.Equal({1200D, 77D}, {tarjeta.importe, tarjeta.PagoTarjeta.cupon})
+        Assert.Equal(1200D, tarjeta.importe)
+        ' The grid shows the card's lot and coupon and the invoice's conciliation.
+        Assert.Equal({"5", "77", "False"}, {frm.loteDataGridView, frm.cuponDataGridView, frm.Conciliado}.Select(Function(c) CStr(frm.dgvPago.Rows(0).Cells(c.Index).FormattedValue)))
 
         Menu(frm)
         Assert.True(frm.btnAnularCupon.Available)
@@ -218,11 +220,23 @@ Public Class PantallaPagosTests
     End Sub
 
     <Fact>
-    Public Sub ModificarClienteYUbicacionDelVehiculo()
+    Public Sub ClienteBloqueadoCierraLaPantalla()
+        Dim cli = Datos.NuevoCliente()
+        cli.bloqueado = True
+        cli.motivo_bloqueo = "DEUDA"
+        cli.Update(Nothing, Nothing)
+        Responder(DialogResult.OK)
+        Dim frm = Pantalla.Abrir(New FrmFacturaCliente(cli, False))
+        Assert.Contains("Motivo: DEUDA", Dialogos.Mensajes.First)
+        Assert.True(frm.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub ModificarClienteParaLaLetraA()
         Dim frm = Abrir(1000)
         Dim valida As New CancelEventArgs
         frm.cbxTipo.Text = "A"
-        Pantalla.Invocar(frm, "cbxTipo_Validating", frm.cbxTipo, valida)
+        Pantalla.Evento(frm.cbxTipo, "Validating", valida)
         Assert.True(valida.Cancel)
 
         Al(Of modEntidad.FrmAsociado)(Sub(f)
@@ -234,10 +248,20 @@ Public Class PantallaPagosTests
         Assert.Equal("20123456786", Fac(frm).Cliente.cuil)
         Assert.Equal("NUEVO NOMBRE", Sesion.Valor("SELECT ApeyNom FROM entidad WHERE id = ?p0", Fac(frm).entidad_id))
         valida = New CancelEventArgs
-        Pantalla.Invocar(frm, "cbxTipo_Validating", frm.cbxTipo, valida)
+        Pantalla.Evento(frm.cbxTipo, "Validating", valida)
         Assert.False(valida.Cancel)
+    End Sub
 
-        Pantalla.Invocar(frm, "btnUbicacion_Click", frm.btnUbicacion, EventArgs.Empty)
+    <Fact>
+    Public Sub UbicacionDelVehiculoDeLaPrefactura()
+        Dim cli = Datos.NuevoCliente()
+        parametro.GetValor("USUARIO_SIUT", "", "")
+        Sesion.Valor("UPDATE parametro SET valor = 'PRUEBA' WHERE nombre = 'USUARIO_SIUT' AND valor = ''")
+        Dim pre As New prefactura With {.entidad_id = cli.id, .usuario_id = 1, .sucursal_id = 1, .fecha = Now}
+        pre.Insert(Nothing, Nothing)
+        pre.Llenar(pre.id)
+        Dim frm = Pantalla.Abrir(New FrmFacturaCliente(pre, False))
+        frm.btnUbicacion.PerformClick()
         Dim ubica = Application.OpenForms.OfType(Of modSiut.FrmUbicacionVehiculo).Single
         ubica.Controls.OfType(Of TextBox).Single.Text = "FILA 3"
         CType(ubica.AcceptButton, Button).PerformClick()
@@ -294,14 +318,14 @@ Public Class PantallaPagosTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() frm.dtpFecha.Value = ClsMain.FechaHoy.AddDays(1))
 
         frm.txtNroFact.Text = "123"
-        Pantalla.Invocar(frm, "txtNroFact_Leave", frm.txtNroFact, EventArgs.Empty)
+        Pantalla.Evento(frm.txtNroFact, "Leave", EventArgs.Empty)
         Assert.Equal("00000123", frm.txtNroFact.Text)
 
         frm.cbxTipo.SelectedItem = "X"
         Assert.Equal({"X", "X001"}, {frm.cbxTipo.Text, frm.lblSuc.Text})
         Assert.Equal(CerosAIzq(Fac(frm).ReturnLastNro(1, "X", False, ""), 8), frm.txtNroFact.Text)
 
-        Pantalla.Invocar(frm, "FrmFacturaCliente_KeyDown", frm, New KeyEventArgs(Keys.F3))
+        Pantalla.Evento(frm, "KeyDown", New KeyEventArgs(Keys.F3))
         Assert.True(frm.ucBuscador.Visible)
 
         Responder(DialogResult.No)

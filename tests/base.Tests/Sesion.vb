@@ -2,16 +2,15 @@ Imports modEntities
 
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Opens the program's session on the test database (db/schema.sql and db/datos.sql loaded),
-''' as the start does: usuario 1, sucursal 1.</summary>
+''' <summary>Opens the program's session as the start does, from the program's own App.config (the tests'
+''' config is built from it): its connection string, usuario 1 and sucursal 1.</summary>
 Public Module Sesion
 
     Public Sub Abrir()
         Dim ses = ClsVariablesSesion.Instancia
         If ses.getTrn IsNot Nothing Then ses.getTrn.Rollback()
         If ses.Usuario.id > 0 Then Return
-        ses.CadenaConexion = "server=127.0.0.1;database=erp;uid=erp;pwd=erp;SslMode=None;CharSet=utf8mb4"
-        ses.Iniciar(1, 1)
+        ses.Iniciar()
     End Sub
 
     ''' <summary>One value read with the program's own connection.</summary>
