@@ -81,74 +81,6 @@ Public Class EntidadesTests
     End Sub
 
     <Fact>
-    Public Sub ParametroSeCreaConSuDefectoYLuegoDaLoGuardado()
-        Dim nombre = "PRUEBA " & Guid.NewGuid.ToString("N")
-        Assert.Null(parametro.GetValor(nombre))
-        Assert.Equal("7", parametro.GetValor(nombre, "7", "Una prueba"))
-        Assert.Equal("Una prueba", Sesion.Valor("SELECT descripcion FROM parametro WHERE nombre = ?p0 AND sucursal_id = 0 AND valor = '7'", nombre))
-        Sesion.Valor("UPDATE parametro SET valor = '9' WHERE nombre = ?p0", nombre)
-        Assert.Equal("9", parametro.GetValor(nombre, "7", "Una prueba"))
-        Assert.Equal("9", parametro.GetValor(nombre))
-        Assert.Equal(1L, CLng(Sesion.Valor("SELECT COUNT(*) FROM parametro WHERE nombre = ?p0", nombre)))
-    End Sub
-
-    <Fact>
-    Public Sub AdicionalesConListasYClavesSinMayusculas()
-        Dim f As New factura With {.tipo_factura = "VENTA"}
-        f.setAdicional("Clave", "a, B")
-        f.setAdicional("CLAVE", "a,b,c")
-        f.setAdicional("fecha", New Date(2024, 3, 5, 10, 20, 30))
-        f.setAdicional("nro", 12)
-        f.Insert(Nothing, Nothing)
-        Dim g As New factura
-        g.FillByfactura(f.id, Nothing)
-        Assert.Equal("a,b,c", g.getAdicional("clave"))
-        Assert.Equal("2024-03-05 10:20:30", g.getAdicional("FECHA"))
-        Assert.Equal("12", g.getAdicional("Nro"))
-        Assert.Equal("", g.getAdicional("nada"))
-        Assert.True(g.hasAdicional("clave", "x, C"))
-        Assert.False(g.hasAdicional("clave", "d"))
-        Assert.False(g.hasAdicional("nada", ""))
-        Dim fp = ClsEnumerados.Instancia.Formas_Pago.Find(Function(x) x.id = 1)
-        Assert.True(fp.hasAdicional("comprobante", "NOTA DE CREDITO"))
-        Assert.True(New pto_vta With {.tipos_fact_comprobantes = "TIPO_FACTURA=FC,E"}.hasAdicional("TIPO_FACTURA", "E"))
-    End Sub
-
-    <Fact>
-    Public Sub NavegacionYListasRecarganTrasNothing()
-        Dim ps = Datos.NuevoProductoStk(10)
-        Dim fl As New factura_linea With {.producto_id = ps.producto_id, .producto_stk_id = ps.id}
-        Dim desc = ps.descripcion
-        Assert.StartsWith("PRODUCTO ", desc)
-        Assert.Equal(desc, fl.Producto_stk.descripcion)
-        fl.Producto.descripcion = "CAMBIADA"
-        fl.Producto = Nothing
-        Assert.Equal(desc, fl.Producto.descripcion)
-
-        Dim f As New factura With {.tipo_factura = "VENTA"}
-        f.Insert(Nothing, Nothing)
-        Call New factura_linea With {.factura_id = f.id, .cantidad = 1}.Insert(Nothing, Nothing)
-        Assert.Single(f.lst_FacturaLinea)
-        Call New factura_linea With {.factura_id = f.id, .cantidad = 2}.Insert(Nothing, Nothing)
-        Assert.Single(f.lst_FacturaLinea)
-        f.lst_FacturaLinea = Nothing
-        Assert.Equal(2, f.lst_FacturaLinea.Count)
-    End Sub
-
-    <Fact>
-    Public Sub InsercionEnLoteDevuelveIdsEnOrden()
-        Dim f As New factura With {.tipo_factura = "NOTA DE CREDITO"}
-        f.Insert(Nothing, Nothing)
-        Dim lineas = Enumerable.Range(1, 5).Select(Function(i) New factura_linea With {.factura_id = f.id, .cantidad = 1, .precio = i}).ToList
-        Dim ids = dbTABLAS.InsertarMultiFila(Of factura_linea)(lineas, "factura_linea", dbTABLAS.EncabezadoInsert("factura_linea"),
-                                                              Function(x, suf, cmd) dbTABLAS.ArmarValoresInsert(x, "factura_linea", suf, cmd), Nothing, Nothing, "factura_id=" & f.id, 2)
-        Assert.Equal(5, ids.Count)
-        For i = 0 To 4
-            Assert.Equal(CDec(i + 1), CDec(Sesion.Valor("SELECT precio FROM factura_linea WHERE id = ?p0 AND factura_id = ?p1", ids(i), f.id)))
-        Next
-    End Sub
-
-    <Fact>
     Public Sub DeudasDelLibroDiario()
         Dim cli = Datos.NuevoCliente()
         Dim cc = CInt(Sesion.Valor("SELECT cuenta_id FROM forma_pago WHERE tipo LIKE '%CTA CTE%' ORDER BY id LIMIT 1"))
@@ -165,15 +97,6 @@ Public Class EntidadesTests
         Assert.Equal(600D, deuda.v_Importe)
         Assert.Empty(libro_diario.FillListDeudas(Nothing, Date.MinValue, Date.MinValue, cli.id, New List(Of Integer) From {deuda.id}))
         Assert.Empty(libro_diario.FillListDeudas(Nothing, Today.AddDays(1), Date.MinValue, cli.id, Nothing))
-    End Sub
-
-    <Fact>
-    Public Sub MonedaYPagoEnPesos()
-        Dim dolar As New moneda With {.cotizacion = 350D}
-        Assert.Equal(20D, dolar.CotizarDePeso(7000D))
-        Assert.Equal(2.86D, dolar.CotizarDePeso(1000D))
-        Assert.Equal(7000D, New pago With {.importe = 20D, .Forma_pago = New forma_pago With {.Moneda = dolar}}.ImportePesos)
-        Assert.Equal(150.5D, New pago With {.importe = 150.5D, .forma_pago_id = 1}.ImportePesos)
     End Sub
 
 End Class

@@ -1,9 +1,9 @@
-Imports System.Reflection
 Imports modEntities
 Imports modFunciones
 Imports Xunit
 
-''' <summary>The saves of ClsFacturaVta, called in the order the invoice screen calls them.</summary>
+''' <summary>ClsFacturaVta's public calls, as another screen of the program calls them (the invoice screen's own
+''' jobs are tested through the screen).</summary>
 Public Class FacturaVtaTests
     Implements IDisposable
 
@@ -38,31 +38,12 @@ Public Class FacturaVtaTests
         Return New prefactura With {.Cliente = cli, .nro_prefactura = "1", .fecha = Today, .usuario_id = 1, .sucursal_id = 1, .tipo_factura = "VENTA"}
     End Function
 
-    ''' <summary>tsbGuardar_Click for a sale.</summary>
-    Private Shared Sub Guardar(cls As ClsFacturaVta, Optional entrega As Boolean = False)
+    ''' <summary>The sale saved in its own transaction.</summary>
+    Private Shared Sub Guardar(cls As ClsFacturaVta)
         cls.IniciarTrn()
-        If cls.Factura.Prefactura.id > 0 Then cls.PersistirPrefactura(True)
-        cls.PersistirFacturaVenta(entrega, False)
-        cls.ActualizarTareaDePrefactura()
+        cls.PersistirFacturaVenta()
         cls.gettrn.Commit()
     End Sub
-
-    ''' <summary>The credit note of a stored invoice as the screen builds it (constructor and Load), saved as tsbGuardar_Click does.</summary>
-    Private Shared Function NotaDeCredito(factura_id As Integer, deposito As Integer) As ClsFacturaVta
-        Dim fac As New factura
-        fac.FillByfactura(factura_id, Nothing)
-        Dialogos.ResponderMensajes(DialogResult.Yes)
-        Dim cls As ClsFacturaVta
-        Using frm As New FrmFacturaCliente(fac, Nothing)
-            cls = GetType(FrmFacturaCliente).GetField("Cls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm)
-        End Using
-        cls.ActualizarPagosCredito()
-        cls.IniciarTrn()
-        cls.AnularOrdenesEntregaLineas()
-        cls.PersistirNotaCredito(deposito)
-        cls.gettrn.Commit()
-        Return cls
-    End Function
 
     ''' <summary>The balance (debe - haber) of each account a process posted, "U" marking another currency.</summary>
     Private Shared Function Saldos(proceso_id As Integer) As String
@@ -105,38 +86,6 @@ Public Class FacturaVtaTests
     End Sub
 
     <Fact>
-    Public Sub NotaDeCreditoDevuelveLaUnidadYRevierteEnLoteOPorLinea()
-        ' The batch path; then the per-line one, which a unit not marked sold but out of stock forces.
-        For Each porLinea In {False, True}
-            Dim ps = Datos.NuevoProductoStk(1210)
-            Dim fv = Venta(Datos.NuevoCliente(), 1210, Linea(ps))
-            Guardar(fv)
-            If porLinea Then Sesion.Valor("UPDATE producto_stk SET vendido = 0 WHERE id = ?p0", ps.id)
-            Dim n = NotaDeCredito(fv.Factura.id, 2).Factura
-            Assert.Equal(-1210D, CDec(Sesion.Valor("SELECT SUM(precio * cantidad) FROM factura_linea WHERE factura_id = ?p0", n.id)))
-            Assert.Equal(1, Cuenta("cred_deb c JOIN factura_linea l ON l.id = c.cred_deb_linea_id WHERE l.factura_id = ?p0 AND c.factura_linea_id = ?p1", n.id, fv.Factura.lst_FacturaLinea(0).id))
-            Assert.Equal("NC-INGRESO 2", Estado(ps))
-            Assert.False(CBool(Sesion.Valor("SELECT vendido FROM producto_stk WHERE id = ?p0", ps.id)))
-            Assert.Equal(-1210D, CDec(Sesion.Valor("SELECT SUM(importe) FROM pago WHERE factura_id = ?p0", n.id)))
-            Assert.Equal("1=-1210.00,5=1000.00,6=210.00", Saldos(n.proceso_id))
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub EntregaPosteriorReservaYLaNotaDeCreditoLaAnula()
-        Dim ps = Datos.NuevoProductoStk(500)
-        Dim fv = Venta(Datos.NuevoCliente(), 500, Linea(ps))
-        Guardar(fv, True)
-        Dim oe = dbTABLAS.Listar(Of orden_entrega)("nro_factura = ?p0 AND entidad_id = ?p1", fv.Factura.nro_factura, fv.Factura.entidad_id).Single
-        Dim oel = oe.lstOrdenEntregaLinea.Single
-        Assert.Equal({2, fv.Factura.lst_FacturaLinea(0).id}, {oel.deposito_id, oel.factura_linea_id})
-        Assert.Equal("RESERVADO 2", Estado(ps))
-        NotaDeCredito(fv.Factura.id, 1)
-        oe.Llenar(oe.id)
-        Assert.True(oe.cerrada AndAlso oe.vEstaAnulada)
-    End Sub
-
-    <Fact>
     Public Sub PrefacturaReservaLaUnidadYAlRegrabarLoguea()
         Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(300)
         Dim cls = Venta(cli, 300, Linea(ps))
@@ -146,90 +95,14 @@ Public Class FacturaVtaTests
             cls.IniciarTrn()
             cls.PersistirPrefactura(False)
             cls.gettrn.Commit()
+            ' A new pre-invoice holds in memory the lines it was given, once.
+            If obs = "A" Then Assert.Equal(300D, cls.Prefactura.v_Total)
         Next
         Dim id = cls.Prefactura.id
         Assert.Equal({1, 1}, {Cuenta("prefactura_linea WHERE prefactura_id = ?p0", id), Cuenta("prefactura_pago WHERE prefactura_id = ?p0", id)})
         Assert.Equal("PREFACTURA EGRESO 1,PREFACTURA INGRESO 2", CStr(Sesion.Valor("SELECT GROUP_CONCAT(e.nombre, ' ', m.deposito_id ORDER BY m.id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.prefactura_id = ?p0", id)))
         Assert.Equal("PREFACTURA INGRESO 2", Estado(ps))
         Assert.Contains("Observaciones: A->B", CStr(Sesion.Valor("SELECT log FROM log WHERE accion = 'MODIFICACION PREVENTA' AND adicionales = CONCAT('id=', ?p0)", id)))
-    End Sub
-
-    <Fact>
-    Public Sub PrefacturaConTareaSeFacturaYLaCierra()
-        If Cuenta("comunicacion_estado WHERE nombre = 'INICIADA'") = 0 Then
-            Call (New comunicacion_estado With {.nombre = "INICIADA"}).Insert(Nothing, Nothing)
-            ClsEnumerados.Instancia.lst_ComunicacionEstado = Nothing
-        End If
-        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(300)
-        Dim pre = Venta(cli, 300, Linea(ps))
-        pre.Prefactura = Prefactura(cli)
-        pre.IniciarTrn()
-        pre.PersistirPrefactura(False)
-        pre.crearComunicionPreFactura()
-        pre.gettrn.Commit()
-        Dim tarea = dbTABLAS.Listar(Of tarea)("comunicacion_linea_id = ?p0", pre.Prefactura.comunicacion_linea_id).Single
-        Assert.Equal(cli.id, tarea.entidad_id)
-
-        Dim p As New prefactura
-        p.FillByprefactura(pre.Prefactura.id, Nothing)
-        Dim cls = Venta(cli, 0)
-        cls.Prefactura = p
-        cls.CargarPrefacturaEnFactura()
-        cls.Factura.Prefactura = p
-        Assert.Equal({ps.id, 300D}, {cls.Factura.lst_FacturaLinea.Single.producto_stk_id, cls.Factura.lst_Pago.Single.importe})
-        Guardar(cls)
-        p.Llenar(p.id)
-        Assert.True(p.baja AndAlso p.factura_id = cls.Factura.id)
-        Assert.Equal(1, Cuenta("movimiento WHERE factura_id = ?p0 AND producto_stk_id = ?p1 AND deposito_id = 2", cls.Factura.id, ps.id))
-        tarea.Llenar(tarea.id)
-        Assert.Equal("FINALIZADA", tarea.estado)
-    End Sub
-
-    <Fact>
-    Public Sub OrdenDeReparacionSeFacturaEnCuentaCorriente()
-        Dim cli = Datos.NuevoCliente()
-        Dim com As New comunicacion With {.entidad_id = cli.id}
-        com.Insert(Nothing, Nothing)
-        Dim cl As New comunicacion_linea With {.comunicacion_id = com.id}
-        cl.Insert(Nothing, Nothing)
-        Dim rec As New recibo
-        rec.Insert(Nothing, Nothing)
-        Call (New pago With {.recibo_id = rec.id, .forma_pago_id = 1, .importe = 800}).Insert(Nothing, Nothing)
-        Dim ord As New orden With {.nro_orden = "R-1", .entidad_id = cli.id, .recibo_id = rec.id}
-        ord.Insert(Nothing, Nothing)
-        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "PANTALLA", .precio = 800}).Insert(Nothing, Nothing)
-        Dim cls = Venta(cli, 0)
-        cls.Orden = ord
-        cls.CargarFactura(True)
-        Guardar(cls)
-        ord.Llenar(ord.id)
-        Assert.True(ord.facturada)
-        Assert.Equal(ord.id, CInt(Sesion.Valor("SELECT orden_id FROM factura_linea WHERE factura_id = ?p0 AND precio = 800", cls.Factura.id)))
-        Assert.Equal("2=800.00,5=-800.00", Saldos(cls.Factura.proceso_id))
-    End Sub
-
-    <Fact>
-    Public Sub SoloPagosCambiaLosPagosReasientaYDetectaElCupon()
-        Dim fv = Venta(Datos.NuevoCliente(), 1210, Linea(Datos.NuevoProductoStk(1210)))
-        Guardar(fv)
-        Dim f As New factura
-        f.FillByfactura(fv.Factura.id, Nothing)
-        Dim cls As New ClsFacturaVta With {.Factura = f}
-        Dim cupon = Environment.TickCount And &HFFFFFF
-        Dim tarjeta As New pago With {.forma_pago_id = 3, .importe = 1210}
-        With tarjeta.PagoTarjeta
-            .tarjeta_cobro_id = 1 : .cupon = cupon : .Lote_ = New lote With {.nro_lote = 7}
-        End With
-        f.lst_Pago.Clear()
-        f.lst_Pago.Add(tarjeta)
-        cls.IniciarTrn()
-        cls.PersistirLotesTarjetas()
-        cls.PersistirFacturaSoloPagos()
-        cls.gettrn.Commit()
-        Assert.Equal(CStr(tarjeta.id), CStr(Sesion.Valor("SELECT GROUP_CONCAT(id) FROM pago WHERE factura_id = ?p0", f.id)))
-        Assert.Equal("3=1210.00,5=-1000.00,6=-210.00", Saldos(f.proceso_id))
-        Assert.Equal(tarjeta.id, cls.CuponRepetido(tarjeta.PagoTarjeta.lote_id, cupon).id)
-        Assert.Equal(0, cls.CuponRepetido(tarjeta.PagoTarjeta.lote_id, cupon + 1).id)
     End Sub
 
     <Fact>

@@ -1,25 +1,16 @@
-Imports System.IO
-Imports System.Reflection
 Imports modEntities
 Imports modFunciones
-Imports PdfSharp.Pdf.IO
 Imports Xunit
 
-''' <summary>What a save sets up reaching the database or the user: the communication line, advances,
-''' refinancing, the receipt printout, a new pre-invoice's lines and the electronic invoice's PDF.</summary>
+''' <summary>Saves from a pre-invoice and from a repair order on the screen, and what a save sets up reaching the
+''' database: the communication line, advances, refinancing.</summary>
 Public Class GrabacionTests
     Implements IDisposable
-
-    ''' <summary>The text of each report shown modally, which is then closed.</summary>
-    Private ReadOnly Reportes As New List(Of String)
 
     Public Sub New()
         Sesion.Abrir()
         Dialogos.ResponderMensajes(DialogResult.Yes)
-        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f)
-                                                                          Reportes.Add(f.ReportViewer1.Controls(0).Text)
-                                                                          f.Close()
-                                                                      End Sub, True)
+        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f) f.Close(), True)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -28,17 +19,11 @@ Public Class GrabacionTests
         Dialogos.Terminar()
     End Sub
 
-    ''' <summary>A dialog's own control.</summary>
-    Private Shared Function C(f As Form, nombre As String) As Object
-        Dim b = BindingFlags.NonPublic Or BindingFlags.Instance
-        Return If(f.GetType.GetField(nombre, b), f.GetType.GetField("_" & nombre, b)).GetValue(f)
-    End Function
-
     ''' <summary>A new invoice of cli on the screen with a product line of 1000, typed and entered.</summary>
     Private Shared Function Pantalla1000(cli As cliente) As FrmFacturaCliente
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(cli, False))
         frm.txtCodigoProducto.Text = Datos.NuevoProductoStk(1000).id
-        GetType(Control).GetMethod("OnKeyPress", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.txtCodigoProducto, {New KeyPressEventArgs(ChrW(13))})
+        Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
         Return frm
     End Function
 
@@ -66,8 +51,39 @@ Public Class GrabacionTests
         Return New factura_linea With {.servicio_id = servicio_id, .cantidad = 1, .precio = precio, .descripcion = "SERVICIO"}
     End Function
 
+    Private Shared Function Cuenta(sql As String, ParamArray valores() As Object) As Integer
+        Return CInt(Sesion.Valor("SELECT COUNT(*) FROM " & sql, valores))
+    End Function
+
     <Fact>
-    Public Sub OrdenDeReparacionGuardaSuLineaDeComunicacion()
+    Public Sub PrefacturaConTareaSeFacturaYLaCierra()
+        If Cuenta("comunicacion_estado WHERE nombre = 'INICIADA'") = 0 Then
+            Call (New comunicacion_estado With {.nombre = "INICIADA"}).Insert(Nothing, Nothing)
+            ClsEnumerados.Instancia.lst_ComunicacionEstado = Nothing
+        End If
+        Dim cli = Datos.NuevoCliente(), ps = Datos.NuevoProductoStk(300)
+        Dim pre = Venta(cli, New factura_linea With {.producto_stk_id = ps.id, .producto_id = ps.producto_id, .cantidad = 1, .precio = 300, .v_deposito_id = 1})
+        pre.Factura.lst_Pago.Add(New pago With {.forma_pago_id = 1, .importe = 300})
+        pre.Prefactura = New prefactura With {.Cliente = cli, .nro_prefactura = "1", .fecha = Date.Today, .usuario_id = 1, .sucursal_id = 1, .tipo_factura = "VENTA"}
+        pre.IniciarTrn()
+        pre.PersistirPrefactura(False)
+        pre.crearComunicionPreFactura()
+        pre.gettrn.Commit()
+        Dim tarea = dbTABLAS.Listar(Of tarea)("comunicacion_linea_id = ?p0", pre.Prefactura.comunicacion_linea_id).Single
+
+        Dim p As New prefactura
+        p.FillByprefactura(pre.Prefactura.id, Nothing)
+        Pantalla.Abrir(New FrmFacturaCliente(p, False)).btnGuardar.PerformClick()
+        p.Llenar(p.id)
+        Assert.True(p.baja)
+        Assert.Equal(1, Cuenta("movimiento WHERE factura_id = ?p0 AND producto_stk_id = ?p1 AND deposito_id = 2", p.factura_id, ps.id))
+        Assert.Equal(p.comunicacion_linea_id, CInt(Sesion.Valor("SELECT comunicacion_linea_id FROM factura WHERE id = ?p0", p.factura_id)))
+        tarea.Llenar(tarea.id)
+        Assert.Equal("FINALIZADA", tarea.estado)
+    End Sub
+
+    <Fact>
+    Public Sub OrdenDeReparacionSeFacturaConSuLineaDeComunicacion()
         Dim cli = Datos.NuevoCliente()
         Dim com As New comunicacion With {.entidad_id = cli.id}
         com.Insert(Nothing, Nothing)
@@ -75,11 +91,19 @@ Public Class GrabacionTests
         cl.Insert(Nothing, Nothing)
         Dim ord As New orden With {.nro_orden = "OR-" & cli.id, .entidad_id = cli.id}
         ord.Insert(Nothing, Nothing)
-        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "RELOJ", .precio = 800}).Insert(Nothing, Nothing)
-        Dim cls As New ClsFacturaVta With {.Orden = ord}
-        cls.CargarFactura(False)
-        Dim f = Guardar(cls, New pago With {.forma_pago_id = 1, .importe = 800})
-        Assert.Equal(ord.nro_orden & "|" & com.id, Sesion.Valor("SELECT CONCAT(l.observaciones, '|', l.comunicacion_id) FROM factura f JOIN comunicacion_linea l ON l.id = f.comunicacion_linea_id WHERE f.id = ?p0", f.id))
+        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "PANTALLA", .precio = 800}).Insert(Nothing, Nothing)
+        Dim frm = Pantalla.Abrir(New FrmFacturaCliente(ord, False))
+        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
+                                                                   Dialogos.Campo(f, "txtImporte").Text = "800"
+                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
+                                                               End Sub)
+        frm.btnModificarPago.PerformClick()
+        frm.btnGuardar.PerformClick()
+        ord.Llenar(ord.id)
+        Assert.True(ord.facturada)
+        Dim fac = dbTABLAS.Listar(Of factura)("entidad_id = ?p0", cli.id).Single
+        Assert.Equal(ord.id, CInt(Sesion.Valor("SELECT orden_id FROM factura_linea WHERE factura_id = ?p0 AND precio = 800", fac.id)))
+        Assert.Equal(ord.nro_orden & "|" & com.id, Sesion.Valor("SELECT CONCAT(observaciones, '|', comunicacion_id) FROM comunicacion_linea WHERE id = ?p0", fac.comunicacion_linea_id))
     End Sub
 
     <Fact>
@@ -102,10 +126,10 @@ Public Class GrabacionTests
             Dim frm = Pantalla1000(cli)
             frm.btnEliminarPago.PerformClick()
             Dialogos.Al(Of modTesoreria.DlgAnticiposCliente)(Function(f) True, Sub(f)
-                                                                                 Dim g = CType(C(f, "dgvAnticipos"), DataGridView)
+                                                                                 Dim g = CType(Dialogos.Campo(f, "dgvAnticipos"), DataGridView)
                                                                                  ofrecidos.Add(g.Rows.Count)
                                                                                  If g.Rows.Count > 0 Then g.Rows(0).Cells(0).Value = True
-                                                                                 CType(If(g.Rows.Count > 0, C(f, "btnAceptar"), f.CancelButton), Button).PerformClick()
+                                                                                 CType(If(g.Rows.Count > 0, Dialogos.Campo(f, "btnAceptar"), f.CancelButton), Button).PerformClick()
                                                                              End Sub)
             frm.btnBuscarAnticipo.PerformClick()
             frm.btnGuardar.PerformClick()
@@ -126,49 +150,6 @@ Public Class GrabacionTests
             Guardar(cls, ctacte(500, 1))
         Next
         Assert.Equal(2, CInt(Sesion.Valor("SELECT COUNT(*) FROM factura WHERE entidad_id = ?p0 AND tipo_factura = 'NOTA DE CREDITO'", cli.id)))
-    End Sub
-
-    <Fact>
-    Public Sub ComprobanteNoConciliadoSeVeAntesDeCerrar()
-        Dim cli = Datos.NuevoCliente()
-        Dim frm = Pantalla1000(cli)
-        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
-                                                                   CType(C(f, "txtImporte"), TextBox).Text = "1000"
-                                                                   CType(C(f, "btnAceptar"), Button).PerformClick()
-                                                               End Sub)
-        frm.btnModificarPago.PerformClick()
-        frm.btnGuardar.PerformClick()
-        Assert.True(frm.IsDisposed)
-        Assert.Contains("Nro. " & CStr(Sesion.Valor("SELECT nro_factura FROM factura WHERE entidad_id = ?p0", cli.id)), Reportes.Single)
-    End Sub
-
-    <Fact>
-    Public Sub PrefacturaNuevaTieneSusLineasUnaVez()
-        Dim cli = Datos.NuevoCliente()
-        Dim cls = Venta(cli, Linea(1000), Linea(500))
-        cls.Prefactura = New prefactura With {.Cliente = cli, .nro_prefactura = "1", .fecha = Date.Today, .usuario_id = 1, .sucursal_id = 1, .tipo_factura = "VENTA"}
-        cls.IniciarTrn()
-        cls.PersistirPrefactura(False)
-        cls.gettrn.Commit()
-        Assert.Equal(1500D, cls.Prefactura.v_Total)
-    End Sub
-
-    <Fact>
-    Public Sub PdfElectronicoImprimeLasObservaciones()
-        Dim pto As New pto_vta With {.nro = New Random().Next(1000, 9999), .nombre = "PV FE", .sucursal_id = 1, .tipos_fact_comprobantes = "TIPO_FACTURA=E;IMPRIMIR_OBSERVACIONES=SI"}
-        pto.Insert(Nothing, Nothing)
-        Call (New pto_vta_fiscal With {.pto_vta_id = pto.id, .modelo = "WS"}).Insert(Nothing, Nothing)
-        ClsEnumerados.Instancia.lstPtoVta = Nothing
-        Dim cls = Venta(Datos.NuevoCliente(), Linea(100))
-        cls.Factura.observacion = "ENTREGAR EN CASA"
-        Dim f = Guardar(cls, New pago With {.forma_pago_id = 1, .importe = 100})
-        Dim g As New DataGridView With {.SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AllowUserToAddRows = False,
-                                        .BindingContext = New BindingContext, .DataSource = New List(Of factura) From {f}}
-        g.SelectAll()
-        cls.ImprimirFacturas(cls.ImrimirFacturasActualizarPtoVenta(g, pto, False), pto, "")
-        Dim pdf = Path.Combine(parametro.GetValor("CARPETA PDF FACTURAS ELECTRONICAS"), "FACTURA_" & f.tipo & "_" & f.nro_factura & ".pdf")
-        Dim pagina = PdfReader.Open(pdf, PdfDocumentOpenMode.Import).Pages(0)
-        Assert.Contains("ENTREGAR EN CASA", Text.Encoding.ASCII.GetString(pagina.Contents.CreateSingleContent.Stream.UnfilteredValue))
     End Sub
 
 End Class

@@ -56,7 +56,7 @@ Public Class ImpresionTests
     <Fact>
     Public Sub SeleccionaYRenumeraElectronicasConCAEYGuardaPDF()
         Dim origen = NuevoPtoVta("")
-        Dim fe = NuevoPtoVta("TIPO_FACTURA=E", True)
+        Dim fe = NuevoPtoVta("TIPO_FACTURA=E;IMPRIMIR_OBSERVACIONES=SI", True)
         Dim hoy = Date.Today
         Dim f1 = NuevaFactura(origen, hoy, 1, 100)
         NuevaFactura(origen, hoy, 3, 50)
@@ -86,6 +86,9 @@ Public Class ImpresionTests
         For Each n In {n1, n2}
             Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(carpeta, "FACTURA_C_" & n & ".pdf")))
         Next
+        ' The point of sale prints the observations.
+        Dim pagina = PdfSharp.Pdf.IO.PdfReader.Open(Path.Combine(carpeta, "FACTURA_C_" & n1 & ".pdf"), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).Pages(0)
+        Assert.Contains(f1.observacion, Text.Encoding.ASCII.GetString(pagina.Contents.CreateSingleContent.Stream.UnfilteredValue))
     End Sub
 
     <Fact>

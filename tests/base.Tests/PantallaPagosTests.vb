@@ -9,10 +9,17 @@ Imports Xunit
 Public Class PantallaPagosTests
     Implements IDisposable
 
+    ''' <summary>The text of each receipt shown (modal), which is then closed.</summary>
+    Private Shared ReadOnly Reportes As New List(Of String)
+
     Public Sub New()
         Sesion.Abrir()
         Dialogos.ResponderMensajes(DialogResult.Yes)
-        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f) f.Close(), True)
+        Reportes.Clear()
+        Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f)
+                                                                          Reportes.Add(f.ReportViewer1.Controls(0).Text)
+                                                                          f.Close()
+                                                                      End Sub, True)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -67,12 +74,18 @@ Public Class PantallaPagosTests
         Pantalla.Evento(frm.cmsPagos, "Opening", New CancelEventArgs)
     End Sub
 
-    ''' <summary>An invoice of cli for 1000 on its current account, saved from the screen and read back.</summary>
-    Private Shared Function Guardada(cli As cliente) As factura
+    ''' <summary>An invoice of cli for 1000 on its current account, saved from the screen (the unit picked up
+    ''' later when retiro) and read back.</summary>
+    Private Shared Function Guardada(cli As cliente, Optional retiro As Boolean = False) As factura
+        If retiro Then
+            parametro.GetValor("USA RETIRO POSTERIOR", "0", "")
+            Sesion.Valor("UPDATE parametro SET valor = '1' WHERE nombre = 'USA RETIRO POSTERIOR'")
+        End If
         Dim frm = Abrir(1000, cli)
         Pagar("1000")
         frm.btnModificarPago.PerformClick()
         Assert.True(frm.btnGuardar.Enabled)
+        frm.chkRetiroPosterior.Checked = retiro
         frm.btnGuardar.PerformClick()
         Dim fac As New factura
         fac.FillByfactura(CInt(Sesion.Valor("SELECT MAX(id) FROM factura WHERE entidad_id = ?p0", cli.id)), Nothing)
@@ -162,8 +175,12 @@ Public Class PantallaPagosTests
     <Fact>
     Public Sub GuardarFacturaYSuNotaDeCreditoAlDepositoElegido()
         Dim cli = Datos.NuevoCliente()
-        Dim vta = Guardada(cli)
+        Dim vta = Guardada(cli, True)
         Assert.Contains("Forma de Pago: CTA CTE", Dialogos.Mensajes(0))
+        ' Not conciliated: its receipt is seen before the screen closes.
+        Assert.Contains("Nro. " & vta.nro_factura, Reportes.Single)
+        Dim oe = dbTABLAS.Listar(Of orden_entrega)("nro_factura = ?p0 AND entidad_id = ?p1", vta.nro_factura, cli.id).Single
+        Assert.Equal(2, oe.lstOrdenEntregaLinea.Single.deposito_id)
         Assert.Equal({"VENTA", "C", "2001-", "1"}, {vta.tipo_factura, vta.tipo, Left(vta.nro_factura, 5), CStr(vta.usuario_id)})
         With vta.lst_Pago.Single
             Assert.Equal({2D, 1000D, 1D}, {.forma_pago_id, .importe, .PagoCtaCte.cuotas})
@@ -182,6 +199,9 @@ Public Class PantallaPagosTests
         Dim nc = dbTABLAS.Listar(Of factura)("entidad_id = ?p0 AND tipo_factura = 'NOTA DE CREDITO'", cli.id).Single
         Assert.Equal(-1000D, nc.lst_Pago.Single.importe)
         Assert.Equal(2, Sesion.Valor("SELECT deposito_id FROM movimiento WHERE producto_stk_id = ?p0 ORDER BY id DESC LIMIT 1", vta.lst_FacturaLinea.Single.producto_stk_id))
+        ' The credit note cancels the delivery order.
+        oe.Llenar(oe.id)
+        Assert.True(oe.cerrada AndAlso oe.vEstaAnulada)
     End Sub
 
     <Fact>
