@@ -56,10 +56,6 @@ Public Class FacturaVtaTests
         Return CStr(Sesion.Valor("SELECT CONCAT(e.nombre, ' ', m.deposito_id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.producto_stk_id = ?p0 ORDER BY m.fechahora DESC, m.id DESC LIMIT 1", ps.id))
     End Function
 
-    Private Shared Function Cuenta(sql As String, ParamArray valores() As Object) As Integer
-        Return CInt(Sesion.Valor("SELECT COUNT(*) FROM " & sql, valores))
-    End Function
-
     <Fact>
     Public Sub FacturaVendeLaUnidadCobraYAsientaPorMoneda()
         Dim usd = dbTABLAS.Listar(Of forma_pago)("nombre = 'TEST DOLARES'").FirstOrDefault
@@ -76,10 +72,10 @@ Public Class FacturaVtaTests
         cls.Factura.lst_Pago.Add(New pago With {.forma_pago_id = usd.id, .importe = 1})
         Guardar(cls)
         Dim f = cls.Factura
-        Assert.Equal(1, Cuenta("factura_linea WHERE factura_id = ?p0", f.id))
+        Assert.Equal(1, Sesion.Cuenta("factura_linea WHERE factura_id = ?p0", f.id))
         Assert.True(CBool(Sesion.Valor("SELECT vendido FROM producto_stk WHERE id = ?p0", ps.id)))
         Assert.Equal("VENTA 1", Estado(ps))
-        Assert.Equal(2, Cuenta("pago WHERE factura_id = ?p0 AND proceso_id = ?p1", f.id, f.proceso_id))
+        Assert.Equal(2, Sesion.Cuenta("pago WHERE factura_id = ?p0 AND proceso_id = ?p1", f.id, f.proceso_id))
         Assert.Equal("1=210.00,5=-173.55,6=-36.45,U1=1.00,U5=-0.83,U6=-0.17", Saldos(f.proceso_id))
         Assert.Equal(cli.id, CInt(Sesion.Valor("SELECT cliente_id FROM cliente_sucursal WHERE id = ?p0", suc.id)))
         Assert.Equal(CStr(suc.id), f.getAdicional("cliente_sucursal_id"))
@@ -99,7 +95,7 @@ Public Class FacturaVtaTests
             If obs = "A" Then Assert.Equal(300D, cls.Prefactura.v_Total)
         Next
         Dim id = cls.Prefactura.id
-        Assert.Equal({1, 1}, {Cuenta("prefactura_linea WHERE prefactura_id = ?p0", id), Cuenta("prefactura_pago WHERE prefactura_id = ?p0", id)})
+        Assert.Equal({1, 1}, {Sesion.Cuenta("prefactura_linea WHERE prefactura_id = ?p0", id), Sesion.Cuenta("prefactura_pago WHERE prefactura_id = ?p0", id)})
         Assert.Equal("PREFACTURA EGRESO 1,PREFACTURA INGRESO 2", CStr(Sesion.Valor("SELECT GROUP_CONCAT(e.nombre, ' ', m.deposito_id ORDER BY m.id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.prefactura_id = ?p0", id)))
         Assert.Equal("PREFACTURA INGRESO 2", Estado(ps))
         Assert.Contains("Observaciones: A->B", CStr(Sesion.Valor("SELECT log FROM log WHERE accion = 'MODIFICACION PREVENTA' AND adicionales = CONCAT('id=', ?p0)", id)))
@@ -126,7 +122,7 @@ Public Class FacturaVtaTests
         Assert.StartsWith("No está configurado el parámetro 'DEPOSITO RESERVADOS'", mensajes(0))
         Assert.StartsWith("No es correcto el parámetro DEPOSITO RESERVADOS", mensajes(1))
         Assert.Equal("2", parametro.GetValor("DEPOSITO RESERVADOS", "0", "", 1))
-        Assert.Equal({0, 0, 1}, {Cuenta("factura WHERE entidad_id = ?p0", cli.id), Cuenta("prefactura WHERE entidad_id = ?p0", cli.id), Cuenta("movimiento WHERE producto_stk_id = ?p0", ps.id)})
+        Assert.Equal({0, 0, 1}, {Sesion.Cuenta("factura WHERE entidad_id = ?p0", cli.id), Sesion.Cuenta("prefactura WHERE entidad_id = ?p0", cli.id), Sesion.Cuenta("movimiento WHERE producto_stk_id = ?p0", ps.id)})
     End Sub
 
     <Fact>

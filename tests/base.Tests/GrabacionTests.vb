@@ -51,13 +51,9 @@ Public Class GrabacionTests
         Return New factura_linea With {.servicio_id = servicio_id, .cantidad = 1, .precio = precio, .descripcion = "SERVICIO"}
     End Function
 
-    Private Shared Function Cuenta(sql As String, ParamArray valores() As Object) As Integer
-        Return CInt(Sesion.Valor("SELECT COUNT(*) FROM " & sql, valores))
-    End Function
-
     <Fact>
     Public Sub PrefacturaConTareaSeFacturaYLaCierra()
-        If Cuenta("comunicacion_estado WHERE nombre = 'INICIADA'") = 0 Then
+        If Sesion.Cuenta("comunicacion_estado WHERE nombre = 'INICIADA'") = 0 Then
             Call (New comunicacion_estado With {.nombre = "INICIADA"}).Insert(Nothing, Nothing)
             ClsEnumerados.Instancia.lst_ComunicacionEstado = Nothing
         End If
@@ -76,7 +72,7 @@ Public Class GrabacionTests
         Pantalla.Abrir(New FrmFacturaCliente(p, False)).btnGuardar.PerformClick()
         p.Llenar(p.id)
         Assert.True(p.baja)
-        Assert.Equal(1, Cuenta("movimiento WHERE factura_id = ?p0 AND producto_stk_id = ?p1 AND deposito_id = 2", p.factura_id, ps.id))
+        Assert.Equal(1, Sesion.Cuenta("movimiento WHERE factura_id = ?p0 AND producto_stk_id = ?p1 AND deposito_id = 2", p.factura_id, ps.id))
         Assert.Equal(p.comunicacion_linea_id, CInt(Sesion.Valor("SELECT comunicacion_linea_id FROM factura WHERE id = ?p0", p.factura_id)))
         tarea.Llenar(tarea.id)
         Assert.Equal("FINALIZADA", tarea.estado)

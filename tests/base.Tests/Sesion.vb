@@ -20,4 +20,9 @@ Public Module Sesion
         End Using
     End Function
 
+    ''' <summary>How many rows: "tabla WHERE ...".</summary>
+    Public Function Cuenta(sql As String, ParamArray valores() As Object) As Integer
+        Return CInt(Valor("SELECT COUNT(*) FROM " & sql, valores))
+    End Function
+
 End Module
