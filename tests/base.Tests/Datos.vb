@@ -31,4 +31,14 @@ Public Module Datos
         Return cli
     End Function
 
+    ''' <summary>The id of a service of this tipo, made when the database has none.</summary>
+    Public Function ServicioId(tipo As String) As Integer
+        Dim s = dbTABLAS.Listar(Of servicio)("tipo = ?p0", tipo).FirstOrDefault
+        If s Is Nothing Then
+            s = New servicio With {.tipo = tipo, .descripcion = tipo}
+            s.Insert(Nothing, Nothing)
+        End If
+        Return s.id
+    End Function
+
 End Module

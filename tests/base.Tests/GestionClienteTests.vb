@@ -21,15 +21,6 @@ Public Class GestionClienteTests
         Return CDec(Sesion.Valor(sql, v))
     End Function
 
-    Private Shared Function ServicioId(tipo As String) As Integer
-        Dim s = dbTABLAS.Listar(Of servicio)("tipo = ?p0", tipo).FirstOrDefault
-        If s Is Nothing Then
-            s = New servicio With {.tipo = tipo, .descripcion = tipo}
-            s.Insert(Nothing, Nothing)
-        End If
-        Return s.id
-    End Function
-
     ''' <summary>A payment; a CTA CTE one (forma 2) in cuotas instalments, the first due today.</summary>
     Private Shared Function Pago(fp As Integer, importe As Decimal, Optional cuotas As Integer = 1) As pago
         Dim p As New pago With {.forma_pago_id = fp, .importe = importe}
@@ -43,7 +34,7 @@ Public Class GestionClienteTests
         With cls.Factura
             .tipo_factura = "VENTA" : .tipo = "X" : .fecha = Hoy : .Cliente = Cli : .pto_vta_id = 1 : .sucursal_id = 1 : .usuario_id = 1
             .nro_factura = "0001-" & modFunciones.CerosAIzq(.ReturnLastNro(1, "X", False, 1), 8)
-            If precio > 0 Then .lst_FacturaLinea.Add(New factura_linea With {.servicio_id = ServicioId("SERVICIO"), .cantidad = 1, .precio = precio})
+            If precio > 0 Then .lst_FacturaLinea.Add(New factura_linea With {.servicio_id = Datos.ServicioId("SERVICIO"), .cantidad = 1, .precio = precio})
             .lst_Pago.AddRange(pagos)
         End With
         antes?.Invoke(cls)
@@ -171,7 +162,7 @@ Public Class GestionClienteTests
         Facturar(1000, {Pago(2, 1000, 2)})
         Facturar(300, {Pago(2, 300)})
         Dim cob As New ClsCobranzas With {.Cliente = Cli}
-        ServicioId("REFINANCIACION")
+        Datos.ServicioId("REFINANCIACION")
         Dim b = Facturar(0, {Pago(2, 1300, 4)}, Sub(cls)
                                                      cob.Factura = cls.Factura
                                                      cob.AgregarCuotasAFactura(cob.FillListByEstadoCuenta(Cli.id, Date.MinValue, Date.MinValue), cls.FacturaLinea)

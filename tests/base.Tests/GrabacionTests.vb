@@ -35,10 +35,10 @@ Public Class GrabacionTests
     End Function
 
     ''' <summary>Saves the sale as the screen does (type X, next number of point of sale 1), paid with pago.</summary>
-    Private Shared Function Guardar(cls As ClsFacturaVta, pago As pago) As factura
+    Private Shared Function Guardar(cls As ClsFacturaVta, pago As pago, Optional nro As String = "") As factura
         With cls.Factura
             .tipo_factura = "VENTA" : .tipo = "X" : .fecha = Date.Today : .pto_vta_id = 1 : .sucursal_id = 1 : .usuario_id = 1
-            .nro_factura = "0001-" & CerosAIzq(.ReturnLastNro(1, "X", .conciliado, 1), 8)
+            .nro_factura = If(nro <> "", nro, "0001-" & CerosAIzq(.ReturnLastNro(1, "X", .conciliado, 1), 8))
             .lst_Pago.Add(pago)
         End With
         cls.IniciarTrn()
@@ -138,7 +138,8 @@ Public Class GrabacionTests
     Public Sub RefinanciarLaSegundaCuotaDeUnComprobante()
         Dim cli = Datos.NuevoCliente()
         Dim ctacte = Function(importe As Decimal, cuotas As Integer) New pago With {.forma_pago_id = 2, .importe = importe, .PagoCtaCte = New pago_ctacte With {.cuotas = cuotas, .vencimiento = Date.Today}}
-        Dim v = Guardar(Venta(cli, Linea(1000)), ctacte(1000, 2))
+        ' The ledger names a voucher by its number alone: the voucher's must not be one a credit note takes.
+        Dim v = Guardar(Venta(cli, Linea(1000)), ctacte(1000, 2), "0009-" & CerosAIzq(cli.id, 8))
         For cuota = 1 To 2
             Dim cls = Venta(cli)
             Dim cob As New ClsCobranzas With {.Cliente = cli, .Factura = cls.Factura}
