@@ -158,7 +158,7 @@ Public Class dbTABLAS
     End Function
 
     ''' <summary>"?pN,?pN+1,..." for the list's items, which it adds to valores (N = their count before).</summary>
-    Public Shared Function Marcadores(lista As IEnumerable(Of Integer), valores As List(Of Object)) As String
+    Public Shared Function Marcadores(Of T)(lista As IEnumerable(Of T), valores As List(Of Object)) As String
         Dim n = valores.Count
         valores.AddRange(lista.Cast(Of Object))
         Return String.Join(",", lista.Select(Function(x, i) "?p" & (n + i)))

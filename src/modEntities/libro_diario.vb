@@ -174,9 +174,7 @@ Public Class libro_diario
                                                   Optional cuenta_id As Integer = 0, Optional excluirIds As List(Of Integer) = Nothing) As List(Of libro_diario)
         If comprobantes Is Nothing OrElse comprobantes.Count = 0 Then Return New List(Of libro_diario)
         Dim valores As New List(Of Object) From {entidad_id, cuenta_id}
-        valores.AddRange(comprobantes)
-        Dim condicion = "entidad_id = ?p0 AND (?p1 = 0 OR cuenta_id = ?p1) AND comprobante IN (" &
-                        String.Join(",", comprobantes.Select(Function(c, i) "?p" & (i + 2))) & ")"
+        Dim condicion = "entidad_id = ?p0 AND (?p1 = 0 OR cuenta_id = ?p1) AND comprobante IN (" & Marcadores(comprobantes, valores) & ")"
         If excluirIds IsNot Nothing AndAlso excluirIds.Count > 0 Then condicion &= " AND id NOT IN (" & Marcadores(excluirIds, valores) & ")"
         Return Listar(Of libro_diario)(condicion & " ORDER BY id", valores.ToArray)
     End Function

@@ -105,7 +105,7 @@ Public Class ClsVentaContable
         ' that DlgAnticiposCliente offers it by.
         Dim sena = parametro.GetValor("SERVICIO SENA")
         Dim senas = lineas.Where(Function(l) monedaId = 1 AndAlso l.servicio_id > 0 AndAlso CStr(l.servicio_id) = sena AndAlso l.precio > 0 AndAlso l.v_LibroDiario.id = 0).Sum(Function(l) l.v_Subtotal - l.vImporteIva)
-        asentar(CuentaParametro(ParamCuentaVentas), senas, False, vencimiento).capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO"))
+        If senas <> 0 Then asentar(CuentaParametro(ParamCuentaVentas), senas, False, vencimiento).capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO"))
         asentar(CuentaParametro(ParamCuentaVentas), totalDebe - intereses - iva - senas, False, vencimiento)
 
         libro_diario.AsientoContable(asientos, sesion.getConn, sesion.getTrn)

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports System.Reflection
 Imports modEntities
 Imports modFunciones
 Imports modTesoreria
@@ -27,13 +26,8 @@ Public Class PantallaPagosTests
         Dialogos.Terminar()
     End Sub
 
-    Private Shared Function C(f As Form, nombre As String) As Object
-        Dim b = BindingFlags.NonPublic Or BindingFlags.Instance
-        Return If(f.GetType.GetField(nombre, b), f.GetType.GetField("_" & nombre, b)).GetValue(f)
-    End Function
-
     Private Shared Function Fac(frm As Form) As factura
-        Return CType(C(frm, "Cls"), ClsFacturaVta).Factura
+        Return CType(Dialogos.Campo(frm, "Cls"), ClsFacturaVta).Factura
     End Function
 
     ''' <summary>The payments as the grid shows them.</summary>
@@ -58,8 +52,8 @@ Public Class PantallaPagosTests
     Private Shared Sub Pagar(importe As String, Optional accion As Action(Of Form) = Nothing)
         Al(Of FrmPago)(Sub(f)
                            accion?.Invoke(f)
-                           If importe IsNot Nothing Then C(f, "txtImporte").Text = importe
-                           C(f, "btnAceptar").PerformClick()
+                           If importe IsNot Nothing Then Dialogos.Campo(f, "txtImporte").Text = importe
+                           Dialogos.Campo(f, "btnAceptar").PerformClick()
                        End Sub)
     End Sub
 
@@ -103,7 +97,7 @@ Public Class PantallaPagosTests
         Menu(frm)
         Assert.True(frm.btnVuelto.Enabled)
         Dim sugerido = ""
-        Pagar(Nothing, Sub(f) sugerido = C(f, "txtImporte").Text)
+        Pagar(Nothing, Sub(f) sugerido = Dialogos.Campo(f, "txtImporte").Text)
         frm.btnVuelto.PerformClick()
         Assert.Equal((200D).ToString("0.00"), sugerido)
         Assert.Equal({1200D, -200D}, Pagos(frm).Select(Function(p) p.importe))
@@ -119,7 +113,7 @@ Public Class PantallaPagosTests
         frm.cbxFormaPago.SelectedValue = 2
         frm.nudCuotas.Value = 2
         Dim forma = ""
-        Pagar("900", Sub(f) forma = C(f, "cbxFormaPago").Text)
+        Pagar("900", Sub(f) forma = Dialogos.Campo(f, "cbxFormaPago").Text)
         Menu(frm)
         frm.btnAgregarPago.PerformClick()
         Assert.Equal("CTA CTE", forma)
@@ -149,9 +143,9 @@ Public Class PantallaPagosTests
 
         frm.btnEliminarPago.PerformClick()
         Pagar(Nothing, Sub(f)
-                           C(f, "cbxTarjeta").SelectedValue = 1
-                           C(f, "txtLote").Text = "5"
-                           C(f, "txtCupon").Text = "77"
+                           Dialogos.Campo(f, "cbxTarjeta").SelectedValue = 1
+                           Dialogos.Campo(f, "txtLote").Text = "5"
+                           Dialogos.Campo(f, "txtCupon").Text = "77"
                        End Sub)
         Pantalla.Tecla(frm.cbxFormaPago, "t"c)
         Dim tarjeta = Pagos(frm).Single
@@ -162,7 +156,7 @@ Public Class PantallaPagosTests
 
         Menu(frm)
         Assert.True(frm.btnAnularCupon.Available)
-        Al(Of FrmIngresar)(Sub(f) C(f, "btnAceptar").PerformClick())
+        Al(Of FrmIngresar)(Sub(f) Dialogos.Campo(f, "btnAceptar").PerformClick())
         frm.btnAnularCupon.PerformClick()
         Dim anula = Pagos(frm).Last
         Assert.Equal({-1200D, 78D}, {anula.importe, anula.PagoTarjeta.cupon})
@@ -188,8 +182,8 @@ Public Class PantallaPagosTests
         Assert.Equal(1000D, CDec(Sesion.Valor("SELECT SUM(debe) FROM libro_diario WHERE proceso_id = ?p0 AND cuenta_id = 2", vta.proceso_id)))
 
         Al(Of FrmIngresar)(Sub(f)
-                               C(f, "cbxLista").SelectedValue = 2
-                               C(f, "btnAceptar").PerformClick()
+                               Dialogos.Campo(f, "cbxLista").SelectedValue = 2
+                               Dialogos.Campo(f, "btnAceptar").PerformClick()
                            End Sub)
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(vta, Nothing))
         Assert.Equal("Nota de Credito", frm.lblTitulo.Text)
@@ -260,8 +254,8 @@ Public Class PantallaPagosTests
         Assert.True(valida.Cancel)
 
         Al(Of modEntidad.FrmAsociado)(Sub(f)
-                                          C(f, "txtApeyNom").Text = "NUEVO NOMBRE"
-                                          C(f, "txtCuil").Text = "20123456786"
+                                          Dialogos.Campo(f, "txtApeyNom").Text = "NUEVO NOMBRE"
+                                          Dialogos.Campo(f, "txtCuil").Text = "20123456786"
                                           f.Controls.OfType(Of Button).First(Function(b) b.Text = "Guardar").PerformClick()
                                       End Sub)
         frm.btnModificarCliente.PerformClick()
@@ -305,16 +299,16 @@ Public Class PantallaPagosTests
 
         Dim frm = Abrir(500, cli)
         Al(Of DlgAnticiposCliente)(Sub(f)
-                                       C(f, "dgvAnticipos").Rows(0).Cells(0).Value = True
-                                       C(f, "btnAceptar").PerformClick()
+                                       Dialogos.Campo(f, "dgvAnticipos").Rows(0).Cells(0).Value = True
+                                       Dialogos.Campo(f, "btnAceptar").PerformClick()
                                    End Sub)
         frm.btnBuscarAnticipo.PerformClick()
         Assert.Equal(-300D, Fac(frm).lst_FacturaLinea.Last.precio)
         Assert.Equal(String.Format("Total: {0:c}", 200D), frm.lblTotalFactura.Text)
 
         Al(Of DlgCuotasCliente)(Sub(f)
-                                    C(f, "dgvCuotas").Rows(0).Cells(0).Value = True
-                                    C(f, "btnAceptar").PerformClick()
+                                    Dialogos.Campo(f, "dgvCuotas").Rows(0).Cells(0).Value = True
+                                    Dialogos.Campo(f, "btnAceptar").PerformClick()
                                 End Sub)
         frm.btnRefinanciacion.PerformClick()
         Assert.Equal(1000D, Fac(frm).lst_FacturaLinea.Last.precio)
