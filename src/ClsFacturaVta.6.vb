@@ -143,11 +143,16 @@ Partial Public Class ClsFacturaVta
         ' Set after any renumbering, so the stored value matches the number actually inserted.
         fac.setAdicional("nro_factura_remito", fac.nro_factura)
         ' The communication line (an order's, else a new one) goes in with the invoice; one already
-        ' stored (the pre-invoice's) stays as it is.
-        If fac.Comunicacion_linea.id = 0 Then
-            ClsCom.Comunicacion_linea = fac.Comunicacion_linea
+        ' stored (the pre-invoice's) stays as it is. A retry after a rolled-back save writes again the
+        ' line that save wrote.
+        Dim linea = If(_comunicacion_linea_grabada, fac.Comunicacion_linea)
+        If linea.id = 0 OrElse linea Is _comunicacion_linea_grabada Then
+            _comunicacion_linea_grabada = linea
+            linea.id = 0
+            ClsCom.Comunicacion_linea = linea
             ClsCom.PersistirComunicacion(0)
-            fac.comunicacion_linea_id = fac.Comunicacion_linea.id
+            fac.Comunicacion_linea = linea
+            fac.comunicacion_linea_id = linea.id
         End If
         ' The invoice must be inserted before its lines and movements, which all take fac.id.
         fac.Insert(getConn, gettrn)

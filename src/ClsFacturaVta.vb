@@ -3,6 +3,8 @@ Partial Public Class ClsFacturaVta
 
     Private ClsCom As New modComunicacion.ClsComunicacion(modEntities.ClsVariablesSesion.Instancia)
     Private _orden As modEntities.orden
+    ''' <summary>The communication line the invoice's save inserted (written again when that save is retried).</summary>
+    Private _comunicacion_linea_grabada As modEntities.comunicacion_linea
     Private _lst_ProductosQueNoSeCargaron As New List(Of modEntities.producto)
     Private _lst_ProductosStkQueNoSeCargaron As New List(Of modEntities.producto_stk)
     Private _lst_Factura As New List(Of modEntities.factura)

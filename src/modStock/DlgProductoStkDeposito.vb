@@ -21,19 +21,16 @@ Public Class DlgProductoStkDeposito
 
     Private ReadOnly _deposito_id As Integer
     Private ReadOnly _excluir As New HashSet(Of Integer)
-    Private ReadOnly _esId As Boolean
 
     ''' <param name="buscados">Units already found (shown first instead of a search when there are any).</param>
     ''' <param name="texto">The text to search at start.</param>
     ''' <param name="excluir">Units already on the invoice: never offered.</param>
     ''' <param name="deposito">The depot (a deposito, or its id) whose stock is searched; Nothing = any depot.</param>
-    ''' <param name="esId">The text is a number that is a stock id: only that unit is searched.</param>
     Public Sub New(buscados As List(Of producto_stk), b2 As Boolean, texto As String, b4 As Boolean, excluir As List(Of producto_stk),
                    deposito As Object, b7 As Boolean, b8 As Boolean, b9 As Boolean, b10 As Boolean, b11 As Boolean,
                    n12 As Integer, o13 As Object, esId As Boolean, b15 As Boolean, o16 As Object, n17 As Integer,
                    b18 As Boolean, b19 As Boolean, o20 As Object, b21 As Boolean, o22 As Object)
         _deposito_id = ClsProductoStkExt.IdDeposito(deposito)
-        _esId = esId
         If excluir IsNot Nothing Then
             For Each ps In excluir.Where(Function(x) x IsNot Nothing AndAlso x.id > 0)
                 _excluir.Add(ps.id)
@@ -85,7 +82,7 @@ Public Class DlgProductoStkDeposito
     End Sub
 
     ''' <summary>The units in stock in the depot whose id is the text, or whose code or description holds every
-    ''' word of it (unless the text is a stock id), then the products without stock control that match; at most
+    ''' word of it, then the products without stock control that match, at their sale price; at most
     ''' MaxFilas units.</summary>
     Private Sub Buscar(avisar As Boolean)
         Dim texto = txtBuscar.Text.Trim
@@ -99,7 +96,7 @@ Public Class DlgProductoStkDeposito
         Dim where = If(condiciones.Count > 0, "(" & String.Join(" AND ", condiciones) & ")", "1=1")
         Dim idBuscado As Integer
         If Integer.TryParse(texto, idBuscado) AndAlso idBuscado > 0 Then
-            where = "(ps.id = ?p" & valores.Count & If(_esId, ")", " OR " & where & ")")
+            where = "(ps.id = ?p" & valores.Count & " OR " & where & ")"
             valores.Add(idBuscado)
         End If
 
@@ -123,9 +120,9 @@ Public Class DlgProductoStkDeposito
             Dim prod As producto = Nothing
             If productos.TryGetValue(ps.producto_id, prod) Then ps.Producto = prod
         Next
-        If Not _esId AndAlso condiciones.Count > 0 Then
+        If condiciones.Count > 0 Then
             lista.AddRange(dbTABLAS.Listar(Of producto)("id IN (SELECT p.id FROM producto p WHERE NOT p.es_producto_stk AND " & String.Join(" AND ", condiciones) &
-                                                        ")", valores.ToArray).Select(Function(p) New producto_stk With {.Producto = p}))
+                                                        ")", valores.ToArray).Select(Function(p) New producto_stk With {.Producto = p, .precio = p.ObtenerPrecioVtaCliente(p.lstProductoCalculo, Nothing)}))
         End If
         Mostrar(lista.OrderBy(Function(x) x.descripcion).ThenBy(Function(x) x.id).ToList)
         If lista.Count = 0 AndAlso avisar Then

@@ -27,6 +27,27 @@ Public Class GrabacionTests
         Return frm
     End Function
 
+    ''' <summary>The payment's amount typed in its dialog (Modificar pago).</summary>
+    Private Shared Sub Pagar(frm As FrmFacturaCliente, importe As Decimal)
+        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
+                                                                   Dialogos.Campo(f, "txtImporte").Text = CStr(importe)
+                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
+                                                               End Sub)
+        frm.btnModificarPago.PerformClick()
+    End Sub
+
+    ''' <summary>A repair order of cli with a line of this price on a communication line of com, its own.</summary>
+    Private Shared Function Orden(cli As cliente, precio As Decimal, ByRef com As comunicacion) As orden
+        com = New comunicacion With {.entidad_id = cli.id}
+        com.Insert(Nothing, Nothing)
+        Dim cl As New comunicacion_linea With {.comunicacion_id = com.id}
+        cl.Insert(Nothing, Nothing)
+        Dim ord As New orden With {.nro_orden = "OR-" & cli.id, .entidad_id = cli.id}
+        ord.Insert(Nothing, Nothing)
+        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "PANTALLA", .precio = precio}).Insert(Nothing, Nothing)
+        Return ord
+    End Function
+
     Private Shared Function Venta(cli As cliente, ParamArray lineas() As factura_linea) As ClsFacturaVta
         Dim cls As New ClsFacturaVta
         cls.Factura.Cliente = cli
@@ -81,25 +102,39 @@ Public Class GrabacionTests
     <Fact>
     Public Sub OrdenDeReparacionSeFacturaConSuLineaDeComunicacion()
         Dim cli = Datos.NuevoCliente()
-        Dim com As New comunicacion With {.entidad_id = cli.id}
-        com.Insert(Nothing, Nothing)
-        Dim cl As New comunicacion_linea With {.comunicacion_id = com.id}
-        cl.Insert(Nothing, Nothing)
-        Dim ord As New orden With {.nro_orden = "OR-" & cli.id, .entidad_id = cli.id}
-        ord.Insert(Nothing, Nothing)
-        Call (New orden_linea With {.orden_id = ord.id, .comunicacion_linea_id = cl.id, .descripcion = "PANTALLA", .precio = 800}).Insert(Nothing, Nothing)
+        Dim com As comunicacion = Nothing
+        Dim ord = Orden(cli, 800, com)
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(ord, False))
-        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
-                                                                   Dialogos.Campo(f, "txtImporte").Text = "800"
-                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
-                                                               End Sub)
-        frm.btnModificarPago.PerformClick()
+        Pagar(frm, 800)
         frm.btnGuardar.PerformClick()
         ord.Llenar(ord.id)
         Assert.True(ord.facturada)
         Dim fac = dbTABLAS.Listar(Of factura)("entidad_id = ?p0", cli.id).Single
         Assert.Equal(ord.id, CInt(Sesion.Valor("SELECT orden_id FROM factura_linea WHERE factura_id = ?p0 AND precio = 800", fac.id)))
         Assert.Equal(ord.nro_orden & "|" & com.id, Sesion.Valor("SELECT CONCAT(observaciones, '|', comunicacion_id) FROM comunicacion_linea WHERE id = ?p0", fac.comunicacion_linea_id))
+    End Sub
+
+    <Fact>
+    Public Sub GuardarRechazadoPorUnaUnidadVendidaSeReintentaConSuLineaDeComunicacion()
+        For Each deOrden In {False, True}
+            Dim cli = Datos.NuevoCliente()
+            Dim frm = If(deOrden, Pantalla.Abrir(New FrmFacturaCliente(Orden(cli, 1000, Nothing), False)), Pantalla1000(cli))
+            ' A unit sold meanwhile refuses the save; its line removed, the save is retried.
+            Dim vendida = Datos.NuevoProductoStk(500)
+            frm.txtCodigoProducto.Text = vendida.id
+            Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
+            Pagar(frm, 1500)
+            Sesion.Valor("UPDATE producto_stk SET vendido = 1 WHERE id = ?p0", vendida.id)
+            Dim lineas = Sesion.Cuenta("comunicacion_linea")
+            frm.btnGuardar.PerformClick()
+            Assert.Contains(Dialogos.Mensajes, Function(m) m.Contains("No se encuentra stock"))
+            frm.dgvLineas.CurrentCell = frm.dgvLineas.Rows(1).Cells(frm.descripcion.Index)
+            Pantalla.Menu(frm.cmsLinea, frm.btnEliminarTodaLinea)
+            Pagar(frm, 1000)
+            frm.btnGuardar.PerformClick()
+            Assert.Equal(lineas + 1, Sesion.Cuenta("comunicacion_linea"))
+            Assert.Equal(1, Sesion.Cuenta("factura f JOIN comunicacion_linea l ON l.id = f.comunicacion_linea_id JOIN comunicacion c ON c.id = l.comunicacion_id WHERE f.entidad_id = ?p0", cli.id))
+        Next
     End Sub
 
     <Fact>

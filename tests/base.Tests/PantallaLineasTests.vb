@@ -36,20 +36,20 @@ Public Class PantallaLineasTests
         Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
     End Sub
 
-    ''' <summary>"Producto" for the text: the rows the search dialog lists, which it accepts when there are any.</summary>
-    Private Function Buscar(texto As String) As Integer
-        Dim filas = -1
+    ''' <summary>"Producto" for the text (or the text typed in the code box and Enter): the rows the search dialog
+    ''' lists, as "descripcion precio", which it accepts when there are any.</summary>
+    Private Function Buscar(texto As String, Optional enter As Boolean = False) As String()
+        Dim filas As String() = Nothing
         Dialogos.Al(Of modStock.DlgProductoStkDeposito)(Function(f) True, Sub(f)
-                                                                            filas = f.Controls.OfType(Of DataGridView).Single.Rows.Count
-                                                                            Dialogos.Boton(f, If(filas > 0, "Aceptar", "Cancelar"))
+                                                                            filas = f.Controls.OfType(Of DataGridView).Single.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(3).Value & " " & r.Cells(4).Value)).ToArray
+                                                                            Dialogos.Boton(f, If(filas.Length > 0, "Aceptar", "Cancelar"))
                                                                         End Sub)
-        frm.txtCodigoProducto.Text = texto
-        frm.btnBuscarProducto.PerformClick()
+        If enter Then Codigo(texto) Else frm.txtCodigoProducto.Text = texto : frm.btnBuscarProducto.PerformClick()
         Return filas
     End Function
 
-    ''' <summary>A product without stock (no stock product, its only unit sold), found by its description and
-    ''' added with the quantity typed.</summary>
+    ''' <summary>A product without stock (no stock product, its only unit sold), found at its price by its numeric
+    ''' code typed in the code box, and added with the quantity typed.</summary>
     Private Function SinStock(precio As Decimal, cant As Integer) As producto
         Dim s = Datos.NuevoProductoStk(precio)
         s.vendido = True
@@ -57,7 +57,7 @@ Public Class PantallaLineasTests
         s.Producto.es_producto_stk = False
         s.Producto.Update(Nothing, Nothing)
         Al(Of modFunciones.FrmIngresar)(cant)
-        Assert.Equal(1, Buscar(s.descripcion))
+        Assert.Equal({s.descripcion & " " & precio.ToString("N2")}, Buscar(s.cod_bar, True))
         Return s.Producto
     End Function
 
@@ -153,9 +153,7 @@ Public Class PantallaLineasTests
         Codigo(a.id) : Codigo(a2.id) : Codigo(a3.id) : Codigo(a.id)
         Assert.Equal({a.descripcion & " x3 = 300"}, Filas)
         Fila(0) : Al(Of modStock.DlgProductoStkDetalle)(New List(Of producto_stk) From {a3}) : Menu(frm.btnEliminarLinea)
-        ' The search finds a product by its description; a typed number is only a stock id, never a code.
-        Assert.Equal(1, Buscar(b.descripcion))
-        Assert.Equal(0, Buscar(Datos.NuevoProductoStk(1D).cod_bar))
+        Assert.Single(Buscar(b.descripcion))
         Dim serv As New servicio With {.descripcion = "SERV " & b.id, .importe = 25D}
         serv.Insert(Nothing, Nothing)
         Al(Of modVentas.FrmServicios)(serv)
