@@ -42,6 +42,15 @@ Public Module Dialogos
         Return If(f.GetType.GetField(nombre, b), f.GetType.GetField("_" & nombre, b)).GetValue(f)
     End Function
 
+    ''' <summary>The next payment dialog (FrmPago): accion sees it, the amount (when given) is typed and accepted.</summary>
+    Public Sub Pagar(importe As String, Optional accion As Action(Of Form) = Nothing)
+        Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
+                                                          accion?.Invoke(f)
+                                                          If importe IsNot Nothing Then Campo(f, "txtImporte").Text = importe
+                                                          Campo(f, "btnAceptar").PerformClick()
+                                                      End Sub)
+    End Sub
+
     Private ReadOnly Relojes As New List(Of Timer)
 
     ''' <summary>Stops every answer set up by the test.</summary>

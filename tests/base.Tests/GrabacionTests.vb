@@ -27,15 +27,6 @@ Public Class GrabacionTests
         Return frm
     End Function
 
-    ''' <summary>The payment's amount typed in its dialog (Modificar pago).</summary>
-    Private Shared Sub Pagar(frm As FrmFacturaCliente, importe As Decimal)
-        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
-                                                                   Dialogos.Campo(f, "txtImporte").Text = CStr(importe)
-                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
-                                                               End Sub)
-        frm.btnModificarPago.PerformClick()
-    End Sub
-
     ''' <summary>A repair order of cli with a line of this price on a communication line of com, its own.</summary>
     Private Shared Function Orden(cli As cliente, precio As Decimal, ByRef com As comunicacion) As orden
         com = New comunicacion With {.entidad_id = cli.id}
@@ -105,7 +96,7 @@ Public Class GrabacionTests
         Dim com As comunicacion = Nothing
         Dim ord = Orden(cli, 800, com)
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(ord, False))
-        Pagar(frm, 800)
+        Dialogos.Pagar("800") : frm.btnModificarPago.PerformClick()
         frm.btnGuardar.PerformClick()
         ord.Llenar(ord.id)
         Assert.True(ord.facturada)
@@ -123,14 +114,14 @@ Public Class GrabacionTests
             Dim vendida = Datos.NuevoProductoStk(500)
             frm.txtCodigoProducto.Text = vendida.id
             Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
-            Pagar(frm, 1500)
+            Dialogos.Pagar("1500") : frm.btnModificarPago.PerformClick()
             Sesion.Valor("UPDATE producto_stk SET vendido = 1 WHERE id = ?p0", vendida.id)
             Dim lineas = Sesion.Cuenta("comunicacion_linea")
             frm.btnGuardar.PerformClick()
             Assert.Contains(Dialogos.Mensajes, Function(m) m.Contains("No se encuentra stock"))
             frm.dgvLineas.CurrentCell = frm.dgvLineas.Rows(1).Cells(frm.descripcion.Index)
             Pantalla.Menu(frm.cmsLinea, frm.btnEliminarTodaLinea)
-            Pagar(frm, 1000)
+            Dialogos.Pagar("1000") : frm.btnModificarPago.PerformClick()
             frm.btnGuardar.PerformClick()
             Assert.Equal(lineas + 1, Sesion.Cuenta("comunicacion_linea"))
             Assert.Equal(1, Sesion.Cuenta("factura f JOIN comunicacion_linea l ON l.id = f.comunicacion_linea_id JOIN comunicacion c ON c.id = l.comunicacion_id WHERE f.entidad_id = ?p0", cli.id))

@@ -183,11 +183,7 @@ Public Class PantallaLineasTests
         Fila(0) : Al(Of modFunciones.FrmIngresar)(2) : Menu(frm.btnEliminarLinea)
         Assert.Equal({s.descripcion & " x2 = 100"}, Filas)
         Dialogos.ResponderMensajes(DialogResult.Yes)
-        Dialogos.Al(Of modTesoreria.FrmPago)(Function(f) True, Sub(f)
-                                                                   Dialogos.Campo(f, "txtImporte").Text = "100"
-                                                                   Dialogos.Campo(f, "btnAceptar").PerformClick()
-                                                               End Sub)
-        frm.btnModificarPago.PerformClick()
+        Dialogos.Pagar("100") : frm.btnModificarPago.PerformClick()
         Dialogos.Al(Of modReportes.FrmConsultaReports)(Function(f) True, Sub(f) f.Close())
         frm.btnGuardar.PerformClick()
         Assert.Equal(2D, CDec(Sesion.Valor("SELECT l.cantidad FROM orden_entrega o JOIN orden_entrega_linea l ON l.orden_entrega_id = o.id WHERE o.entidad_id = ?p0 AND l.producto_id = ?p1", cli.id, s.id)))

@@ -48,15 +48,6 @@ Public Class PantallaPagosTests
         Dialogos.Al(Of T)(Function(f) True, accion)
     End Sub
 
-    ''' <summary>The next FrmPago: accion sees it, the amount (when given) is typed and accepted.</summary>
-    Private Shared Sub Pagar(importe As String, Optional accion As Action(Of Form) = Nothing)
-        Al(Of FrmPago)(Sub(f)
-                           accion?.Invoke(f)
-                           If importe IsNot Nothing Then Dialogos.Campo(f, "txtImporte").Text = importe
-                           Dialogos.Campo(f, "btnAceptar").PerformClick()
-                       End Sub)
-    End Sub
-
     ''' <summary>From now on messages get this answer (the adjustment's, with OK alone, wants OK).</summary>
     Private Shared Sub Responder(r As DialogResult)
         Dialogos.Terminar()
