@@ -35,6 +35,8 @@ Partial Public Class ClsFacturaVta
             For Each reg In Prefactura.lst_PrefacturaLinea
                 reg.Delete(getConn, gettrn)
             Next
+            ' The deleted lines leave the list too; the lines written below take their place.
+            Prefactura.lst_PrefacturaLinea.Clear()
             For Each reg In Prefactura.lst_PrefacturaPago
                 ' The card, cheque and account sub-records are deleted before the payment row they
                 ' point to through pago_id.
@@ -227,9 +229,9 @@ Partial Public Class ClsFacturaVta
                 log.log += String.Format("Observaciones: {0}->{1}.{2}", prefOrig.observaciones, .observaciones, vbNewLine)
             End If
 
-            ' A line with id 0 is treated as added, and one missing from the new list is treated
-            ' as deleted.
-            Dim lineasNew = .lst_PrefacturaLinea.FindAll(Function(x) x.id = 0).ToList
+            ' A line whose id the stored copy lacks (id 0, or written again) is treated as added,
+            ' and one missing from the new list is treated as deleted.
+            Dim lineasNew = .lst_PrefacturaLinea.FindAll(Function(x) Not prefOrig.lst_PrefacturaLinea.Exists(Function(y) y.id = x.id)).ToList
             If lineasNew.Count > 0 Then
                 log.log += "Líneas Agregadas:"
                 For Each linNvo In lineasNew

@@ -189,7 +189,7 @@ Partial Public Class ClsFacturaVta
     ''' value tuples would list different columns.
     ''' </summary>
     Private Shared Function EncabezadoInsertMovimiento() As String
-        Return "INSERT INTO movimiento (" & String.Join(",", dbTABLAS.misColumnas("movimiento", False, Nothing, True)) & ") VALUES "
+        Return "INSERT INTO movimiento (" & String.Join(",", dbTABLAS.misColumnas("movimiento", False, Nothing, False)) & ") VALUES "
     End Function
 
     Private Shared Function ArmarValoresMovimiento(m As movimiento, suf As String, cmd As MySql.Data.MySqlClient.MySqlCommand) As String
@@ -200,13 +200,14 @@ Partial Public Class ClsFacturaVta
     End Function
 
     Private Shared Function ArmarInsertMovimiento(m As movimiento, suf As String, cmd As MySql.Data.MySqlClient.MySqlCommand) As String
-        Dim listaColumnas = dbTABLAS.misColumnas("movimiento", False, Nothing, True)
+        Dim listaColumnas = dbTABLAS.misColumnas("movimiento", False, Nothing, False)
         Dim columnasTabla = dbTABLAS.lstColumnas("movimiento")
         ' A parameter is added only for columns the movimiento table actually has.
         Dim AddParam = Function(col As String) columnasTabla.Contains(col)
         Dim tipoId As MySql.Data.MySqlClient.MySqlDbType = MySql.Data.MySqlClient.MySqlDbType.UInt32
 
         With cmd.Parameters
+            If AddParam("fechahora") Then .Add("?fechahora" & suf, MySql.Data.MySqlClient.MySqlDbType.DateTime).Value = m.fechahora
             If AddParam("estado") Then .Add("?estado" & suf, MySql.Data.MySqlClient.MySqlDbType.[Enum], 0).Value = If(m.estado <> "", CType(m.estado, Object), DBNull.Value)
             If AddParam("producto_stk_id") Then .Add("?producto_stk_id" & suf, tipoId, 10).Value = m.producto_stk_id
             If AddParam("deposito_id") Then .Add("?deposito_id" & suf, MySql.Data.MySqlClient.MySqlDbType.UInt24, 5).Value = m.deposito_id

@@ -96,20 +96,22 @@ Partial Public Class ClsFacturaVta
 
             '*** SI ES UNA SOLA LINEA VOY A JUNTAR TODAS LAS FACTURAS DE LINEAS EN UNA SOLA
             If unaSolaLinea Then
-                ' Only the first invoice in selection order is consolidated, in memory. Nothing
-                ' here writes it to the database.
-                Dim f1 As factura = lstSeleccionada.First
+                ' Each selected invoice is consolidated, in memory. Nothing here writes it to the
+                ' database.
+                For Each f1 As factura In lstSeleccionada
 
-                Dim lnUnica As New factura_linea
-                lnUnica.descripcion = parametro.GetValor("Texto_factura_una_linea", "Productos Libros Varios", "Texto que va a la hora de imprimir las facturas consolidando todas las lineas en una sola")
-                lnUnica.cantidad = 1
-                ' Unit prices are summed without cantidad, so lines priced 10 and 5 give 15.
-                lnUnica.precio = f1.lst_FacturaLinea.Sum(Function(x) x.precio)
-                lnUnica.moneda_id = ClsEnumerados.Instancia.lst_Moneda.First.id
+                    Dim lnUnica As New factura_linea
+                    lnUnica.descripcion = parametro.GetValor("Texto_factura_una_linea", "Productos Libros Varios", "Texto que va a la hora de imprimir las facturas consolidando todas las lineas en una sola")
+                    lnUnica.cantidad = 1
+                    ' Each line counts with its subtotal (price by quantity, less its discount),
+                    ' so 2 at 10 and 1 at 5 give 25.
+                    lnUnica.precio = f1.lst_FacturaLinea.Sum(Function(x) x.v_Subtotal)
+                    lnUnica.moneda_id = ClsEnumerados.Instancia.lst_Moneda.First.id
 
-                f1.lst_FacturaLinea.Clear()
-                f1.lst_FacturaLinea.Add(lnUnica)
-                f1 = Nothing
+                    f1.lst_FacturaLinea.Clear()
+                    f1.lst_FacturaLinea.Add(lnUnica)
+                    f1 = Nothing
+                Next
             End If
         Catch ex As Exception
             Throw New Exception(ex.Message)

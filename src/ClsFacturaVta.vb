@@ -110,11 +110,11 @@ Partial Public Class ClsFacturaVta
     ''' </summary>
     Public Sub ActualizarGrilla(dgv As DataGridView, Optional agruparPorDeposito As Boolean = True)
         If Factura.lst_FacturaLinea.Count > 0 Then
-            ' Lines that share every key field merge into one row. Quantity, bonificacion and
-            ' v_Subtotal are summed, and all other columns come from the first line. Example: two
-            ' lines for the same product at price 100 with quantities 1 and 2 show as one row with
-            ' cant 3.
-            dgv.DataSource = Factura.lst_FacturaLinea.Where(Function(l) l.EstadoFila <> "D").GroupBy(Function(k) New With {Key k.producto_id, Key k.orden_id, Key k.servicio_id, Key k.descripcion, Key k.precio, Key k.bonificacion, Key k.promocion_linea_id, Key k.descuento, Key .depositoAgrupa = agruparPorDeposito}, Function(l) l). _
+            ' Lines that share every key field (and the depot, when agruparPorDeposito) merge into
+            ' one row. Quantity, bonificacion and v_Subtotal are summed, and all other columns come
+            ' from the first line. Example: two lines for the same product at price 100 with
+            ' quantities 1 and 2 show as one row with cant 3.
+            dgv.DataSource = Factura.lst_FacturaLinea.Where(Function(l) l.EstadoFila <> "D").GroupBy(Function(k) New With {Key k.producto_id, Key k.orden_id, Key k.servicio_id, Key k.descripcion, Key k.precio, Key k.bonificacion, Key k.promocion_linea_id, Key k.descuento, Key .depositoAgrupa = If(agruparPorDeposito, k.v_v_Deposito.id, 0)}, Function(l) l). _
                 Select(Function(l) New With {.cant = l.Sum(Function(x) x.cantidad),
                                              .descripcion = l.First.descripcion,
                                              .precio = l.First.precio,

@@ -208,6 +208,7 @@ Partial Public Class FrmFacturaCliente
 
                                 'Inicio transaccion
                                 Cls.IniciarTrn()
+                                Dim lst_lote_tarj As New List(Of lote)
 
                                 ' Both online charges are already done at this point, so every
                                 ' failure in this block must roll back and also return them in the
@@ -221,7 +222,6 @@ Partial Public Class FrmFacturaCliente
                                         ' A lot number shared by several card payments on this
                                         ' invoice is persisted once. Later payments reuse that lot
                                         ' instead of inserting it again.
-                                        Dim lst_lote_tarj As New List(Of lote)
                                         For Each pagoTarj In (.lst_Pago.Where(Function(pag) pag.Forma_pago.tipo.ToLower.Contains("tarjeta")))
 
                                             If pagoTarj.PagoTarjeta.lote_id = 0 Then
@@ -244,9 +244,8 @@ Partial Public Class FrmFacturaCliente
 
                                         If Cls.Factura.tipo_factura <> "NOTA DE CREDITO" Then
                                             ' A fiscal lot is created only for conciliated type T
-                                            ' invoices that have no lot id yet, so a retry after a
-                                            ' rollback with an id already set does not create
-                                            ' another.
+                                            ' invoices that have no lot id yet. A rollback clears
+                                            ' the id, so a retry creates it again.
                                             If Cls.Factura.tipo = "T" AndAlso Cls.Factura.conciliado AndAlso Cls.FiscalLote.id = 0 Then
 
                                                 Dim ClsLoteFiscal As New ClsFiscal
@@ -306,6 +305,13 @@ Partial Public Class FrmFacturaCliente
                                     ' Unlinks the prefactura in memory, because the invoice it
                                     ' pointed to was rolled back.
                                     If Cls.Factura.Prefactura.id > 0 Then Cls.Factura.Prefactura.factura_id = 0
+                                    ' The card lots and the fiscal lot this save inserted went with
+                                    ' the rollback, so a retry inserts them again.
+                                    For Each pagoTarj In Cls.Factura.lst_Pago.Where(Function(pag) lst_lote_tarj.Exists(Function(l) l.id = pag.PagoTarjeta.lote_id))
+                                        pagoTarj.PagoTarjeta.lote_id = 0
+                                    Next
+                                    lst_lote_tarj.ForEach(Sub(l) l.id = 0)
+                                    Cls.FiscalLote.id = 0
                                     MessageBox.Show("Ha ocurrido un error al intentar guardar los datos." + vbCrLf + ex.Message)
 
                                     If Cls.Factura.tipo_factura = "VENTA" AndAlso ordenpago IsNot Nothing AndAlso ordenpago.Status IsNot Nothing AndAlso ordenpago.Status.ToUpper = "APPROVED" Then

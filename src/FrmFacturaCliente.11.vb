@@ -237,6 +237,8 @@ Partial Public Class FrmFacturaCliente
     End Sub
 
     Private Function CalcularImportePago()
+        ' An empty or non-numeric amount computes nothing.
+        If Not IsNumeric(txtMonto.Text) Then Return 0
         If cbxFormaPago.SelectedItem IsNot Nothing AndAlso DirectCast(cbxFormaPago.SelectedItem, forma_pago).moneda_id <> 1 Then
             ' A foreign-currency amount is converted from pesos and rounded to 2 decimals per
             ' instalment before being multiplied by the instalment count. So 3 instalments give 3

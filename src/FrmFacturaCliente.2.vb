@@ -91,6 +91,7 @@ Partial Public Class FrmFacturaCliente
                 fl.Deposito = pl.Deposito
                 fl.servicio_id = pl.servicio_id
                 fl.promocion_linea_id = pl.promocion_linea_id
+                fl.orden_id = pl.orden_id
                 ' An order line keeps its instalment entry only while the instalment balance is
                 ' positive. Otherwise its order, service and stock ids are cleared, and the filter
                 ' below may then drop it.

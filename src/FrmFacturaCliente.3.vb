@@ -49,7 +49,12 @@ Partial Public Class FrmFacturaCliente
         Me.Text = "Factura de Cliente: " & Cls.Factura.Cliente.AyN & " " & Cls.Factura.Cliente.vCategorias
         If Me.Cls.Factura.tipo_factura = "NOTA DE CREDITO" And Cls.Factura.lst_FacturaLinea.Count = 0 Then
             MessageBox.Show("Ya se han devuelto todos los productos de la factura.")
-            Me.Close()
+            ' Loading stops here and Shown closes the screen, as for a blocked customer (Close called
+            ' during Load keeps the later Close from closing it under Mono). The seller list, not
+            ' loaded yet, is not validated on closing.
+            cbxVendedor.CausesValidation = False
+            cerrarPantalla = True
+            Exit Sub
         End If
         Me.lblTitulo.Text = "Factura"
         dgvPago.AutoGenerateColumns = False
@@ -159,7 +164,7 @@ Partial Public Class FrmFacturaCliente
             ' has its DataSource, so the value can match.
             Me.cbxVendedor.SelectedValue = Cls.Factura.Prefactura.Usuario.id
             If Cls.Factura.Prefactura.ticket_proforma.Length > 0 Then
-                Me.txtLegajo.Text = Cls.Factura.ticket_proforma
+                Me.txtLegajo.Text = Cls.Factura.Prefactura.ticket_proforma
             End If
             If Cls.lst_ProductosStkQueNoSeCargaron.Count <> 0 Then
                 With Cls.lst_ProductosStkQueNoSeCargaron

@@ -131,8 +131,8 @@ Partial Public Class FrmFacturaCliente
     End Function
 
     Private Function CalcularTotalPago() As Decimal
-        ' Each matching account payment overwrites TotalIntereses, so only the last one's interest
-        ' is kept. CalcularTotalFactura then adds it to the invoice total.
+        ' Each matching account payment adds its interest to TotalIntereses. CalcularTotalFactura
+        ' then adds it to the invoice total.
         TotalIntereses = 0
         Dim v_total As Decimal
         For Each pago In Cls.Factura.lst_Pago
@@ -140,7 +140,7 @@ Partial Public Class FrmFacturaCliente
             If pago.Forma_pago.tipo.Contains("CTA CTE") AndAlso pago.PagoCtaCte.interes > 0 Then
                 ' Interest is the financed total minus the amount in pesos. For example, 1200 -
                 ' 1000 = 200.
-                TotalIntereses = pago.v_total - pago.ImportePesos
+                TotalIntereses += pago.v_total - pago.ImportePesos
                 CalcularTotalFactura()
             End If
         Next

@@ -91,14 +91,18 @@ Public Class FacturaVtaTests
             cls.IniciarTrn()
             cls.PersistirPrefactura(False)
             cls.gettrn.Commit()
-            ' A new pre-invoice holds in memory the lines it was given, once.
-            If obs = "A" Then Assert.Equal(300D, cls.Prefactura.v_Total)
+            ' A pre-invoice holds in memory the lines it was given, once, also when saved again.
+            Assert.Equal(300D, cls.Prefactura.v_Total)
         Next
         Dim id = cls.Prefactura.id
         Assert.Equal({1, 1}, {Sesion.Cuenta("prefactura_linea WHERE prefactura_id = ?p0", id), Sesion.Cuenta("prefactura_pago WHERE prefactura_id = ?p0", id)})
         Assert.Equal("PREFACTURA EGRESO 1,PREFACTURA INGRESO 2", CStr(Sesion.Valor("SELECT GROUP_CONCAT(e.nombre, ' ', m.deposito_id ORDER BY m.id) FROM movimiento m JOIN movimiento_estado e ON e.id = m.movimiento_estado_id WHERE m.prefactura_id = ?p0", id)))
         Assert.Equal("PREFACTURA INGRESO 2", Estado(ps))
-        Assert.Contains("Observaciones: A->B", CStr(Sesion.Valor("SELECT log FROM log WHERE accion = 'MODIFICACION PREVENTA' AND adicionales = CONCAT('id=', ?p0)", id)))
+        Dim log = CStr(Sesion.Valor("SELECT log FROM log WHERE accion = 'MODIFICACION PREVENTA' AND adicionales = CONCAT('id=', ?p0)", id))
+        Assert.Contains("Observaciones: A->B", log)
+        ' The line written again is logged as added, the stored one as deleted.
+        Assert.Contains("Líneas Agregadas:1", log)
+        Assert.Contains("Líneas Eliminadas:1", log)
     End Sub
 
     <Fact>

@@ -129,6 +129,32 @@ Public Class GrabacionTests
     End Sub
 
     <Fact>
+    Public Sub GuardarRechazadoSeReintentaConSuLoteDeTarjetaYSuLoteFiscal()
+        Dim cli = Datos.NuevoCliente()
+        Dim frm = Pantalla.Abrir(New FrmFacturaCliente(cli, True))
+        frm.cbxTipo.SelectedItem = "T"
+        Dim unidad = Datos.NuevoProductoStk(1000)
+        frm.txtCodigoProducto.Text = unidad.id
+        Pantalla.Tecla(frm.txtCodigoProducto, ChrW(13))
+        frm.btnEliminarPago.PerformClick()
+        Dialogos.Pagar(Nothing, Sub(f)
+                                    Dialogos.Campo(f, "cbxTarjeta").SelectedValue = 1
+                                    Dialogos.Campo(f, "txtLote").Text = "5"
+                                    Dialogos.Campo(f, "txtCupon").Text = "77"
+                                End Sub)
+        Pantalla.Tecla(frm.cbxFormaPago, "t"c)
+        ' The unit sold meanwhile refuses the save; back in stock, the same save is retried.
+        Sesion.Valor("UPDATE producto_stk SET vendido = 1 WHERE id = ?p0", unidad.id)
+        Dim lotes = Sesion.Cuenta("fiscal_lote")
+        frm.btnGuardar.PerformClick()
+        Assert.Contains(Dialogos.Mensajes, Function(m) m.Contains("No se encuentra stock"))
+        Sesion.Valor("UPDATE producto_stk SET vendido = 0 WHERE id = ?p0", unidad.id)
+        frm.btnGuardar.PerformClick()
+        Assert.Equal(5, CInt(Sesion.Valor("SELECT l.nro_lote FROM factura f JOIN pago p ON p.factura_id = f.id JOIN pago_tarjeta t ON t.pago_id = p.id JOIN lote l ON l.id = t.lote_id WHERE f.entidad_id = ?p0", cli.id)))
+        Assert.Equal(lotes + 1, Sesion.Cuenta("fiscal_lote"))
+    End Sub
+
+    <Fact>
     Public Sub AnticipoVendidoSeOfreceYUsadoEnOtraConciliacionYaNo()
         ' The advance service and account, set when the database has none.
         For Each p In {"SERVICIO SENA", "APORTE MERCANTIL POR CUENTA DE TERCERO"}

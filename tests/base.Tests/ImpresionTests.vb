@@ -97,9 +97,12 @@ Public Class ImpresionTests
         Dim destino = NuevoPtoVta("IMPRIMIR_OBSERVACIONES=SI")
         Dim f1 = NuevaFactura(origen, Date.Today, 1, 100)
         Dim f2 = NuevaFactura(origen, Date.Today, 1, 40)
+        Call New factura_linea With {.factura_id = f2.id, .cantidad = 3, .precio = 10, .descripcion = "OTRO", .moneda_id = 1}.Insert(Nothing, Nothing)
         Dim viejo = f1.nro_factura
         Dim cls As New ClsFacturaVta
-        Dim lista = cls.ImrimirFacturasActualizarPtoVenta(Grilla({f2, f1}), destino, False)
+        Dim lista = cls.ImrimirFacturasActualizarPtoVenta(Grilla({f2, f1}), destino, True)
+        ' Each invoice prints as one line of its whole amount.
+        Assert.Equal({100D, 70D}, {f1, f2}.Select(Function(f) lista.Single(Function(x) x.id = f.id).lst_FacturaLinea.Single.precio))
         Dim pre = CerosAIzq(destino.nro, 4) & "-"
         Assert.Equal(pre & "00000001", Nro(f1))
         Assert.Equal(pre & "00000002", Nro(f2))

@@ -147,6 +147,44 @@ Public Class PantallaLineasTests
     End Sub
 
     <Fact>
+    Public Sub PrefacturaConCuotaAdeudadaYDosPagosConInteres()
+        Dim pre As New prefactura With {.entidad_id = 2, .usuario_id = 1, .sucursal_id = 1, .fecha = Now}
+        pre.Insert(Nothing, Nothing)
+        ' A line for an instalment the ledger still shows owed, with no product, unit or service.
+        Dim cuota As New libro_diario With {.entidad_id = 2, .cuenta_id = 2, .comprobante = "PRE " & pre.id, .cuota = 1, .debe = 70D, .fecha = Today, .moneda_id = 1}
+        cuota.Insert(Nothing, Nothing)
+        Call New prefactura_linea With {.prefactura_id = pre.id, .orden_id = cuota.id, .cantidad = 1, .precio = 70D, .descripcion = "CUOTA"}.Insert(Nothing, Nothing)
+        For Each importe In {30D, 40D}
+            Dim pp As New prefactura_pago With {.prefactura_id = pre.id, .forma_pago_id = 2, .importe = importe}
+            pp.Insert(Nothing, Nothing)
+            Call New prepago_ctacte With {.pago_id = pp.id, .cuotas = 2, .interes = 10}.Insert(Nothing, Nothing)
+        Next
+        pre.Llenar(pre.id)
+        Abrir(New FrmFacturaCliente(pre, False))
+        Assert.Equal({"CUOTA x1 = 70"}, Filas)
+        ' Both account payments' 10% count: 3 + 4.
+        Assert.Equal(String.Format("Financiación: {0:c}", 7D), frm.lblFinanciacion.Text)
+    End Sub
+
+    <Fact>
+    Public Sub UnProductoDeDosDepositosVaEnDosFilas()
+        Dim de As New deposito_entidad With {.entidad_id = 1, .deposito_id = 2}
+        de.Insert(Nothing, Nothing)
+        Try
+            Abrir()
+            Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a)
+            Call New movimiento With {.producto_stk_id = a2.id, .deposito_id = 2, .usuario_id = 1, .fechahora = Now.AddMinutes(-1),
+                                      .movimiento_estado_id = movimiento_estado.getIdEstado("INGRESO", "INGRESO")}.Insert(Nothing, Nothing)
+            Codigo(a.id)
+            frm.cbxDeposito.SelectedValue = 2
+            Codigo(a2.id)
+            Assert.Equal({"SALON", "RESERVADOS"}, frm.dgvLineas.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(frm.coldeposito.Index).Value)))
+        Finally
+            de.Delete(Nothing, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AgregaQuitaYDescribeLineasCadaUnaEnSuFila()
         Abrir()
         Dim a = Datos.NuevoProductoStk(100D), a2 = OtraUnidad(a), a3 = OtraUnidad(a), b = Datos.NuevoProductoStk(40D)

@@ -122,6 +122,11 @@ Public Class PantallaPagosTests
         Responder(DialogResult.OK)
         Dim frm = Abrir(1000)
         frm.btnEliminarPago.PerformClick()
+        ' With the amount box empty, "t" opens the card's dialog with nothing computed (here cancelled).
+        frm.txtMonto.Text = ""
+        Al(Of FrmPago)(Sub(f) f.DialogResult = DialogResult.Cancel)
+        Pantalla.Tecla(frm.cbxFormaPago, "t"c)
+        Assert.Empty(Pagos(frm))
         frm.cbxFormaPago.SelectedValue = 2
         frm.nudCuotas.Value = 3
         frm.txtMonto.Text = "400"
@@ -179,9 +184,17 @@ Public Class PantallaPagosTests
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(vta, Nothing))
         Assert.Equal("Nota de Credito", frm.lblTitulo.Text)
         Assert.Equal(-1000D, Pagos(frm).Single.importe)
-        frm.btnGuardar.PerformClick()
+        ' The database's clock reads six hours off the program's: the returned unit's movements keep the program's time.
+        Dim h = TimeZoneInfo.Local.GetUtcOffset(Now).Hours
+        Sesion.Valor("SET time_zone = ?p0", If(h > 0, h - 6, h + 6).ToString("+00;-00") & ":00")
+        Try
+            frm.btnGuardar.PerformClick()
+        Finally
+            Sesion.Valor("SET time_zone = DEFAULT")
+        End Try
         Assert.Contains("Alta exitosa", Dialogos.Mensajes.Last)
         Dim nc = dbTABLAS.Listar(Of factura)("entidad_id = ?p0 AND tipo_factura = 'NOTA DE CREDITO'", cli.id).Single
+        Assert.InRange(CDate(Sesion.Valor("SELECT MIN(fechahora) FROM movimiento WHERE factura_id = ?p0", nc.id)), Now.AddMinutes(-10), Now.AddMinutes(1))
         Assert.Equal(-1000D, nc.lst_Pago.Single.importe)
         Assert.Equal(2, Sesion.Valor("SELECT deposito_id FROM movimiento WHERE producto_stk_id = ?p0 ORDER BY id DESC LIMIT 1", vta.lst_FacturaLinea.Single.producto_stk_id))
         ' The credit note cancels the delivery order.
@@ -225,7 +238,7 @@ Public Class PantallaPagosTests
     End Sub
 
     <Fact>
-    Public Sub ClienteBloqueadoCierraLaPantalla()
+    Public Sub ClienteBloqueadoONotaSinNadaQueDevolverCierraLaPantalla()
         Dim cli = Datos.NuevoCliente()
         cli.bloqueado = True
         cli.motivo_bloqueo = "DEUDA"
@@ -233,6 +246,14 @@ Public Class PantallaPagosTests
         Responder(DialogResult.OK)
         Dim frm = Pantalla.Abrir(New FrmFacturaCliente(cli, False))
         Assert.Contains("Motivo: DEUDA", Dialogos.Mensajes.First)
+        Assert.True(frm.IsDisposed)
+
+        ' A credit note for an invoice with nothing left to return says so, once, and goes no further.
+        Dialogos.Mensajes.Clear()
+        Dim fac As New factura With {.tipo_factura = "VENTA", .tipo = "C", .entidad_id = Datos.NuevoCliente().id, .usuario_id = 1, .sucursal_id = 1, .fecha = Now}
+        fac.Insert(Nothing, Nothing)
+        frm = Pantalla.Abrir(New FrmFacturaCliente(fac, CType(Nothing, Boolean?)))
+        Assert.StartsWith("Ya se han devuelto todos los productos de la factura.", Dialogos.Mensajes.Single)
         Assert.True(frm.IsDisposed)
     End Sub
 
