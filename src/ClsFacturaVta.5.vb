@@ -32,40 +32,40 @@ Partial Public Class ClsFacturaVta
             If Factura.tipo_factura = "NOTA DE CREDITO" AndAlso fl.vFueDevuelta Then
                 Throw New Exception("Ya se ha devuelto un producto de esta Nota de Crédito")
             End If
-            Dim ncly_dbly = New cred_deb
-            Dim bvk = fl.Clone
-            bvk.factura_id = FacturaNC.id
-            bvk.moneda_id = 1
-            bvk.deposito_id = DepositoID
+            Dim credDeb = New cred_deb
+            Dim lineaNC = fl.Clone
+            lineaNC.factura_id = FacturaNC.id
+            lineaNC.moneda_id = 1
+            lineaNC.deposito_id = DepositoID
 
-            If bvk.producto_stk_id > 0 Then
+            If lineaNC.producto_stk_id > 0 Then
                 ' The indexer throws if the id is missing from dicPS, unlike TryGetValue in the
                 ' per-line path.
-                bvk.Producto_stk = dicPS(bvk.producto_stk_id)
+                lineaNC.Producto_stk = dicPS(lineaNC.producto_stk_id)
             End If
 
-            ncly_dbly.factura_linea_id = fl.id
+            credDeb.factura_linea_id = fl.id
 
-            If bvk.producto_stk_id > 0 Then
+            If lineaNC.producto_stk_id > 0 Then
                 If cfg_Configuracion.Param_INDICAR_MOTIVO_DEVOLUCION_NOTA_DE_CREDITO Then
                     'Solicitar motivo de la devolucion de la NC:
                     Dim frmMotivo As New FrmMotivoNC(fl.descripcion)
                     ' The dialog is shown once per stock line while the transaction is open.
                     If frmMotivo.ShowDialog = DialogResult.OK Then
-                        ncly_dbly.observaciones = CType(frmMotivo.Tag, String)
+                        credDeb.observaciones = CType(frmMotivo.Tag, String)
                     Else
-                        ncly_dbly.observaciones = ""
+                        credDeb.observaciones = ""
                     End If
                 Else
-                    ncly_dbly.observaciones = ""
+                    credDeb.observaciones = ""
                 End If
             ElseIf fl.Servicio.tipo = "REFINANCIACION" Then
-                ncly_dbly.observaciones = fl.Servicio.descripcion
+                credDeb.observaciones = fl.Servicio.descripcion
             Else
-                ncly_dbly.observaciones = ""
+                credDeb.observaciones = ""
             End If
 
-            If bvk.producto_stk_id > 0 Then
+            If lineaNC.producto_stk_id > 0 Then
                 'caracteristica_id=ps.caracteristica_id(or nothing) por ahora con el precio no me alcanza... me tengo que apoyar en las otras cracteristicas... todavia no esta bien modelado....
                 If motivoMovimientoId_IngresoNC = 0 Then
                     motivoMovimientoId_IngresoNC = movimiento_estado.getIdEstado("NC-INGRESO", "INGRESO")
@@ -74,20 +74,20 @@ Partial Public Class ClsFacturaVta
                 Dim mIn As New movimiento
                 mIn.fechahora = fhMovimientos
                 mIn.movimiento_estado_id = motivoMovimientoId_IngresoNC
-                mIn.producto_stk_id = bvk.Producto_stk.id
+                mIn.producto_stk_id = lineaNC.Producto_stk.id
                 ' The entry deposit is the DepositoID argument, then the line's deposit, then the
                 ' deposit of the item's last movement.
                 If DepositoID > 0 Then
                     mIn.deposito_id = DepositoID
-                ElseIf bvk.v_deposito_id > 0 Then
-                    mIn.deposito_id = bvk.v_deposito_id
+                ElseIf lineaNC.v_deposito_id > 0 Then
+                    mIn.deposito_id = lineaNC.v_deposito_id
                 Else
-                    mIn.deposito_id = bvk.Producto_stk.vUltimoMovimiento.deposito_id
+                    mIn.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
                 End If
                 mIn.usuario_id = SesionUsuarioID
                 mIn.factura_id = FacturaNC.id
 
-                Dim estaEnStock As Boolean = enStock.Contains(bvk.producto_stk_id)
+                Dim estaEnStock As Boolean = enStock.Contains(lineaNC.producto_stk_id)
 
                 If estaEnStock Then
                     If motivoMovimientoId_EgresoNC = 0 Then
@@ -96,28 +96,28 @@ Partial Public Class ClsFacturaVta
                     Dim m2 As New movimiento
                     m2.fechahora = fhMovimientos
                     m2.movimiento_estado_id = motivoMovimientoId_EgresoNC
-                    m2.producto_stk_id = bvk.Producto_stk.id
+                    m2.producto_stk_id = lineaNC.Producto_stk.id
                     ' The exit always leaves from the deposit of the item's last movement,
                     ' whatever deposit the entry uses.
-                    m2.deposito_id = bvk.Producto_stk.vUltimoMovimiento.deposito_id
+                    m2.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
                     m2.usuario_id = SesionUsuarioID
                     m2.factura_id = FacturaNC.id
                     lstMovimientos_Ps_EnStk.Add(m2)
                 End If
                 lstMovimientos_Ps.Add(mIn)
                 lstMovimientos_EnStk_IsPs.Add(estaEnStock)
-                lstProductoStk.Add(bvk.Producto_stk)
-            ElseIf bvk.servicio_id > 0 AndAlso bvk.servicio_id = parametro.GetValor("SERVICIO SENA", False) Then
+                lstProductoStk.Add(lineaNC.Producto_stk)
+            ElseIf lineaNC.servicio_id > 0 AndAlso lineaNC.servicio_id = parametro.GetValor("SERVICIO SENA", False) Then
                 ' Links a SENA service line to the original invoice's ledger entry on either
                 ' third-party contribution account; the first match is taken.
-                Dim lstLd = ncly_dbly.Factura_linea.Factura.Proceso.lst_libro_diario.Where(Function(ld) ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("POST APORTE MERCANTIL POR CUENTA DE TERCERO")) OrElse ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO")))
+                Dim lstLd = credDeb.Factura_linea.Factura.Proceso.lst_libro_diario.Where(Function(ld) ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("POST APORTE MERCANTIL POR CUENTA DE TERCERO")) OrElse ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO")))
                 If lstLd.Count > 0 Then
-                    bvk.v_LibroDiario = lstLd.First
+                    lineaNC.v_LibroDiario = lstLd.First
                 End If
             End If
 
-            lstFacturaLineaNC.Add(bvk)
-            lstCredDeb.Add(ncly_dbly)
+            lstFacturaLineaNC.Add(lineaNC)
+            lstCredDeb.Add(credDeb)
         Next
         Dim conn = getConn()
         Dim trn = gettrn()
@@ -280,75 +280,75 @@ Partial Public Class ClsFacturaVta
                 Throw New Exception("Ya se ha devuelto un producto de esta Nota de Crédito")
             End If
             'Facturando la devolucion
-            Dim ncly_dbly = New cred_deb
-            Dim bvk As New factura_linea
-            bvk = fl.Clone
-            bvk.factura_id = n_ncf.id
-            bvk.moneda_id = 1 'En la NC entra a stock si o si en PESOS...
-            bvk.deposito_id = DepositoID
+            Dim credDeb = New cred_deb
+            Dim lineaNC As New factura_linea
+            lineaNC = fl.Clone
+            lineaNC.factura_id = n_ncf.id
+            lineaNC.moneda_id = 1 'En la NC entra a stock si o si en PESOS...
+            lineaNC.deposito_id = DepositoID
 
             Dim productoConStock As Boolean = False
             ' Only the first occurrence of a repeated producto_stk takes the preloaded object.
             ' Repeats keep the clone's Producto_stk and check isStock(0), because enStock was
             ' loaded before this note's movements.
-            If bvk.producto_stk_id > 0 AndAlso psProcesados.Add(bvk.producto_stk_id) Then
+            If lineaNC.producto_stk_id > 0 AndAlso psProcesados.Add(lineaNC.producto_stk_id) Then
                 'Necesario para el manejo de los casos repetidos de producto_stk en la NC
                 Dim aux As producto_stk = Nothing
-                If dicPS.TryGetValue(bvk.producto_stk_id, aux) Then
-                    bvk.Producto_stk = aux
+                If dicPS.TryGetValue(lineaNC.producto_stk_id, aux) Then
+                    lineaNC.Producto_stk = aux
                     productoConStock = True
                 End If
             End If
 
-            ' Inserted before the cred_deb, which needs bvk.id.
-            bvk.Insert(getConn, gettrn)
-            ncly_dbly.factura_linea_id = fl.id
-            ncly_dbly.cred_deb_linea_id = bvk.id
+            ' Inserted before the cred_deb, which needs lineaNC.id.
+            lineaNC.Insert(getConn, gettrn)
+            credDeb.factura_linea_id = fl.id
+            credDeb.cred_deb_linea_id = lineaNC.id
 
-            If bvk.producto_stk_id > 0 Then
+            If lineaNC.producto_stk_id > 0 Then
                 If cfg_Configuracion.Param_INDICAR_MOTIVO_DEVOLUCION_NOTA_DE_CREDITO Then
                     'Solicitar motivo de la devolucion de la NC:
                     Dim frmMotivo As New FrmMotivoNC(fl.descripcion)
                     If frmMotivo.ShowDialog = DialogResult.OK Then
-                        ncly_dbly.observaciones = CType(frmMotivo.Tag, String)
+                        credDeb.observaciones = CType(frmMotivo.Tag, String)
                     Else
-                        ncly_dbly.observaciones = ""
+                        credDeb.observaciones = ""
                     End If
                 Else
-                    ncly_dbly.observaciones = ""
+                    credDeb.observaciones = ""
                 End If
             ElseIf fl.Servicio.tipo = "REFINANCIACION" Then
-                ncly_dbly.observaciones = fl.Servicio.descripcion
+                credDeb.observaciones = fl.Servicio.descripcion
             Else
-                ncly_dbly.observaciones = ""
+                credDeb.observaciones = ""
             End If
 
-            ncly_dbly.Insert(getConn, gettrn)
+            credDeb.Insert(getConn, gettrn)
 
-            If bvk.producto_stk_id > 0 Then
+            If lineaNC.producto_stk_id > 0 Then
                 'caracteristica_id=ps.caracteristica_id(or nothing) por ahora con el precio no me alcanza... me tengo que apoyar en las otras cracteristicas... todavia no esta bien modelado....
                 Dim mIn As New movimiento
                 mIn.fechahora = fhMovimientos
                 mIn.movimiento_estado_id = movimiento_estado.getIdEstado("NC-INGRESO", "INGRESO")
-                mIn.producto_stk_id = bvk.Producto_stk.id
+                mIn.producto_stk_id = lineaNC.Producto_stk.id
                 If DepositoID > 0 Then
                     mIn.deposito_id = DepositoID
-                ElseIf bvk.v_deposito_id > 0 Then
-                    mIn.deposito_id = bvk.v_deposito_id
+                ElseIf lineaNC.v_deposito_id > 0 Then
+                    mIn.deposito_id = lineaNC.v_deposito_id
                 Else
-                    mIn.deposito_id = bvk.Producto_stk.vUltimoMovimiento.deposito_id
+                    mIn.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
                 End If
                 mIn.usuario_id = CType(ClsVariablesSesion.Instancia.Usuario, entidad).id
                 mIn.factura_id = n_ncf.id
 
                 'Retirando y reingresando el PS del stock
                 Dim enStockODuplicado As Boolean = False
-                If If(productoConStock, enStock.Contains(bvk.producto_stk_id), bvk.Producto_stk.isStock(0)) Then
+                If If(productoConStock, enStock.Contains(lineaNC.producto_stk_id), lineaNC.Producto_stk.isStock(0)) Then
                     Dim m2 As New movimiento
                     m2.fechahora = fhMovimientos
                     m2.movimiento_estado_id = movimiento_estado.getIdEstado("EGRESO", "EGRESO")
-                    m2.producto_stk_id = bvk.Producto_stk.id
-                    m2.deposito_id = bvk.Producto_stk.vUltimoMovimiento.deposito_id
+                    m2.producto_stk_id = lineaNC.Producto_stk.id
+                    m2.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
                     m2.usuario_id = CType(ClsVariablesSesion.Instancia.Usuario, entidad).id
                     m2.factura_id = n_ncf.id
                     m2.Insert(getConn, gettrn)
@@ -361,21 +361,21 @@ Partial Public Class ClsFacturaVta
                     mIn.IncrementarSegundos(getConn, gettrn)
                 End If
 
-                With bvk.Producto_stk
+                With lineaNC.Producto_stk
                     ' The item is saved as unsold, then price and cost are negated only in memory.
                     .vendido = False
                     .Update(getConn, gettrn)
                     .precio *= -1
                     .costo *= -1
                 End With
-            ElseIf bvk.servicio_id > 0 AndAlso bvk.servicio_id = parametro.GetValor("SERVICIO SENA", False) Then
-                Dim lstLd = ncly_dbly.Factura_linea.Factura.Proceso.lst_libro_diario.Where(Function(ld) ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("POST APORTE MERCANTIL POR CUENTA DE TERCERO")) OrElse ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO")))
+            ElseIf lineaNC.servicio_id > 0 AndAlso lineaNC.servicio_id = parametro.GetValor("SERVICIO SENA", False) Then
+                Dim lstLd = credDeb.Factura_linea.Factura.Proceso.lst_libro_diario.Where(Function(ld) ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("POST APORTE MERCANTIL POR CUENTA DE TERCERO")) OrElse ld.capital_cix_id = cix_Cuenta.GetIdCuenta(parametro.GetValor("APORTE MERCANTIL POR CUENTA DE TERCERO")))
                 If lstLd.Count > 0 Then
-                    bvk.v_LibroDiario = lstLd.First
+                    lineaNC.v_LibroDiario = lstLd.First
                 End If
             End If
 
-            n_ncf.lst_FacturaLinea.Add(bvk)
+            n_ncf.lst_FacturaLinea.Add(lineaNC)
         Next
         ' Factura takes the note's id and process before PersistirPagos runs against it.
         Factura.id = n_ncf.id

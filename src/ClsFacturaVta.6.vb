@@ -343,14 +343,14 @@ Partial Public Class ClsFacturaVta
             Prefactura.Update(getConn, gettrn)
 
             Dim param As String = parametro.GetValor("ID CATEGORIA MAYORISTA", "8", "Id de la categoria que corresponde a los mayoristas")
-            Dim pADA As String = parametro.GetValor("ID RUBRO CURSO PADRE", "39", "Id del rubro padre para los cursos", ClsEnumerados.Acceso.Interno)
+            Dim idRubroCursoPadre As String = parametro.GetValor("ID RUBRO CURSO PADRE", "39", "Id del rubro padre para los cursos", ClsEnumerados.Acceso.Interno)
 
             esCurso = False
-            If ClsEnumerados.Instancia.lst_Rubro.Find(Function(x) x.id = pADA) IsNot Nothing Then
+            If ClsEnumerados.Instancia.lst_Rubro.Find(Function(x) x.id = idRubroCursoPadre) IsNot Nothing Then
                 For Each plin In Prefactura.lst_PrefacturaLinea
                     ' The prefactura counts as a course when any line's product rubro is a child
                     ' of the configured parent rubro.
-                    If ClsEnumerados.Instancia.lst_Rubro.Find(Function(x) x.id = pADA).v_lst_Hijos.Select(Function(x) x.id).Contains(plin.Producto_stk.rubro_id) Then
+                    If ClsEnumerados.Instancia.lst_Rubro.Find(Function(x) x.id = idRubroCursoPadre).v_lst_Hijos.Select(Function(x) x.id).Contains(plin.Producto_stk.rubro_id) Then
                         esCurso = True
                     End If
                 Next

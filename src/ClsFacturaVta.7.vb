@@ -31,7 +31,7 @@ Partial Public Class ClsFacturaVta
                 Try
                     ' Snapshot before any change, since the journal lookup and the log need the
                     ' old number, type, point of sale and date.
-                    Dim fYa As factura = f.Clone
+                    Dim fAnterior As factura = f.Clone
 
                     f.pto_vta_id = NuevoPtoVta.id
                     ' The type is taken from the company's and the customer's VAT condition, and
@@ -74,17 +74,17 @@ Partial Public Class ClsFacturaVta
                     Dim lstLibroDiario As New List(Of libro_diario)
                     ' Journal entries are found by the old number and entity, then relabelled with
                     ' the new number in the same transaction.
-                    lstLibroDiario = libro_diario.FillListByComprobantes(New List(Of String) From {fYa.nro_factura}, getConn, fYa.entidad_id, 0, Nothing)
+                    lstLibroDiario = libro_diario.FillListByComprobantes(New List(Of String) From {fAnterior.nro_factura}, getConn, fAnterior.entidad_id, 0, Nothing)
                     For Each l As libro_diario In lstLibroDiario
                         l.comprobante = f.nro_factura
                         l.Update(getConn, gettrn)
                     Next
 
-                    Dim lg As New log("ACTUALIZAR PTO VTA", NameOf(factura), f.id, "Impresion Factura (" & fYa.tipo & ")" & fYa.nro_factura & " -> (" & f.tipo & ")" & f.nro_factura)
-                    lg.setAdicional("pto_vta_id_anterior", fYa.pto_vta_id)
-                    lg.setAdicional("tipo_anterior", fYa.tipo)
-                    lg.setAdicional("nro_anterior", fYa.nro_factura)
-                    lg.setAdicional("fecha_anterior", fYa.fecha)
+                    Dim lg As New log("ACTUALIZAR PTO VTA", NameOf(factura), f.id, "Impresion Factura (" & fAnterior.tipo & ")" & fAnterior.nro_factura & " -> (" & f.tipo & ")" & f.nro_factura)
+                    lg.setAdicional("pto_vta_id_anterior", fAnterior.pto_vta_id)
+                    lg.setAdicional("tipo_anterior", fAnterior.tipo)
+                    lg.setAdicional("nro_anterior", fAnterior.nro_factura)
+                    lg.setAdicional("fecha_anterior", fAnterior.fecha)
                     lg.Insert(getConn, gettrn)
 
                     gettrn.Commit()

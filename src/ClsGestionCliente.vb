@@ -392,12 +392,12 @@ Public Class ClsGestionCliente
         For Each pCheque As pago In Me.Recibo.lst_Pago.Where(Function(pg) pg.Forma_pago.tipo = "CHEQUE TERCERO" OrElse
                       pg.Forma_pago.tipo = "E-CHEQ CHEQUE TERCERO").ToList
 
-            Dim lstMov As cheque_movimiento = pCheque.Cheque.lstChequeMovimiento.Last
+            Dim ultimoMov As cheque_movimiento = pCheque.Cheque.lstChequeMovimiento.Last
 
-            If Not lstMov Is Nothing Then
+            If Not ultimoMov Is Nothing Then
 
-                lstMov.libro_diario_id = lstMov.LibroDiario.id
-                lstMov.Insert(Me.getConn, Me.gettrn)
+                ultimoMov.libro_diario_id = ultimoMov.LibroDiario.id
+                ultimoMov.Insert(Me.getConn, Me.gettrn)
             End If
 
         Next

@@ -150,10 +150,10 @@ Partial Public Class FrmFacturaCliente
                                     ' banknotes that add up to the amount. For example, 150
                                     ' declared with notes of 100 and 20 gives 120, so the payment
                                     ' form reopens.
-                                    For Each pxagoDolares In (From pag In Cls.Factura.lst_Pago Where pag.Forma_pago.tipo.ToLower.Contains("efectivo") And Not pag.Forma_pago.moneda_id = 1)
+                                    For Each pagoDolares In (From pag In Cls.Factura.lst_Pago Where pag.Forma_pago.tipo.ToLower.Contains("efectivo") And Not pag.Forma_pago.moneda_id = 1)
 
-                                        If pxagoDolares.v_lst_Billete.Sum(Function(x) x.denominacion) <> pxagoDolares.importe Then
-                                            Dim formPago As Form = loadForm(New FrmPago(ClsVariablesSesion.Instancia, pxagoDolares, False, 0, Nothing, False, False, Date.MinValue, True, Nothing, False, Nothing), False)
+                                        If pagoDolares.v_lst_Billete.Sum(Function(x) x.denominacion) <> pagoDolares.importe Then
+                                            Dim formPago As Form = loadForm(New FrmPago(ClsVariablesSesion.Instancia, pagoDolares, False, 0, Nothing, False, False, Date.MinValue, True, Nothing, False, Nothing), False)
                                             formPago.MdiParent = Nothing
                                             If formPago.ShowDialog() = Windows.Forms.DialogResult.OK Then
                                                 bgsPagos.ResetBindings(False)
@@ -474,9 +474,9 @@ Partial Public Class FrmFacturaCliente
             If .v_LibroDiario.id > 0 Then
                 ModificarAnticipo()
             Else
-                Dim ImportarsImp As New FrmIngresar("Modificar importe de " + .Servicio.descripcion, "Importe", CStr(.precio), "D"c, 0, True, True)
-                If ImportarsImp.ShowDialog = DialogResult.OK Then
-                    .precio = CType(ImportarsImp.Tag, Decimal)
+                Dim frmImporte As New FrmIngresar("Modificar importe de " + .Servicio.descripcion, "Importe", CStr(.precio), "D"c, 0, True, True)
+                If frmImporte.ShowDialog = DialogResult.OK Then
+                    .precio = CType(frmImporte.Tag, Decimal)
 
                     Cls.ActualizarGrilla(dgvLineas, True)
                     CalcularTotalFactura()

@@ -276,7 +276,7 @@ Partial Public Class FrmFacturaCliente
                 ' This applies when only one form of payment is accepted: any remaining difference
                 ' is added automatically after the payment.
                 If CalcularDiferencia() <> 0 And parametro.GetValor("ACEPTA MAS DE UNA FORMA DE PAGO", "NO", "Especifica si al momento de facturar al cliente se reciben mas de una forma de pago").ToUpper = "NO" Then
-                    AgregarDiferecia()
+                    AgregarDiferencia()
                 End If
                 ' Interest is recalculated after every added payment.
                 Cls.AplicarInteresesCtaCte()
@@ -303,10 +303,10 @@ Partial Public Class FrmFacturaCliente
         ' The vehicle location arrives in Tag. It is stored only when the customer has no branch
         ' yet; otherwise it is discarded.
         If FrmUbica.Tag IsNot Nothing Then
-            Dim idSucursal As New cliente_sucursal
-            idSucursal.punto = FrmUbica.Tag
+            Dim clienteSucursal As New cliente_sucursal
+            clienteSucursal.punto = FrmUbica.Tag
             If Cls.Factura.Cliente.lst_Cliente_sucursal.Count = 0 Then
-                Cls.Factura.Cliente.lst_Cliente_sucursal.Add(idSucursal)
+                Cls.Factura.Cliente.lst_Cliente_sucursal.Add(clienteSucursal)
             End If
         End If
     End Sub
@@ -387,11 +387,11 @@ Partial Public Class FrmFacturaCliente
                             ProductosStkQuitadosTotal += 1
                         End If
                     Next
-                    'Reagrego solo los proservanyes del depósito actual con los stk seleccioandos. 
-                    For Each _pChe In ProductosStkSeleccionados.Where(Function(p) Not Cls.Factura.lst_FacturaLinea.Exists(Function(x) x.producto_stk_id = p.id)).ToList
+                    'Reagrego solo los productos del depósito actual con los stk seleccioandos. 
+                    For Each ps In ProductosStkSeleccionados.Where(Function(p) Not Cls.Factura.lst_FacturaLinea.Exists(Function(x) x.producto_stk_id = p.id)).ToList
                         Dim AddFacturaLinea = Lineas.First.Clone
-                        AddFacturaLinea.producto_stk_id = _pChe.id
-                        AddFacturaLinea.Producto_stk = _pChe
+                        AddFacturaLinea.producto_stk_id = ps.id
+                        AddFacturaLinea.Producto_stk = ps
                         AddFacturaLinea.Factura = Cls.Factura
                         Cls.Factura.lst_FacturaLinea.Add(AddFacturaLinea)
                     Next

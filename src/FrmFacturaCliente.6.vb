@@ -16,18 +16,18 @@ Partial Public Class FrmFacturaCliente
         If lineas Is Nothing OrElse lineas.Count = 0 Then Return
 
         ' limito el tamaño de cada lote en la DB (mantendría en whereIn))
-        Dim cvb = ClsVariablesSesion.Instancia.getConn
+        Dim conn = ClsVariablesSesion.Instancia.getConn
 
         Dim facturaCache As New factura()
         ' The invoice is loaded once here and later shared by every line whose factura_id matches.
         ' With facturaId 0 or less nothing is loaded or assigned.
-        If facturaId > 0 Then facturaCache.FillByfactura(facturaId, cvb)
+        If facturaId > 0 Then facturaCache.FillByfactura(facturaId, conn)
 
         ' Only saved lines (id > 0) can have credit notes, delivery orders, delivery notes or
         ' prices. Distinct keeps a repeated id from being queried twice.
         Dim heredadasAUsar = lineas.Where(Function(x) x.id > 0).Select(Function(x) x.id).Distinct().ToList()
         Dim todasLasNC = EnTandas(heredadasAUsar, Function(idsHeredadasLote As List(Of Integer))
-                                                      Return cred_deb.GetCredebsByFacturaLineaIds(idsHeredadasLote, TipoCuentaCred_Deb.NotasCreditoDeVenta, cvb)
+                                                      Return cred_deb.GetCredebsByFacturaLineaIds(idsHeredadasLote, TipoCuentaCred_Deb.NotasCreditoDeVenta, conn)
                                                   End Function)
         Dim hayLineaAnularIdsCred = todasLasNC.Where(Function(x) x.cred_deb_linea_id > 0).Select(Function(x) x.cred_deb_linea_id).Distinct().ToList()
         ' The second round of queries is skipped when no credit note refers to a line to annul.
@@ -36,7 +36,7 @@ Partial Public Class FrmFacturaCliente
             Dim lineaAnularList = EnTandas(hayLineaAnularIdsCred, Function(ids As List(Of Integer))
                                                                       If ids Is Nothing OrElse ids.Count = 0 Then Return New List(Of factura_linea)()
                                                                       ' Precargo las facturaLineas a anular
-                                                                      Return factura_linea.GetByIds(ids, cvb)
+                                                                      Return factura_linea.GetByIds(ids, conn)
                                                                   End Function)
 
             ' Ids are grouped before building the dictionary because ToDictionary throws on a
@@ -49,7 +49,7 @@ Partial Public Class FrmFacturaCliente
                               Function(g) g.First())
 
             Dim facturasAnularList = EnTandas(fLineasAnular.Values.Select(Function(x) x.factura_id).Where(Function(x) x > 0).Distinct().ToList(), Function(ids As List(Of Integer))
-                                                                                                                                                      Return factura.GetByIds(ids, cvb)
+                                                                                                                                                      Return factura.GetByIds(ids, conn)
                                                                                                                                                   End Function)
             Dim fFacturasAnular As Dictionary(Of Integer, factura) =
                 facturasAnularList _
@@ -76,28 +76,28 @@ Partial Public Class FrmFacturaCliente
         ' Orden de Entrega Líneas (1 vez) ---
         Dim todasLasOEL As List(Of orden_entrega_linea) = EnTandas(heredadasAUsar,
         Function(lote As List(Of Integer))
-            Return orden_entrega_linea.GetByfactura_linea_ids(lote, cvb)
+            Return orden_entrega_linea.GetByfactura_linea_ids(lote, conn)
         End Function)
 
         ' Remito_Linea (1 vez) ---
         Dim todasLasRL As List(Of remito_linea) = EnTandas(heredadasAUsar,
         Function(lote As List(Of Integer))
-            Return remito_linea.GetByfactura_linea_ids(lote, cvb)
+            Return remito_linea.GetByfactura_linea_ids(lote, conn)
         End Function)
 
         ' Factura_Linea_Precios (1 vez) ---
         Dim todasLasPrecios As List(Of factura_linea_precio) = EnTandas(heredadasAUsar,
         Function(lote As List(Of Integer))
-            Return factura_linea_precio.GetByfactLineaID(lote, cvb)
+            Return factura_linea_precio.GetByfactLineaID(lote, conn)
         End Function)
 
         ' STOCKS y PRODUCTOS
-        Dim prodStockList = EnTandas(lineas.Where(Function(x) x.producto_stk_id > 0).Select(Function(x) x.producto_stk_id).Distinct().ToList(), Function(ids) producto_stk.GetByProductoStkIds(ids, cvb))
+        Dim prodStockList = EnTandas(lineas.Where(Function(x) x.producto_stk_id > 0).Select(Function(x) x.producto_stk_id).Distinct().ToList(), Function(ids) producto_stk.GetByProductoStkIds(ids, conn))
         Dim prodStockById As Dictionary(Of Integer, producto_stk) = prodStockList.GroupBy(Function(g) g.id).ToDictionary(Function(g) g.Key, Function(g) g.First())
 
         ' Product ids from the stock items and from the lines are merged, so one batched query
         ' covers both. Id 0 is excluded.
-        Dim productosListAll = EnTandas(prodStockById.Values.Select(Function(x) x.producto_id).Union(lineas.Select(Function(x) x.producto_id)).Where(Function(x) x > 0).Distinct().ToList(), Function(ids) modEntities.producto.GetByid(ids, cvb))
+        Dim productosListAll = EnTandas(prodStockById.Values.Select(Function(x) x.producto_id).Union(lineas.Select(Function(x) x.producto_id)).Where(Function(x) x > 0).Distinct().ToList(), Function(ids) modEntities.producto.GetByid(ids, conn))
         Dim prodsById As Dictionary(Of Integer, modEntities.producto) = productosListAll.GroupBy(Function(g) g.id).ToDictionary(Function(g) g.Key, Function(g) g.First())
 
         ' DEPÓSITOS únicos
@@ -106,7 +106,7 @@ Partial Public Class FrmFacturaCliente
         ' cost one query.
         For Each depId In lineas.Where(Function(x) x.deposito_id > 0).Select(Function(x) x.deposito_id).Distinct()
             Dim d As New deposito
-            d.FillBydeposito(depId, cvb)
+            d.FillBydeposito(depId, conn)
             depositosById(depId) = d
         Next
 

@@ -16,9 +16,9 @@ Partial Public Class FrmFacturaCliente
 
         ' Only one rounding adjustment line is allowed. The button is disabled once a line with
         ' this service exists.
-        Dim auxiliar As Integer = parametro.GetValor("SERVICIO_REDONDEO", "9", "Servicio ajuste por redondeo")
+        Dim idServicioRedondeo As Integer = parametro.GetValor("SERVICIO_REDONDEO", "9", "Servicio ajuste por redondeo")
 
-        Dim cantParam = Cls.Factura.lst_FacturaLinea.Where(Function(x) x.servicio_id = auxiliar).Count
+        Dim cantParam = Cls.Factura.lst_FacturaLinea.Where(Function(x) x.servicio_id = idServicioRedondeo).Count
 
         If cantParam > 0 Then
             btnAgregarRedondeo.Enabled = False
@@ -330,13 +330,13 @@ Partial Public Class FrmFacturaCliente
             bgsPagos.ResetBindings(False)
             ' Any difference left after adding the payment becomes an adjustment line.
             If CalcularDiferencia() <> 0 Then
-                AgregarDiferecia()
+                AgregarDiferencia()
             End If
             ActualizarLineas(False)
         End If
     End Sub
 
-    Private Sub AgregarDiferecia()
+    Private Sub AgregarDiferencia()
         ' With only an OK button, the adjustment is added as soon as the user acknowledges the
         ' message.
         If MessageBox.Show("Existe una diferencia de " & CalcularDiferencia() & ". Se agregará en concepto de ajuste", "Atención", MessageBoxButtons.OK) = Windows.Forms.DialogResult.OK Then
