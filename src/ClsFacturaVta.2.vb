@@ -15,13 +15,11 @@ Partial Public Class ClsFacturaVta
             Dim prefact As prefactura = Factura.Prefactura
             prefact.baja = True
             prefact.Update(getConn, gettrn)
-            Dim obs As String = prefact.Comunicacion_linea.observaciones
             ' Appends to the existing observations, so earlier notes on the communication line are
             ' kept.
-            prefact.Comunicacion_linea.observaciones = obs & vbNewLine & "Facturación de la Prefactura Nro.: " & prefact.nro_prefactura & " con la Factura Nro.: " & Factura.nro_factura
+            prefact.Comunicacion_linea.observaciones &= vbNewLine & "Facturación de la Prefactura Nro.: " & prefact.nro_prefactura & " con la Factura Nro.: " & Factura.nro_factura
             prefact.Comunicacion_linea.fechahora = ClsMain.FechaHora
             prefact.Comunicacion_linea.Update(getConn, gettrn)
-            prefact = Nothing
             Return
         End If
         If Prefactura.id > 0 Then
@@ -275,12 +273,9 @@ Partial Public Class ClsFacturaVta
     ''' Rewrites Factura.lst_Pago in place.
     ''' </summary>
     Public Sub ActualizarPagos()
-        Dim lstPagos As New List(Of pago)
-
-
         ' Only payments whose account interest is above zero are kept. Everything else is folded
         ' into one balancing payment.
-        lstPagos = Factura.lst_Pago.Where(Function(pa) pa.PagoCtaCte.interes > 0).ToList
+        Dim lstPagos As List(Of pago) = Factura.lst_Pago.Where(Function(pa) pa.PagoCtaCte.interes > 0).ToList
         ' Reads the first payment's form before the list is cleared, so it can be reused for the
         ' balancing payment. First throws if the invoice has no payments.
         Dim fp As Integer = Factura.lst_Pago.First.forma_pago_id
@@ -325,7 +320,7 @@ Partial Public Class ClsFacturaVta
         Dim mens As String = "Los siguientes productos ya no se encuentran en stock: " & vbNewLine
         For Each prd In (From s In lst_ProductosStkQueNoSeCargaron Group s By s.producto_id Into Group
                      Select cantidad = Group.Count, First = Group.First, lstPS = Group.ToList).ToList
-            mens &= "(" & prd.cantidad & ") " & CType(prd.First, producto).vCodDesc & " IDs: " & String.Join(", ", prd.lstPS.Select(Function(x) x.id)) & vbNewLine
+            mens &= "(" & prd.cantidad & ") " & prd.First.vCodDesc & " IDs: " & String.Join(", ", prd.lstPS.Select(Function(x) x.id)) & vbNewLine
         Next
         Return mens & vbNewLine & "Pudo haber ocurrido un movimiento entre depositos o una venta mientras se realizaba el proceso actual."
     End Function

@@ -29,8 +29,7 @@ Partial Public Class ClsFacturaVta
                                Select NroFactura = comprobante, entidad_id = Group.First.libro_diario_tmp.entidad_id, servicio_id = Group.First.servicio_id, descripcion = Group.First.descripcion, totalRefinanciado = Group.Sum(Function(x) x.precio), libro_diario_tmp = Group.First.libro_diario_tmp)
 
                     Dim facVta As New ClsFacturaVta
-                    Dim fac As New modEntities.factura
-                    fac = Factura.Clone
+                    Dim fac As modEntities.factura = Factura.Clone
 
                     fac.tipo_factura = "NOTA DE CREDITO"
                     fac.pto_vta_id = Factura.pto_vta_id
@@ -39,9 +38,8 @@ Partial Public Class ClsFacturaVta
                     ' padded to 8, e.g. 0003-00000125.
                     fac.nro_factura = FuncUtiles.CerosAIzq(fac.Pto_vta.nro, 4) & "-" & FuncUtiles.CerosAIzq(fac.ReturnLastNro(ClsVariablesSesion.Instancia.Sucursal.id, fac.tipo, fac.conciliado, fac.pto_vta_id), 8)
 
-                    Dim oRef As New modEntities.factura
                     ' First throws when the voucher is not found, which ends the whole process.
-                    oRef = modEntities.factura.FillListByParameters(ClsVariablesSesion.Instancia.getConn, g.NroFactura, Date.MinValue, Date.MinValue, g.entidad_id, False, "", 0, "AMBOS", True, 0, 0, Nothing, 0, 0, False, 0, 0, Nothing, 0, False, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToList.First
+                    Dim oRef As modEntities.factura = modEntities.factura.FillListByParameters(ClsVariablesSesion.Instancia.getConn, g.NroFactura, Date.MinValue, Date.MinValue, g.entidad_id, False, "", 0, "AMBOS", True, 0, 0, Nothing, 0, 0, False, 0, 0, Nothing, 0, False, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToList.First
 
                     Dim fac_lin As New modEntities.factura_linea
 

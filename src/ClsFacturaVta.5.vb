@@ -12,7 +12,7 @@ Partial Public Class ClsFacturaVta
     ''' </summary>
     Private Function GrabarLineasNCEnLote(FacturaNC As factura, DepositoID As Integer, dicPS As Dictionary(Of Integer, producto_stk),
                                           enStock As HashSet(Of Integer), fhMovimientos As Date) As List(Of factura_linea)
-        Dim SesionUsuarioID As Integer = CType(ClsVariablesSesion.Instancia.Usuario, entidad).id
+        Dim SesionUsuarioID As Integer = ClsVariablesSesion.Instancia.Usuario.id
         Dim lstFacturaLineaNC As New List(Of factura_linea)
         Dim lstCredDeb As New List(Of cred_deb)
 
@@ -258,8 +258,7 @@ Partial Public Class ClsFacturaVta
         n_proc.Insert(getConn, gettrn)
 
         'Devolucion de Producto
-        Dim n_ncf = New factura
-        n_ncf = Factura.Clone
+        Dim n_ncf = Factura.Clone
         n_ncf.proceso_id = n_proc.id
         ' The note number is the point-of-sale number and ReturnLastNro joined by "-", padded with
         ' "0" to widths 4 and 8.
@@ -281,8 +280,7 @@ Partial Public Class ClsFacturaVta
             End If
             'Facturando la devolucion
             Dim credDeb = New cred_deb
-            Dim lineaNC As New factura_linea
-            lineaNC = fl.Clone
+            Dim lineaNC = fl.Clone
             lineaNC.factura_id = n_ncf.id
             lineaNC.moneda_id = 1 'En la NC entra a stock si o si en PESOS...
             lineaNC.deposito_id = DepositoID
@@ -338,7 +336,7 @@ Partial Public Class ClsFacturaVta
                 Else
                     mIn.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
                 End If
-                mIn.usuario_id = CType(ClsVariablesSesion.Instancia.Usuario, entidad).id
+                mIn.usuario_id = ClsVariablesSesion.Instancia.Usuario.id
                 mIn.factura_id = n_ncf.id
 
                 'Retirando y reingresando el PS del stock
@@ -349,7 +347,7 @@ Partial Public Class ClsFacturaVta
                     m2.movimiento_estado_id = movimiento_estado.getIdEstado("EGRESO", "EGRESO")
                     m2.producto_stk_id = lineaNC.Producto_stk.id
                     m2.deposito_id = lineaNC.Producto_stk.vUltimoMovimiento.deposito_id
-                    m2.usuario_id = CType(ClsVariablesSesion.Instancia.Usuario, entidad).id
+                    m2.usuario_id = ClsVariablesSesion.Instancia.Usuario.id
                     m2.factura_id = n_ncf.id
                     m2.Insert(getConn, gettrn)
                     enStockODuplicado = True

@@ -164,8 +164,7 @@ Partial Public Class ClsFacturaVta
 
         'Hago un insert de la factura
         For Each flin In lst_flineas
-            Dim factura_linea As New factura_linea
-            factura_linea = flin.Clone
+            Dim factura_linea = flin.Clone
 
             factura_linea.factura_id = fac.id
             ' Every line is stored with moneda_id 1, whatever the source line held.
@@ -423,7 +422,7 @@ Partial Public Class ClsFacturaVta
 
         If ListaIDPtoVta.Count = 0 Then Exit Sub
 
-        Dim lst_Fact As New List(Of factura)
+        Dim lst_Fact As List(Of factura)
 
         Dim listaFacturas As List(Of factura)
         listaFacturas = factura.FillListByPtoVenta(ListaIDPtoVta, Desde, Hasta, False, tipoFactura, 0)
@@ -434,7 +433,7 @@ Partial Public Class ClsFacturaVta
         ' selection keeps none.
         lst_Factura = lst_Fact.Where(Function(f)
                                          Return (From formaPago In f.lst_FacturaFormaPago Where listaIdsFormaPago.Contains(formaPago.forma_pago_id)).Count > 0
-                                     End Function).Select(Function(f) f).ToList
+                                     End Function).ToList
 
         If tipoFactura = "NOTA DE CREDITO" Then
             lst_Factura = FiltrarFacturasAsociadasConciliadas()
@@ -447,7 +446,7 @@ Partial Public Class ClsFacturaVta
         ' listed points of sale. A credit note with no lines makes First throw.
         Return lst_Factura.Where(Function(NC) _
                                              Not {1, 2, 20, 22, 24}.Contains(NC.lst_FacturaLinea.First.CredDeb.Factura_linea.Factura.pto_vta_id)
-                                ).Select(Function(NC) NC).ToList
+                                ).ToList
     End Function
 
 End Class

@@ -71,10 +71,9 @@ Partial Public Class ClsFacturaVta
                     f.Update(getConn, gettrn)
 
 
-                    Dim lstLibroDiario As New List(Of libro_diario)
                     ' Journal entries are found by the old number and entity, then relabelled with
                     ' the new number in the same transaction.
-                    lstLibroDiario = libro_diario.FillListByComprobantes(New List(Of String) From {fAnterior.nro_factura}, getConn, fAnterior.entidad_id, 0, Nothing)
+                    Dim lstLibroDiario As List(Of libro_diario) = libro_diario.FillListByComprobantes(New List(Of String) From {fAnterior.nro_factura}, getConn, fAnterior.entidad_id, 0, Nothing)
                     For Each l As libro_diario In lstLibroDiario
                         l.comprobante = f.nro_factura
                         l.Update(getConn, gettrn)
@@ -110,7 +109,6 @@ Partial Public Class ClsFacturaVta
 
                     f1.lst_FacturaLinea.Clear()
                     f1.lst_FacturaLinea.Add(lnUnica)
-                    f1 = Nothing
                 Next
             End If
         Catch ex As Exception

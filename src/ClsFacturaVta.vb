@@ -65,7 +65,6 @@ Partial Public Class ClsFacturaVta
             .Sucursal = modEntities.ClsVariablesSesion.Instancia.Sucursal
             .sucursal_id = modEntities.ClsVariablesSesion.Instancia.Sucursal.id
             .Comunicacion_linea.Comunicacion = Orden.lst_OrdenLinea.First.Comunicacion_Linea.Comunicacion
-            .Comunicacion_linea.Comunicacion.id = .Comunicacion_linea.Comunicacion.id
             .Comunicacion_linea.Comunicacion.EstadoFila = "U"c
             .Comunicacion_linea.observaciones = Orden.nro_orden
         End With
@@ -156,8 +155,7 @@ Partial Public Class ClsFacturaVta
             .tipo_factura = "VENTA"
             .Cliente = Prefactura.Cliente
             .Entidad = Prefactura.Cliente.Entidad
-            ' Throws InvalidCastException if the prefactura's Cliente is not an entidad.
-            .entidad_id = DirectCast(Prefactura.Cliente, modEntities.entidad).id
+            .entidad_id = Prefactura.Cliente.id
             .Usuario = Prefactura.Usuario
             .usuario_id = Prefactura.usuario_id
 
@@ -219,8 +217,7 @@ Partial Public Class ClsFacturaVta
                 If l_f.orden_id > 0 Then
                     Dim _lib_dia As New modEntities.libro_diario
                     _lib_dia.FillBylibro_diario(l_f.orden_id, modEntities.ClsVariablesSesion.Instancia.getConn)
-                    Dim _lst_ld As New List(Of modEntities.libro_diario)
-                    _lst_ld = modEntities.libro_diario.FillSaldoCuotaByComprobanteCuota(_lib_dia.entidad_id, _lib_dia.comprobante, _lib_dia.cuenta_id, _lib_dia.cuota)
+                    Dim _lst_ld As List(Of modEntities.libro_diario) = modEntities.libro_diario.FillSaldoCuotaByComprobanteCuota(_lib_dia.entidad_id, _lib_dia.comprobante, _lib_dia.cuenta_id, _lib_dia.cuota)
                     If _lst_ld IsNot Nothing AndAlso _lst_ld.Count > 0 AndAlso _lst_ld.First.v_Importe > 0 Then
                         l_f.libro_diario_tmp = _lib_dia
                         .lst_FacturaLinea.Add(l_f)
@@ -281,10 +278,9 @@ Partial Public Class ClsFacturaVta
                 _pago.forma_pago_id = modEntities.ClsEnumerados.Instancia.Formas_Pago.Find(Function(x) x.nombre.ToLower.Contains("cta cte")).id
                 .lst_Pago.Add(_pago)
 
-                Dim _plan As New modEntities.planes_financiacion
                 ' Picks the current company's one-installment plan. If there is none, _plan is
                 ' Nothing and the With block below throws.
-                _plan = modEntities.ClsEnumerados.Instancia.lst_PlanesFinanciacion.Find(Function(x) x.empresa_id = modEntities.ClsVariablesSesion.Instancia.Empresa.id And x.cuota = 1)
+                Dim _plan As modEntities.planes_financiacion = modEntities.ClsEnumerados.Instancia.lst_PlanesFinanciacion.Find(Function(x) x.empresa_id = modEntities.ClsVariablesSesion.Instancia.Empresa.id And x.cuota = 1)
                 With _pago.PagoCtaCte
                     .cuotas = _plan.cuota
                     .interes = _plan.interes

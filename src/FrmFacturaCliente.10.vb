@@ -261,7 +261,7 @@ Partial Public Class FrmFacturaCliente
                                             ' The first argument is true when some product line
                                             ' has no stock product or when later pickup is ticked.
                                             ' The second argument is the no-stock condition alone.
-                                            Cls.PersistirFacturaVenta(CBool(IIf(FacturaSinStock() Or chkRetiroPosterior.Checked, True, False)), FacturaSinStock())
+                                            Cls.PersistirFacturaVenta(FacturaSinStock() Or chkRetiroPosterior.Checked, FacturaSinStock())
 
                                             Cls.ActualizarTareaDePrefactura()
                                         ElseIf Cls.Factura.tipo_factura = "NOTA DE CREDITO" Then
@@ -326,8 +326,6 @@ Partial Public Class FrmFacturaCliente
 
                                 If exito Then
                                     MessageBox.Show("¡Alta exitosa!" + vbCrLf + "Los datos fueron dados de alta con exito", "Atencion", MessageBoxButtons.OK, MessageBoxIcon.Information)
-
-                                    Dim repo = New FrmConsultaReports()
 
                                     If Not Cls.Factura.conciliado Then
 
@@ -426,7 +424,7 @@ Partial Public Class FrmFacturaCliente
         If Cls.Factura.v_isPreFactura Then
             Dim pro_servi As String = parametro.GetValor("SERVICIO SENA", False)
             If pro_servi <> "" Then
-                Dim servicioLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.descripcion = CStr(pro_servi))
+                Dim servicioLinea = Cls.Factura.lst_FacturaLinea.Find(Function(x) x.descripcion = pro_servi)
                 If servicioLinea IsNot Nothing Then
                     ivatoset = servicioLinea.iva > 0
                 End If

@@ -211,19 +211,19 @@ Partial Public Class FrmFacturaCliente
         End With
         If DirectCast(cbxVendedor.SelectedItem, usuario_sucursal) IsNot Nothing AndAlso cbxVendedor.Items.Count > 0 Then
             With DirectCast(cbxVendedor.SelectedItem, usuario_sucursal)
-                Dim Lista = New List(Of deposito)
+                Dim Lista As List(Of deposito)
                 filtrarPermisoDeposito = deposito_entidad.FiltrarPermisoDepositos(permisoDeposito)
                 If filtrarPermisoDeposito Then
                     Lista = deposito_entidad.DepositosFiltrados(Instancia.lst_DepositoSucursal, permisoDeposito, .usuario_id)
                 Else
                     ' Without filtering, warehouses come from the user's entity links and are
                     ' limited to the session's branch.
-                    Lista = DirectCast(.Usuario, entidad).lst_DepositoEntidad.Where(Function(de) de.Deposito.Sector.sucursal_id = ClsVariablesSesion.Instancia.Sucursal.id).Select(Function(de) de.Deposito).ToList
+                    Lista = .Usuario.lst_DepositoEntidad.Where(Function(de) de.Deposito.Sector.sucursal_id = ClsVariablesSesion.Instancia.Sucursal.id).Select(Function(de) de.Deposito).ToList
                 End If
                 cbxDeposito.DataSource = Lista
                 ' This counts the user's warehouse links across all branches, not the list just
                 ' loaded.
-                If DirectCast(.Usuario, entidad).lst_DepositoEntidad.Count > 1 Then
+                If .Usuario.lst_DepositoEntidad.Count > 1 Then
                     cbxDeposito.Enabled = True
                 End If
                 ' The count converts to Boolean, so zero warehouses disables the lines group.

@@ -99,8 +99,7 @@ Partial Public Class FrmFacturaCliente
                     Dim vLibDiario As New libro_diario
                     vLibDiario.FillBylibro_diario(pl.orden_id, ClsVariablesSesion.Instancia.getConn)
 
-                    Dim vLstLibDiario As New List(Of libro_diario)
-                    vLstLibDiario = libro_diario.FillSaldoCuotaByComprobanteCuota(vLibDiario.entidad_id, vLibDiario.comprobante, vLibDiario.cuenta_id, vLibDiario.cuota)
+                    Dim vLstLibDiario As List(Of libro_diario) = libro_diario.FillSaldoCuotaByComprobanteCuota(vLibDiario.entidad_id, vLibDiario.comprobante, vLibDiario.cuenta_id, vLibDiario.cuota)
 
                     If vLstLibDiario IsNot Nothing AndAlso vLstLibDiario.First.v_Importe > 0 Then
                         fl.libro_diario_tmp = vLibDiario

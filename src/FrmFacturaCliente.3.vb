@@ -97,10 +97,9 @@ Partial Public Class FrmFacturaCliente
                 usuario_sucursal.Usuario.Entidad.lstDepositoEntidad = usuario_sucursal.Usuario.lstDepositoEntidad
             Next
 
-            Dim lst_usu_suc As New List(Of usuario_sucursal)
             ' Sellers must have a VENDEDOR role, at least one deposit link (loaded above) and a
             ' role whose filtrar_categoria_cliente matches the client's categories.
-            lst_usu_suc = ClsVariablesSesion.Instancia.Sucursal.lst_UsuarioSucursal.Where(Function(us) us.Usuario.lst_UsuarioRol.Find(Function(X) X.Rol.hasAdicional("PERMISOS", "VENDEDOR")) IsNot Nothing And us.Usuario.lstDepositoEntidad.Count > 0 And us.Usuario.lst_UsuarioRol.Find(Function(X) X.Rol.hasAdicional("filtrar_categoria_cliente", Cls.Factura.Cliente.vCategoriasID)) IsNot Nothing).OrderBy(Function(us) us.v_ApeyNom).ToList
+            Dim lst_usu_suc As List(Of usuario_sucursal) = ClsVariablesSesion.Instancia.Sucursal.lst_UsuarioSucursal.Where(Function(us) us.Usuario.lst_UsuarioRol.Find(Function(X) X.Rol.hasAdicional("PERMISOS", "VENDEDOR")) IsNot Nothing And us.Usuario.lstDepositoEntidad.Count > 0 And us.Usuario.lst_UsuarioRol.Find(Function(X) X.Rol.hasAdicional("filtrar_categoria_cliente", Cls.Factura.Cliente.vCategoriasID)) IsNot Nothing).OrderBy(Function(us) us.v_ApeyNom).ToList
             .DataSource = lst_usu_suc
 
             ' A seller already saved on the invoice wins. Otherwise the client's assigned seller
@@ -121,7 +120,7 @@ Partial Public Class FrmFacturaCliente
         With cbxFormaPago
             .DisplayMember = "nombre"
             .ValueMember = "id"
-            Dim fp As New List(Of forma_pago)
+            Dim fp As List(Of forma_pago)
             ' Payment methods come from the Prefactura client's categories first, then the Factura
             ' client's, and otherwise from the general client list without TARJETA.
             If (Cls.Prefactura.Cliente.lst_ClienteClienteCat.Count = 0) = False AndAlso Cls.Prefactura.Cliente.vLstFormasPagoCategoria.Count > 0 Then

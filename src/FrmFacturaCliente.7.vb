@@ -177,7 +177,7 @@ Partial Public Class FrmFacturaCliente
                 With Cls.FacturaLinea
                     .Factura = Cls.Factura
                     .EstadoFila = "N"c
-                    .descripcion = CType(s, producto).descripcion
+                    .descripcion = s.descripcion
 
                     ' Invoices of type X price the product for the pre-invoice customer.
                     If Not Cls.Factura.tipo.Equals("X") Then
@@ -200,9 +200,7 @@ Partial Public Class FrmFacturaCliente
                         .deposito_id = cbxDeposito.SelectedValue
                     Else
                         Dim FCant As New FrmIngresar("Ingrese la cantidad de productos sin stock", "Cantidad", 1, "I"c, 0, True, True)
-                        Dim F As Form = FCant
-                        ClsEstilo.AplicarEstilo(F, ClsVariablesSesion.Instancia)
-                        FCant = F
+                        ClsEstilo.AplicarEstilo(FCant, ClsVariablesSesion.Instancia)
                         If FCant.ShowDialog = DialogResult.OK AndAlso CInt(FCant.Tag) <> 0 Then
                             .cantidad = CInt(FCant.Tag)
                         Else
@@ -225,8 +223,7 @@ Partial Public Class FrmFacturaCliente
 
 #Region "Modificaciones"
     Private Sub MostrarMontoMoneda()
-        Dim fp As New forma_pago
-        fp = cbxFormaPago.SelectedItem
+        Dim fp As forma_pago = cbxFormaPago.SelectedItem
 
         ' Currency 1 is the one lines are recorded in (moneda_id = 1). Any other currency is
         ' converted from it and shown with its symbol.
@@ -298,7 +295,6 @@ Partial Public Class FrmFacturaCliente
 
         f.MdiParent = Nothing
         If f.ShowDialog = DialogResult.OK Then
-            Cls.PromocionLinea = New promocion_linea
             Cls.PromocionLinea = f.Tag
             Cls.lst_PromocionesSeleccionada.Add(Cls.PromocionLinea)
             Cls.FacturaLinea = Nothing
@@ -396,9 +392,7 @@ Partial Public Class FrmFacturaCliente
                 End If
 
                 Dim F As New FrmIngresar("Indique la cantidad para la línea.", "Cantidad", C, "I"c, 0, True, True)
-                Dim f1 As Form = F
-                ClsEstilo.AplicarEstilo(f1, ClsVariablesSesion.Instancia)
-                F = f1
+                ClsEstilo.AplicarEstilo(F, ClsVariablesSesion.Instancia)
 
                 If F.ShowDialog = DialogResult.OK Then
                     Cls.FacturaLinea.bonificacion = Cls.FacturaLinea.vBonificacionUnitaria * F.Tag
@@ -417,8 +411,7 @@ Partial Public Class FrmFacturaCliente
             ' A refinancing service line also takes its ledger entry out of lst_LibroDiarioBlack,
             ' matched by the line id.
             If Cls.FacturaLinea.servicio_id > 0 And Cls.FacturaLinea.Servicio.tipo = "REFINANCIACION" Then
-                Dim libro_diario As New libro_diario
-                libro_diario = ClsCob.lst_LibroDiarioBlack.Find(Function(x) x.factura_linea_id = Cls.FacturaLinea.id)
+                Dim libro_diario As libro_diario = ClsCob.lst_LibroDiarioBlack.Find(Function(x) x.factura_linea_id = Cls.FacturaLinea.id)
                 If libro_diario IsNot Nothing Then ClsCob.lst_LibroDiarioBlack.Remove(libro_diario)
             End If
 
@@ -449,8 +442,7 @@ Partial Public Class FrmFacturaCliente
         Cls.Factura.lst_FacturaLinea.RemoveAll(Function(x) Fila.DataBoundItem.lstFacturaLinea.Contains(x) OrElse x.producto_stk_id > 0 AndAlso x.Producto_stk.producto_id = Cls.FacturaLinea.Producto_stk.producto_id)
 
         If Cls.FacturaLinea.servicio_id > 0 And Cls.FacturaLinea.Servicio.tipo = "REFINANCIACION" Then
-            Dim libro_diario As New libro_diario
-            libro_diario = ClsCob.lst_LibroDiarioBlack.Find(Function(x) x.factura_linea_id = Cls.FacturaLinea.id)
+            Dim libro_diario As libro_diario = ClsCob.lst_LibroDiarioBlack.Find(Function(x) x.factura_linea_id = Cls.FacturaLinea.id)
             If libro_diario IsNot Nothing Then ClsCob.lst_LibroDiarioBlack.Remove(libro_diario)
         End If
     End Sub

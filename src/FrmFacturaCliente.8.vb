@@ -471,7 +471,7 @@ Partial Public Class FrmFacturaCliente
                 ' becomes -150.
                 vuelto.importe = Math.Abs(vuelto.importe) * -1
             End If
-            Cls.Factura.lst_Pago.Add(CType(formPago.Tag, pago))
+            Cls.Factura.lst_Pago.Add(vuelto)
             bgsPagos.ResetBindings(False)
             ActualizarLineas(False)
         End If

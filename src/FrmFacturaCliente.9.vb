@@ -153,8 +153,7 @@ Partial Public Class FrmFacturaCliente
 
     Protected Function CalcularPrecioFinal() As Decimal
         Dim PrecioFinal As Decimal
-        Dim For_pago As New forma_pago
-        For_pago = cbxFormaPago.SelectedItem
+        Dim For_pago As forma_pago = cbxFormaPago.SelectedItem
 
         If txtMonto.Text <> "" Then
             ' The text is converted implicitly, so a non-numeric amount throws here. For example,
