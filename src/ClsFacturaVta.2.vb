@@ -2,7 +2,6 @@ Imports modEntities
 Imports modEntities.ClsEnumerados
 Imports MySql.Data.MySqlClient
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
 
     ''' <summary>

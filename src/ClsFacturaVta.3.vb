@@ -7,7 +7,6 @@ Imports modStock
 Imports modCompras
 
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
     Public Overloads Sub PersistirFacturaVenta(Optional haceOrdenEntrega As Boolean = False, Optional facturaSinStock As Boolean = False)
 

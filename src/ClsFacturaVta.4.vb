@@ -5,7 +5,6 @@ Imports modEntities
 Imports MySql.Data.MySqlClient
 
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
 
     ''' <summary>

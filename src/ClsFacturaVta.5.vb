@@ -3,7 +3,6 @@ Imports modFunciones
 Imports modVentas
 
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
     ''' <summary>
     ''' Batch version of the per-line loop in PersistirNotaCredito. It builds every line, cred_deb

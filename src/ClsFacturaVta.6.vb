@@ -2,7 +2,6 @@ Imports modEntities
 Imports MySql.Data.MySqlClient
 Imports modFunciones
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
     Sub AnularOrdenesEntregaLineas()
         ' One timestamp is shared by every line and order cancelled in this call.

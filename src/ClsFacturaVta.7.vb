@@ -9,7 +9,6 @@ Imports modReportes
 Imports modFiscal
 
 Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
 
 #Region "IMPRIMIR FACTURA Y ACTUALIZAR PTO VTA"
 

@@ -10,7 +10,6 @@ Imports modVentas
 Imports modWebServices
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
 #Region "Atributos"
 

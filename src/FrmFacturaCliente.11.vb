@@ -8,7 +8,6 @@ Imports modVentas.ClsEnumerados
 Imports modPermisos
 Imports modStock
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
 
     Private WithEvents FrmUbica As Form

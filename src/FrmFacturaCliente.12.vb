@@ -11,7 +11,6 @@ Imports MySql.Data.MySqlClient
 Imports Telerik.WinControls.UI
 
 Partial Public Class FrmFacturaCliente
-    Inherits Form
 
     'Se usa para preasignar numero de factura al ver la pantalla
 

@@ -6,7 +6,6 @@ Imports modTesoreria
 Imports MySql.Data.MySqlClient
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
     Protected Cls As New ClsFacturaVta  'La clase que maneja las acciones de la factura. Busca los datos, calcula los Iva, guarda en la base.
 

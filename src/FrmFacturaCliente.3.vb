@@ -8,7 +8,6 @@ Imports modEntidad
 Imports modFunciones.FuncUtiles
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
     Private Sub FrmFactura_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.abriendoPantalla = True

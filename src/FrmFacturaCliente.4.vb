@@ -3,7 +3,6 @@ Imports System.Drawing.Printing
 Imports Newtonsoft.Json
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
 #Region "Precarga Batch para Anulación"
 

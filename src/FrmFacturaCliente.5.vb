@@ -1,6 +1,5 @@
 Imports modEntities
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Precarga los movimientos de stock de los productos de las líneas de factura que no tienen un depósito válido.<br/>Las listas de movimientos se asignan en Producto_stk.lst_Movimiento.<br/>Para recuperar un movimiento de una línea de factura: producto_stk.lst_Movimiento.Find(function(m) m.id = factura_linea.movimiento_id).

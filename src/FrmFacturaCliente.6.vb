@@ -8,7 +8,6 @@ Imports Telerik.WinControls.Data
 Imports Telerik.WinControls.UI
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
     Private Sub PrecargarDatosDevolucion(ByVal lineas As List(Of factura_linea), ByVal facturaId As Integer)
 

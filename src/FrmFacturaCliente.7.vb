@@ -7,7 +7,6 @@ Imports modEstilos
 Imports modTesoreria
 
 Partial Public Class FrmFacturaCliente
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Collects lines with later delivery that have a delivery-order line whose active pickup list

@@ -5,7 +5,6 @@ Imports modPermisos.ClsPermisos
 Imports modTesoreria
 
 Partial Public Class FrmFacturaCliente
-    Inherits Form
 
     Private Sub cmsLinea_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
 

@@ -26,7 +26,6 @@ Imports Newtonsoft.Json.Linq
 Imports System.Data.SqlClient
 Imports modSiut
 Partial Public Class FrmFacturaCliente
-    Inherits Form
 
 
     ''' <summary>

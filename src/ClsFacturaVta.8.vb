@@ -1,4 +1,0 @@
-Partial Public Class ClsFacturaVta
-    Inherits modVentas.ClsFacturaVta
-
-End Class
