@@ -300,7 +300,7 @@ CREATE TABLE motivo (
 );
 
 -- estado, factura_id, orden_linea_id, remito_id and prefactura_id may hold NULL (the batch insert of
--- ClsFacturaVta.5.vb writes NULL for empty values).
+-- ClsFacturaVta.NotaCredito.vb writes NULL for empty values).
 CREATE TABLE movimiento (
   id INT AUTO_INCREMENT PRIMARY KEY,
   fechahora DATETIME NULL DEFAULT CURRENT_TIMESTAMP,
